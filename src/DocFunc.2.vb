@@ -12,7 +12,7 @@ Imports Mellaria.SAF.SAFJsonParser2
 Imports Mellaria.SAF.SAFParser
 Imports Mellaria.SAF.SAFWages
 Imports Mellaria.SAF.Account
-Imports Mellaria.SAF.ScriptProxy.UIStrings
+Imports Mellaria.SAF.ScriptProxy.UIStrings.safStrings
 #End Region
 
 

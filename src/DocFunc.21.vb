@@ -14,26 +14,6 @@ Imports System.Math
 
 Partial Public Class DocFunc
 
-    Public Doc As SAFSBEproxy
-    Public DocData As SAFTypeLibNET.ISAFObject
-    Public SAFServer As SAFTypeLibNET.ISAFServer
-
-    '================================================================
-    ' Private variables
-    '================================================================
-    Dim _rowName As String, _docType As String, _rowOB As SAFTypeLibNET.ISAFObject, _headerOB As SAFTypeLibNET.ISAFObject
-    Dim _priceListSuffix As String
-    Dim _isRoundedPrice As Boolean, _unitPriceField As String, _priceField As String
-    Dim _discountPercentField As String, _grossAmountField As String
-    Dim _withoutPriceCut As Boolean, _quantityDiscount As Boolean, _quantityDiscountPercent As Decimal
-    Dim _isCampaignPrice As Boolean, _isCampaign As Boolean
-    Dim _usePriceList As Boolean, _useDiscounts As Boolean, _useCompletionFill As Boolean
-    Dim _useRowTaxID As Boolean, _doCompletionFill As Boolean, _adjustAmounts As Boolean
-    Dim _adjustRowDiscounts As Boolean, _addNew As Boolean, _useIntrastat As Boolean
-    Dim _compTypeName As String, _needRefreshHeader As Boolean, _needRefreshBrowser As Boolean
-    Dim _oldAmount As Decimal, _oldBrutoAmount As Decimal, _oldQuantity As Decimal
-    Dim _GRPriceListRel As SAFTypeLibNET.ISAFObject, _rowTaxAmountsChecked As Boolean, _existRowTaxAmounts As Boolean
-
     '================================================================
     ' DOCUMENT functions
     '================================================================

@@ -10,28 +10,6 @@ Imports Mellaria.SAF.UI.Strings
 
 Partial Public Class DocFunc
 
-    Public Doc As SAFSBEproxy
-    Public DocData As ISAFObject
-    Public SAFServer As ISAFServer
-
-    Private _rowName As String
-    Private _docType As String
-    Private _priceListField As String
-    Private _useTermDelivery As Boolean
-    Private _useTermPayment As Boolean
-    Private _useTaxID As Boolean
-    Private _useBookings As Boolean
-    Private _stockResPreReservations As Boolean
-    Private _ignoreTaxMessage As Boolean
-    Private _useIntrastat As Boolean
-    Private _roundingQuantity As Integer
-
-    Private _SAFConnect As ISAFConnect
-    Private _userID As Integer
-
-    Private n As String
-    Private r As Boolean
-
 
     Private Shared Sub FillDeltaStockReserve(ByRef pDeltaQ As Dictionary(Of String, Decimal), pIDGRArticle As Integer, pIDReceiverStore As Integer, ByRef pIDSenderStore As Integer, ByRef pQuantity As Decimal, ByRef pArticleIDs As String, pIsDeleted As Boolean)
 

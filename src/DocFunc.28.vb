@@ -241,7 +241,7 @@ Partial Public Class DocFunc
             If pErrNumber Then
                 ' A failing status message must not jump to L1 and skip the refresh steps.
                 On Error Resume Next
-                Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings._104_ErrorInFunc, pFuncName, pErrNumber, pErrDescript))
+                Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_ScriptError, pFuncName, pErrNumber, pErrDescript))
                 On Error GoTo L1
             End If
 

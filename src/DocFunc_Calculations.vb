@@ -454,16 +454,16 @@ CoefDone:
                         ' A _roundingQuantity of -1 means no rounding. Quantity = parent base
                         ' quantity × per-set base quantity, so 4 sets × 2.5 gives 10.
                         If _roundingQuantity = -1 Then
-                            .Set_Field("Quantity", quantity * CDec(ArticleCompletionRows.Field("BaseQuantity")))
+                            .let_Field("Quantity", quantity * CDec(ArticleCompletionRows.Field("BaseQuantity")))
                         Else
-                            .Set_Field("Quantity", CDbl(SAFServFunctions.Round(quantity * CDec(ArticleCompletionRows.Field("BaseQuantity")), _roundingQuantity)))
+                            .let_Field("Quantity", CDbl(SAFServFunctions.Round(quantity * CDec(ArticleCompletionRows.Field("BaseQuantity")), _roundingQuantity)))
                         End If
 
                         'unit relation
 
                         defUnit = GetUnitRelation(.Field("IDGRUnit"), .Field(_defaultUnit))
 
-                        .Set_Field("BaseQuantity", CDec(.Field("Quantity")) * defUnit)
+                        .let_Field("BaseQuantity", CDec(.Field("Quantity")) * defUnit)
 
                         ' Articles of quantity type P or S take their reservations through
                         ' DRStockReserveRel, using the user's FIFO option. The object's own
@@ -502,14 +502,14 @@ CoefDone:
                                             _useCompletionFill = False
                                             _storeIDName = "IDSenderStore"
                                             If DRStoreID = 0 Then
-                                                .Set_Field(rowStoreIDName, ArticleCompletionRows.Field("IDDRStore"))
+                                                .let_Field(rowStoreIDName, ArticleCompletionRows.Field("IDDRStore"))
                                             Else
-                                                .Set_Field(rowStoreIDName, DRStoreID)
+                                                .let_Field(rowStoreIDName, DRStoreID)
                                             End If
-                                            _docRowOB.Set_Field("@IDDRStore", DocData.Field("IDSenderStore"))
-                                            _docRowOB.Set_Field("@IDDRStoreName", _storeIDName)
-                                            _docRowOB.Set_Field("@IDGRPriceList", DocData.Field(_priceListField))
-                                            _docRowOB.Set_Field("@DocType", _docType)
+                                            _docRowOB.let_Field("@IDDRStore", DocData.Field("IDSenderStore"))
+                                            _docRowOB.let_Field("@IDDRStoreName", _storeIDName)
+                                            _docRowOB.let_Field("@IDGRPriceList", DocData.Field(_priceListField))
+                                            _docRowOB.let_Field("@DocType", _docType)
 
                                             ' If the FIFO fill fails and no relation records were
                                             ' created, the component quantity is zeroed.
@@ -517,8 +517,8 @@ CoefDone:
 
                                                 If Doc.CachedRows("Next", "DRStockReserveRel").Count = 0 Then
 
-                                                    .Set_Field("Quantity", 0)
-                                                    .Set_Field("BaseQuantity", 0)
+                                                    .let_Field("Quantity", 0)
+                                                    .let_Field("BaseQuantity", 0)
 
                                                 End If
 
@@ -526,16 +526,16 @@ CoefDone:
 
                                         Else
                                             'remove extra row if no alternative row
-                                            .Set_Field("Quantity", 0)
-                                            .Set_Field("BaseQuantity", 0)
+                                            .let_Field("Quantity", 0)
+                                            .let_Field("BaseQuantity", 0)
                                         End If
 
                                         FuncOut("CompletionRowSeries")
 
                                     Else
 
-                                        .Set_Field("Quantity", 0)
-                                        .Set_Field("BaseQuantity", 0)
+                                        .let_Field("Quantity", 0)
+                                        .let_Field("BaseQuantity", 0)
 
                                     End If
 

@@ -3,6 +3,17 @@ Option Compare Text
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 
+''' <summary>
+''' A user-interface object of the host; Properties is the default member.
+''' </summary>
+<ComVisible(True)>
+<InterfaceType(ComInterfaceType.InterfaceIsIDispatch)>
+Public Interface _ISAFUIObject
+    Event PropertiesSet(pName As String, ByRef value As Object)
+    Event PropertiesGet(pName As String, ByRef value As Object)
+    Default Property Properties(name As String) As Object
+End Interface
+
 <Guid("27DDCCBA-2E69-4140-8510-215AC1DC9D07")> _
 Public Class ISAFUIObject
     Implements _ISAFUIObject

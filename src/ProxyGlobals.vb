@@ -25,7 +25,7 @@ Friend Module ProxyGlobals
 
 
     Public Function TestParser(ByVal Expr As String)
-        Dim ep As New Mellaria.SAF.SAFParser.ExprParser
+        Dim ep As New ExprParser
         ep.Init(Nothing)
         Return ep.Evaluate(Expr)
     End Function

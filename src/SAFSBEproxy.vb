@@ -11,7 +11,7 @@ Imports System.Runtime.InteropServices
 ''' results come back through ByRef event arguments. With no handler attached, results keep their
 ''' initial values: Nothing, False, 0 or "".
 ''' </summary>
-<Guid("4F23A4A2-1542-44ED-931F-D897B5E1EFF9"), ProgId("SAFSBEproxy_NET.SAFSBEproxy"), ComVisible(True), ClassInterface(ClassInterfaceType.AutoDual), System.Reflection.DefaultMember("DataObject")>
+<Guid("4F23A4A2-1542-44ED-931F-D897B5E1EFF9"), ProgId("SAFSBEproxy_NET.SAFSBEproxy"), ComVisible(True), ClassInterface(ClassInterfaceType.AutoDual)>
 Public Class SAFSBEproxy
 
     Public Event DoDataChanged()
@@ -140,8 +140,7 @@ Public Class SAFSBEproxy
 
 
     ''' <summary>
-    ''' This is the class's default member, so a script's default-property call like proxy("Name")
-    ''' lands here. Cached objects come first. On a miss the host is asked through DoGetObject, and
+    ''' The default property Item hands a script's call like proxy("Name") to this property. Cached objects come first. On a miss the host is asked through DoGetObject, and
     ''' a non-Nothing answer is cached through AddDataOB. A Nothing answer is not cached, so the
     ''' next call asks the host again.
     ''' </summary>
@@ -162,6 +161,19 @@ Public Class SAFSBEproxy
         End Get
     End Property
 
+
+    Default Public ReadOnly Property Item(Name As String) As ISAFObject
+        Get
+            Return DataObject(Name)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Tells the host of an error in a script function, on its status line.
+    ''' </summary>
+    Public Sub RaiseError(FuncName As String, ErrObject As ErrObject)
+        RaiseEvent DoStatusMsg(SStr(safStrings.str_ScriptError, FuncName, ErrObject.Number, ErrObject.Description))
+    End Sub
 
     ''' <summary>
     ''' Unlike DataObject, objects the host returns here are never stored in mCTOB. Every miss

@@ -28,6 +28,17 @@ Public Class ValueText
             mText = vNewValue
         End Set
     End Property
+    ''' <summary>
+    ''' The text: the layout records read and write it as (0).
+    ''' </summary>
+    Default Public Property Item(ByVal Index As Integer) As String
+        Get
+            Item = Text(Index)
+        End Get
+        Set(ByVal vNewValue As String)
+            Text(Index) = vNewValue
+        End Set
+    End Property
     Public Overrides Function ToString() As String
         ToString = Text
     End Function

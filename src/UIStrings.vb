@@ -145,6 +145,22 @@ Module UIStrings
         str_MissingStoreForBookedOrder
         str_QuantityIsBooked
         str_FileIsNotDeletable
+        safMsgBeforeMovement
+        str_AskClearRows2
+        str_AskFillRows
+        str_CannotStartProductionCosts
+        str_ChangeInAllRows
+        str_ChangeInRows
+        str_ComplRowsLowAdaos
+        str_DoYouWantToCopyMemoData
+        str_DoYouWantToDeleteMemoData
+        str_EUR_EEK_Msg
+        str_InvoiceNoNotCorrect
+        str_LotQNotAvailable
+        str_NoQuantityOnHandLot
+        str_NoQuantityOnHand
+        str_NoReserveForLot
+        str_StockResNotValidBooking
         ''' <summary>
         ''' This is an upper sentinel. It sizes strArray and is rejected by SStr, so it must stay
         ''' the last member.
@@ -322,6 +338,22 @@ Module UIStrings
         Map_Str(safStrings.str_QuantityIsBooked, "Warehouse '%s' has item '%s' on hand, including bookings %s %s",
                                                  "Laos '%s' on '%s' broneeringutega laoseis %s %s")
         Map_Str(safStrings.str_FileIsNotDeletable, "This file is not deletable", "See fail ei ole eemaldatav")
+        Map_Str(safStrings.safMsgBeforeMovement, "On hand after this movement %s is below the minimum quantity %s", "")
+        Map_Str(safStrings.str_AskClearRows2, "Clear %s in the rows?", "")
+        Map_Str(safStrings.str_AskFillRows, "Fill %s in the rows?", "")
+        Map_Str(safStrings.str_CannotStartProductionCosts, "Production costs cannot be found: document %s is locked by user %s", "")
+        Map_Str(safStrings.str_ChangeInAllRows, "Change %s in all rows?", "")
+        Map_Str(safStrings.str_ChangeInRows, "Change %s in the rows?", "")
+        Map_Str(safStrings.str_ComplRowsLowAdaos, "The elements of set '%s' are below the minimum markup: the amount must be at least %s", "")
+        Map_Str(safStrings.str_DoYouWantToCopyMemoData, "Do you want to copy the %s to the rows?", "")
+        Map_Str(safStrings.str_DoYouWantToDeleteMemoData, "Do you want to delete the %s in the rows?", "")
+        Map_Str(safStrings.str_EUR_EEK_Msg, "%s documents can be entered up to %s. Save the document?", "")
+        Map_Str(safStrings.str_InvoiceNoNotCorrect, "Invoice no. is not correct, the last figure must be %s", "")
+        Map_Str(safStrings.str_LotQNotAvailable, "Item '%s' lot '%s' in warehouse '%s'." & vbCrLf & "Required quantity %s lot on hand %s", "")
+        Map_Str(safStrings.str_NoQuantityOnHandLot, "Item '%s' lot '%s' in warehouse '%s' is not on hand." & vbCrLf & "Required quantity %s lot on hand %s", "")
+        Map_Str(safStrings.str_NoQuantityOnHand, "Warehouse '%s' has not enough of item '%s'." & vbCrLf & "Required quantity %s on hand %s %s", "")
+        Map_Str(safStrings.str_NoReserveForLot, "Item '%s' lot '%s' is not reserved enough in warehouse '%s'." & vbCrLf & "Required quantity %s reserved %s", "")
+        Map_Str(safStrings.str_StockResNotValidBooking, "Warehouse '%s' has item '%s' on hand only in bookings %s %s", "")
 
     End Sub
 
