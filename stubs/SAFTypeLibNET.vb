@@ -48,7 +48,7 @@ Namespace SAFTypeLibNET
     End Interface
 
     Public Interface ISAFServer
-        Function InitObject(Source As Object, Optional Filter As String = "", Optional Order As String = "", Optional Fields As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.SNAPSHOT) As ISAFObject
+        Function InitObject(Source As Object, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.SNAPSHOT) As ISAFObject
         Function NewObject(Name As String) As ISAFObject
         Function Translate(Key As Object, Optional FromLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage, Optional ToLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage) As String
         Function newISAFParams() As ISAFParams
@@ -58,8 +58,8 @@ Namespace SAFTypeLibNET
     End Interface
 
     Public Interface ISAFConnect
-        Function GetUserOption(UserID As Integer, Section As String, Key As String, Optional DefaultValue As Object = Nothing, Optional Inherit As Boolean = True) As Object
-        Function GetOption(UserID As Integer, Section As String, Key As String, Optional DefaultValue As Object = Nothing, Optional Inherit As Boolean = True) As Object
+        Function GetUserOption(UserID As Integer, Section As String, Key As String, Optional DefaultValue As Object = Nothing, Optional UseCache As Boolean = True) As Object
+        Function GetOption(UserID As Integer, Section As String, Key As String, Optional DefaultValue As Object = Nothing, Optional UseCache As Boolean = True) As Object
         Sub ExecuteSQL(SQL As String, Optional Options As Integer = 0)
         Function Execute(Command As String, Params As ISAFParams) As Object
         Sub WriteLog(Action As LogActionEnum, ObjectName As String, ObjectID As Integer, Text As String, Info As String, Optional LogDate As Object = Nothing)

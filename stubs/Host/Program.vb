@@ -1,0 +1,134 @@
+' Plain stand-in for the host application, and the project's start: it reads commands, one a
+' line, from a script file or standard input, and does the host's part (opening forms, the user's
+' typing and menu picks, the script engine's objects), printing what the host would show.
+'
+'   SAFHost.exe DATA.sql [SCRIPT]
+'
+' Commands: open TYPE [ID] | row N | newrow | set FIELD VALUE | call NAME [ARGS] | answer N |
+' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | new NAME PROGID |
+' call NAME.MEMBER [ARGS]. "Row.FIELD" names a field of the current row.
+Imports System.Globalization
+
+Public Class HostSession
+    Public ReadOnly Server As HostServer
+    Public Form As HostForm
+    Public ReadOnly Objects As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly mAnswers As New Queue(Of Integer)
+    Private ReadOnly mInputs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly mOutput As IO.TextWriter
+
+    Public Sub New(SQLFile As String, Output As IO.TextWriter)
+        mOutput = Output
+        Server = New HostServer(New HostDatabase(SQLFile), Output)
+    End Sub
+
+    ''' <summary>Runs one command line; an error is printed, as the host shows it.</summary>
+    Public Sub Run(Line As String)
+        Line = Trim(Line)
+        If Line = "" OrElse Line.StartsWith("#") Then Exit Sub
+        mOutput.WriteLine("> " & Line)
+        Dim words() As String = Split(Line, " ", 2)
+        Dim rest As String = If(words.Length > 1, Trim(words(1)), "")
+        Try
+            Select Case LCase(words(0))
+                Case "open"
+                    Dim a() As String = Split(rest, " ")
+                    Form = New HostForm(Server, a(0), If(a.Length > 1, CInt(a(1)), 0), mAnswers, mInputs, Form)
+                Case "row"
+                    Form.Rows.MoveTo(CInt(rest) - 1)
+                    Form.Script.SetRowOB(Form.Rows)
+                Case "newrow"
+                    Form.Rows.AddNew()
+                    Form.Script.SetRowOB(Form.Rows)
+                Case "set"
+                    Dim a() As String = Split(rest, " ", 2)
+                    Form.SetField(a(0), ParseValue(If(a.Length > 1, a(1), "")))
+                Case "call"
+                    Dim a() As String = Split(rest, " ")
+                    Dim args() As Object = Array.ConvertAll(a.Skip(1).ToArray(), Function(s) ParseValue(s))
+                    Dim result As Object
+                    If InStr(a(0), ".") > 0 Then
+                        result = CallByName(Objects(Left(a(0), InStr(a(0), ".") - 1)), Mid(a(0), InStr(a(0), ".") + 1), CallType.Method, args)
+                    Else
+                        result = Form.CallScript(a(0), args)
+                    End If
+                    mOutput.WriteLine(a(0) & " = " & Show(result))
+                Case "answer"
+                    mAnswers.Enqueue(CInt(rest))
+                Case "input"
+                    Dim a() As String = Split(rest, "=", 2)
+                    mInputs(a(0)) = a(1)
+                Case "select"
+                    Form.Selection = New List(Of Integer)(Array.ConvertAll(Split(rest, " "), Function(s) CInt(s)))
+                Case "save"
+                    Form.Save()
+                Case "print"
+                    For Each name As String In Split(rest, " ")
+                        Dim field As String = name
+                        Dim ob As HostObject = Form.Target(field)
+                        mOutput.WriteLine(name & " = " & Show(ob(field)))
+                    Next
+                Case "show"
+                    ShowObject(Form.SAFType, Form.DocData)
+                    If Form.Rows IsNot Nothing Then ShowObject(Form.RowName, Form.Rows)
+                Case "sql"
+                    If rest Like "SELECT *" Then ShowObject("", DirectCast(Server.InitObject(rest), HostObject)) Else Server.Database.Execute(rest)
+                Case "new"
+                    Dim a() As String = Split(rest, " ")
+                    Objects(a(0)) = CreateObject(a(1))
+                    mOutput.WriteLine(a(0) & " = " & TypeName(Objects(a(0))))
+                Case Else
+                    mOutput.WriteLine("unknown command " & words(0))
+            End Select
+        Catch ex As Exception
+            Dim inner As Exception = ex
+            Do While inner.InnerException IsNot Nothing
+                inner = inner.InnerException
+            Loop
+            mOutput.WriteLine("error: " & inner.Message)
+        End Try
+    End Sub
+
+    ''' <summary>Numbers (with a dot) as Decimal, yyyy-MM-dd as a date, anything else as text.</summary>
+    Public Shared Function ParseValue(Text As String) As Object
+        Dim d As Decimal, dt As Date
+        If Decimal.TryParse(Text, NumberStyles.Number, CultureInfo.InvariantCulture, d) Then Return d
+        If Date.TryParseExact(Text, "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then Return dt
+        Return Text
+    End Function
+
+    Public Shared Function Show(Value As Object) As String
+        If Value Is Nothing Then Return "(nothing)"
+        If TypeOf Value Is Date Then Return CDate(Value).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+        If TypeOf Value Is Decimal OrElse TypeOf Value Is Double Then Return CDec(Value).ToString(CultureInfo.InvariantCulture)
+        Return CStr(Value)
+    End Function
+
+    Private Sub ShowObject(Title As String, OB As HostObject)
+        If Title <> "" Then mOutput.WriteLine("[" & Title & "]")
+        For i As Integer = 0 To OB.Rows.Count - 1
+            Dim parts As New List(Of String)
+            For Each entry As KeyValuePair(Of String, Object) In OB.Rows(i).Values
+                If entry.Value IsNot Nothing AndAlso CStr(entry.Value) <> "" Then parts.Add(entry.Key & "=" & Show(entry.Value))
+            Next
+            mOutput.WriteLine(If(OB.Rows.Count > 1, (i + 1) & ": ", "") & Join(parts.ToArray(), ", "))
+        Next
+    End Sub
+End Class
+
+Public Module Program
+    Public Function Main(args() As String) As Integer
+        If args.Length < 1 Then
+            Console.Error.WriteLine("usage: SAFHost.exe DATA.sql [SCRIPT]")
+            Return 2
+        End If
+        Dim session As New HostSession(args(0), Console.Out)
+        Dim input As IO.TextReader = If(args.Length > 1, New IO.StreamReader(args(1)), Console.In)
+        Dim line As String = input.ReadLine()
+        Do While line IsNot Nothing
+            session.Run(line)
+            line = input.ReadLine()
+        Loop
+        Return 0
+    End Function
+End Module

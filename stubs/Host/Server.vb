@@ -1,0 +1,234 @@
+' Plain stand-in for the host's server and connection objects (ISAFServer, ISAFConnect) over the
+' stand-in database. Options, translations and table information come from tables in the data
+' (SAFUserOption, SAFTranslation, SAFTableInfo); link names that are not table names map to
+' their table through SAFLink. Licence checks stay in force: there is never a licence.
+Imports System.Data
+
+Public Class HostServer
+    Implements ISAFServer
+
+    Public ReadOnly Database As HostDatabase
+    Private ReadOnly mOutput As IO.TextWriter
+    Private ReadOnly mConnect As HostConnect
+
+    Public Sub New(Database As HostDatabase, Output As IO.TextWriter)
+        Me.Database = Database
+        mOutput = Output
+        mConnect = New HostConnect(Me)
+    End Sub
+
+    ''' <summary>Prints what the host would show.</summary>
+    Public Sub Show(Text As String)
+        mOutput.WriteLine(Text)
+    End Sub
+
+    Public Shared Function Params(ParamArray NamesAndValues() As Object) As ISAFParams
+        Dim p As New SAFParams()
+        For i As Integer = 0 To UBound(NamesAndValues) Step 2
+            p.Add(CStr(NamesAndValues(i))).Value = NamesAndValues(i + 1)
+        Next
+        Return p
+    End Function
+
+    ''' <summary>"name=value" for each parameter, sub-parameters in brackets.</summary>
+    Public Shared Function Describe(P As ISAFParams) As String
+        If P Is Nothing Then Return ""
+        Dim parts As New List(Of String)
+        For Each item As ISAFParams In P
+            Dim inner As String = Describe(item)
+            parts.Add(item.Name & "=" & CStr(item.Value) & If(inner = "", "", "[" & inner & "]"))
+        Next
+        Return Join(parts.ToArray(), " ")
+    End Function
+
+    ''' <summary>The table a link name stands for (SAFLink), else the name itself.</summary>
+    Public Function LinkTable(LinkName As String) As String
+        Dim t As DataTable = Database.Query("SELECT TableName FROM SAFLink WHERE LinkName = @LinkName", Params("LinkName", LinkName))
+        If t.Rows.Count > 0 Then Return CStr(t.Rows(0)(0))
+        Return LinkName
+    End Function
+
+    ''' <summary>The row that a link field's ID points to, or Nothing.</summary>
+    Public Function LinkedRow(LinkName As String, ID As Object) As HostRow
+        If ID Is Nothing OrElse Not IsNumeric(ID) OrElse CInt(ID) = 0 Then Return Nothing
+        Dim ob As New HostObject(Me, LinkTable(LinkName), "SELECT * FROM " & HostDatabase.QuoteName(LinkTable(LinkName)) & " WHERE ID = @ID", Params("ID", ID))
+        Return ob.CurrentRow
+    End Function
+
+    ''' <summary>A field of a row, following dotted link names.</summary>
+    Public Function PathValue(Row As HostRow, Path As String) As Object
+        Dim dot As Integer = InStr(Path, ".")
+        If dot = 0 Then Return If(Row.Values.ContainsKey(Path), Row.Values(Path), Nothing)
+        Dim linked As HostRow = LinkedRow(Left(Path, dot - 1), PathValue(Row, "ID" & Left(Path, dot - 1)))
+        If linked Is Nothing Then Return Nothing
+        Return PathValue(linked, Mid(Path, dot + 1))
+    End Function
+
+    ''' <summary>Writes a row to its table: a new row gets the next free ID.</summary>
+    Public Sub WriteRow(Table As String, Row As HostRow)
+        Dim cols As List(Of String) = Database.Columns(Table)
+        Dim p As New SAFParams()
+        Dim names As New List(Of String)
+        For Each c As String In cols
+            If Row.Values.ContainsKey(c) AndAlso Not String.Equals(c, "ID", StringComparison.OrdinalIgnoreCase) Then
+                names.Add(c)
+                p.Add(c).Value = Row.Values(c)
+            End If
+        Next
+        Dim q As String = HostDatabase.QuoteName(Table)
+        If Row.IsNew OrElse CInt(If(Row.Values("ID"), 0)) = 0 Then
+            Row.Values("ID") = CInt(Database.Query("SELECT IfNull(Max(ID), 0) + 1 FROM " & q).Rows(0)(0))
+            p.Add("ID").Value = Row.Values("ID")
+            names.Add("ID")
+            Database.Execute("INSERT INTO " & q & " (" & Join(names.ConvertAll(Function(n) HostDatabase.QuoteName(n)).ToArray(), ", ") & ") VALUES (" & Join(names.ConvertAll(Function(n) "@" & n).ToArray(), ", ") & ")", p, False)
+            Row.IsNew = False
+        Else
+            p.Add("ID").Value = Row.Values("ID")
+            Database.Execute("UPDATE " & q & " SET " & Join(names.ConvertAll(Function(n) HostDatabase.QuoteName(n) & " = @" & n).ToArray(), ", ") & " WHERE ID = @ID", p, False)
+        End If
+    End Sub
+
+    ''' <summary>A SELECT, or a table name with an optional filter and order.</summary>
+    Public Function InitObject(Source As Object, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.SNAPSHOT) As ISAFObject Implements ISAFServer.InitObject
+        Dim src As String = Trim(CStr(Source))
+        If Not src Like "SELECT *" AndAlso Not src Like "SELECT" & vbCr & "*" AndAlso Not src Like "SELECT" & vbLf & "*" Then
+            Dim sql As String = "SELECT " & If(Fields = "", "*", Fields) & " FROM " & HostDatabase.QuoteName(src) & If(Filter = "", "", " WHERE " & Filter) & If(Order = "", "", " ORDER BY " & Order)
+            Return New HostObject(Me, src, sql) With {.Immediate = True}
+        End If
+        Return New HostObject(Me, "", src)
+    End Function
+
+    ''' <summary>An empty object of a table (its fields, no rows), or an in-memory cache.</summary>
+    Public Function NewObject(Name As String) As ISAFObject Implements ISAFServer.NewObject
+        If Name = "SAFObjCache" Then Return New HostObject(Me, "", "")
+        Return New HostObject(Me, Name, "") With {.Immediate = True}
+    End Function
+
+    ''' <summary>The key's text from SAFTranslation, or the key itself.</summary>
+    Public Function Translate(Key As Object, Optional FromLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage, Optional ToLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage) As String Implements ISAFServer.Translate
+        Dim t As DataTable = Database.Query("SELECT Text FROM SAFTranslation WHERE SAFKey = @Key", Params("Key", CStr(Key)))
+        If t.Rows.Count > 0 Then Return CStr(t.Rows(0)(0))
+        Return CStr(Key)
+    End Function
+
+    Public Function newISAFParams() As ISAFParams Implements ISAFServer.newISAFParams
+        Return New SAFParams()
+    End Function
+
+    Public ReadOnly Property SAFConnect As ISAFConnect Implements ISAFServer.SAFConnect
+        Get
+            Return mConnect
+        End Get
+    End Property
+
+    ''' <summary>No licence of any kind; English as the default language.</summary>
+    Public ReadOnly Property Attributes(Attr As SAFServerAttributeEnum) As Object Implements ISAFServer.Attributes
+        Get
+            Select Case Attr
+                Case SAFServerAttributeEnum.SAFServerAttribute_NoMCuLicense, SAFServerAttributeEnum.SAFServerAttribute_NoCuLicense
+                    Return True
+                Case SAFServerAttributeEnum.Sat_DefSAFLanguage
+                    Return SAFLanguageEnum.saflangEnglish
+            End Select
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>One parameter a table (SAFTableInfo), with isDocument, isRegister and SystemTable.</summary>
+    Public ReadOnly Property TableInfos As ISAFParams Implements ISAFServer.TableInfos
+        Get
+            Dim infos As New SAFParams()
+            For Each r As DataRow In Database.Query("SELECT * FROM SAFTableInfo").Rows
+                Dim ti As ISAFParams = infos.Add(CStr(r("TableName")))
+                For Each c As DataColumn In r.Table.Columns
+                    If c.ColumnName <> "TableName" Then ti.Add(c.ColumnName).Value = CBool(HostDatabase.FromDb(r(c)))
+                Next
+            Next
+            Return infos
+        End Get
+    End Property
+End Class
+
+Public Class HostConnect
+    Implements ISAFConnect
+
+    Private ReadOnly mServer As HostServer
+
+    Public Sub New(Server As HostServer)
+        mServer = Server
+    End Sub
+
+    ''' <summary>The user's option from SAFUserOption, else the global one (user 0), else the default.</summary>
+    Public Function GetUserOption(UserID As Integer, Section As String, Key As String, Optional DefaultValue As Object = Nothing, Optional UseCache As Boolean = True) As Object Implements ISAFConnect.GetUserOption
+        Dim t As DataTable = mServer.Database.Query("SELECT OptValue FROM SAFUserOption WHERE Section = @Section AND OptKey = @Key AND IDSAFUser IN (0, @User) ORDER BY IDSAFUser DESC",
+                                                     HostServer.Params("Section", Section, "Key", Key, "User", UserID))
+        If t.Rows.Count = 0 Then Return DefaultValue
+        Return HostDatabase.FromDb(t.Rows(0)(0))
+    End Function
+
+    Public Function GetOption(UserID As Integer, Section As String, Key As String, Optional DefaultValue As Object = Nothing, Optional UseCache As Boolean = True) As Object Implements ISAFConnect.GetOption
+        Return GetUserOption(UserID, Section, Key, DefaultValue, UseCache)
+    End Function
+
+    Public Sub ExecuteSQL(SQL As String, Optional Options As Integer = 0) Implements ISAFConnect.ExecuteSQL
+        mServer.Database.Execute(SQL)
+    End Sub
+
+    ''' <summary>A SELECT with @parameters gives its rows; Lock and UnLock always succeed (one user).</summary>
+    Public Function Execute(Command As String, Params As ISAFParams) As Object Implements ISAFConnect.Execute
+        If Trim(Command) Like "SELECT *" Then Return New HostObject(mServer, "", Command, Params)
+        mServer.Show(LCase(Command) & " " & HostServer.Describe(Params))
+        Return True
+    End Function
+
+    Public Sub WriteLog(Action As LogActionEnum, ObjectName As String, ObjectID As Integer, Text As String, Info As String, Optional LogDate As Object = Nothing) Implements ISAFConnect.WriteLog
+        mServer.Show("log " & ObjectName & " " & ObjectID & ": " & Text & " " & Info)
+    End Sub
+
+    Public Function GetAccess(UserID As Integer, ObjectType As String, ObjectName As String, ObjectID As Integer, Access As SAFAccessEnum, Extra As String) As Boolean Implements ISAFConnect.GetAccess
+        Return True
+    End Function
+
+    Public Function GetAudit(UserID As Integer, ObjectType As String, ObjectName As String) As Object Implements ISAFConnect.GetAudit
+        Return Nothing
+    End Function
+
+    Public ReadOnly Property UserID As Integer Implements ISAFConnect.UserID
+        Get
+            Return 1
+        End Get
+    End Property
+
+    Public ReadOnly Property SAFUser As ISAFUser Implements ISAFConnect.SAFUser
+        Get
+            Return New HostUser(mServer)
+        End Get
+    End Property
+
+    Public ReadOnly Property DBType As Integer Implements ISAFConnect.DBType
+        Get
+            Return 0
+        End Get
+    End Property
+
+    Public ReadOnly Property Parent As ISAFServer Implements ISAFConnect.Parent
+        Get
+            Return mServer
+        End Get
+    End Property
+End Class
+
+Public Class HostUser
+    Implements ISAFUser
+
+    Private ReadOnly mServer As HostServer
+
+    Public Sub New(Server As HostServer)
+        mServer = Server
+    End Sub
+
+    ''' <summary>The record of the signed-in user (SAFUser); the name is not used.</summary>
+    Public Function User(Name As String) As ISAFObject Implements ISAFUser.User
+        Return New HostObject(mServer, "SAFUser", "SELECT * FROM SAFUser WHERE ID = @ID", HostServer.Params("ID", mServer.SAFConnect.UserID))
+    End Function
+End Class

@@ -1,0 +1,94 @@
+-- Demo data for the host stand-in: a sales invoice (SDInvoice) with its rows, and the articles,
+-- units, taxes, price lists, companies, stores and options it needs. Text that the scripts
+-- compare without regard to case is COLLATE NOCASE.
+
+-- The host's own tables: options, translations, table information, link names, users.
+CREATE TABLE SAFUserOption (IDSAFUser INTEGER, Section TEXT COLLATE NOCASE, OptKey TEXT COLLATE NOCASE, OptValue);
+CREATE TABLE SAFTranslation (SAFKey TEXT COLLATE NOCASE PRIMARY KEY, Text TEXT);
+CREATE TABLE SAFTableInfo (TableName TEXT COLLATE NOCASE PRIMARY KEY, isDocument INTEGER, isRegister INTEGER, SystemTable INTEGER);
+CREATE TABLE SAFLink (LinkName TEXT COLLATE NOCASE PRIMARY KEY, TableName TEXT);
+CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, IDDRStore INTEGER);
+
+INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1);
+INSERT INTO SAFLink VALUES ('Partner', 'GRCompany'), ('SenderStore', 'DRStore'), ('ReceiverStore', 'DRStore'),
+  ('Owner', 'GRCompany'), ('TermPayment', 'GRTermPayment'), ('TermDelivery', 'GRTermDelivery');
+INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
+  ('GRCompany', 0, 1, 0), ('GRUnit', 0, 1, 0), ('GRTax', 0, 1, 0), ('DRStore', 0, 1, 0), ('GRPriceList', 0, 1, 0);
+INSERT INTO SAFTranslation VALUES ('SDInvoice', 'Sales invoice'), ('Err_CurRateMissing', 'Currency rate is missing');
+INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'BaseCurrency', 1);
+
+-- Registers.
+CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
+CREATE TABLE GRCurRate (IDGRCurrency INTEGER, RateDate DATETIME, Rate DECIMAL);
+CREATE TABLE GRTax (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, TaxPercent DECIMAL);
+CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, Relation DECIMAL);
+CREATE TABLE GRDocType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DocType TEXT COLLATE NOCASE);
+CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, LocationAddr TEXT, RegNo TEXT,
+  IDGRCompanyPriceCat INTEGER, IDGRCompanyPriceCatP INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL, IDGRCurrency INTEGER,
+  CreditLimit DECIMAL, Memo TEXT, IDTermPayment INTEGER, IDTermDelivery INTEGER, UnitPriceAccuracy INTEGER);
+CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRCompany INTEGER);
+CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRUnit INTEGER, IDGRTax INTEGER,
+  IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
+  CompletionTypeOut TEXT COLLATE NOCASE, IDGRArticlePriceCat INTEGER, MnQuantity DECIMAL, ContentQuantity DECIMAL,
+  IDRealAccount INTEGER, IDExpenseAccount INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, Country TEXT, NetMass DECIMAL, IDDRIntrCNCode INTEGER, IDGRCompany INTEGER);
+CREATE TABLE GRBarCode (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, IDGRArticle INTEGER, IDGRUnit INTEGER, ContentQuantity DECIMAL);
+CREATE TABLE GRPriceList (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, IsBruto INTEGER,
+  WithoutPriceCut INTEGER, IDGRCurrency INTEGER, BeginDate DATETIME, EndDate DATETIME, PriceCut DECIMAL);
+CREATE TABLE GRPriceListRel (ID INTEGER PRIMARY KEY, IDGRPriceList INTEGER, IDGRArticle INTEGER, Price DECIMAL,
+  BeginDate DATETIME, EndDate DATETIME, IDGRUnit INTEGER, QuantityPercent DECIMAL);
+CREATE TABLE GRPriceLQuantity (ID INTEGER PRIMARY KEY, IDGRPriceListRel INTEGER, Quantity DECIMAL, Price DECIMAL, QuantityPercent DECIMAL);
+CREATE TABLE GRCPriceList (ID INTEGER PRIMARY KEY, IDGRPriceList INTEGER, IsCertified INTEGER, ValidForAll INTEGER,
+  ValidForAllExceptions INTEGER, IsBruto INTEGER, IDGRCurrency INTEGER, BeginDate DATETIME, EndDate DATETIME);
+CREATE TABLE GRCPriceListRel (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, IDGRArticle INTEGER, Price DECIMAL, DiscountPercent DECIMAL);
+CREATE TABLE GRCPriceLCompany (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, IDGRCompany INTEGER);
+CREATE TABLE GRPriceCatRel (ID INTEGER PRIMARY KEY, IDGRArticlePriceCat INTEGER, IDGRCompanyPriceCat INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL);
+CREATE TABLE GRCompanyPriceCat (ID INTEGER PRIMARY KEY, Code TEXT, IDBasePriceList INTEGER);
+CREATE TABLE GRArtCompletion (ID INTEGER PRIMARY KEY, IDGRArticle INTEGER, IDDRStore INTEGER, Quantity DECIMAL);
+CREATE TABLE GRArtCompletionRow (ID INTEGER PRIMARY KEY, IDGRArtCompletion INTEGER, IDGRArticle INTEGER, Quantity DECIMAL);
+CREATE TABLE DCurBalanceStore (IDGRArticle INTEGER, IDDRStore INTEGER, Quantity DECIMAL DEFAULT 0, RQuantity DECIMAL DEFAULT 0,
+  PQuantity DECIMAL DEFAULT 0, AltQuantity DECIMAL DEFAULT 0, RAltQuantity DECIMAL DEFAULT 0, PAltQuantity DECIMAL DEFAULT 0,
+  AmountBase DECIMAL DEFAULT 0, AmountRef DECIMAL DEFAULT 0, BQuantity DECIMAL DEFAULT 0);
+
+INSERT INTO GRCurrency VALUES (1, 'EUR', 'Euro');
+INSERT INTO GRTax VALUES (1, '20%', 20), (2, '0%', 0);
+INSERT INTO GRUnit VALUES (1, 'pcs', 'pieces', 0, 1), (2, 'box', 'box of 12', 1, 12);
+INSERT INTO GRDocType VALUES (1, 'INV', 'Invoice', 'SDInvoice');
+INSERT INTO GRCompany (ID, Code, Name, LocationAddr, IDGRPriceList, PriceCut, IDGRCurrency, CreditLimit)
+  VALUES (1, 'OWN', 'Demo Ltd', 'Main St 1', 1, 0, 1, 0), (2, 'ACME', 'Acme Corp', 'Harbour Rd 5', 1, 0, 1, 0);
+INSERT INTO DRStore VALUES (1, 'MAIN', 'Main warehouse', 1);
+INSERT INTO GRArticle (ID, Code, Name, IDGRUnit, IDGRTax, IDDRStore, ArticleType, QuantityType, CompletionTypeIn, CompletionTypeOut, MnQuantity, ContentQuantity)
+  VALUES (1, 'PEN', 'Ball pen', 1, 1, 1, 'G', '', '', '', 0, 1), (2, 'PAPER', 'Paper A4', 1, 1, 1, 'G', '', '', '', 0, 1);
+INSERT INTO GRPriceList (ID, Code, Name, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, PriceCut)
+  VALUES (1, 'BASE', 'Base prices', 0, 0, 0, 1, '2020-01-01', 0);
+INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit)
+  VALUES (1, 1, 1, 2.5, '2020-01-01', 1), (2, 1, 2, 4.2, '2020-01-01', 1);
+INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity, AmountBase) VALUES (1, 1, 100, 120), (2, 1, 50, 150);
+
+-- The sales invoice and its rows.
+CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, SourceDocNo TEXT, DocDate DATETIME,
+  DealDate DATETIME, PromptDate DATETIME, DeliveryDate DATETIME, DocState TEXT COLLATE NOCASE, DealState TEXT COLLATE NOCASE,
+  BookState TEXT COLLATE NOCASE, Record_State TEXT COLLATE NOCASE, IDGRCompany INTEGER, IDPartner INTEGER, IDOwner INTEGER,
+  CompanyName TEXT, CompanyAddr TEXT, IDGRBankAccount INTEGER, IDGRCurrency INTEGER, ExchangeRate DECIMAL, ExchangeRateRef DECIMAL,
+  IDGRPriceList INTEGER, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
+  IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDTermPayment INTEGER, IDTermDelivery INTEGER, PenaltyPercent DECIMAL,
+  ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL, Memo TEXT);
+CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, Name TEXT, ArticleType TEXT COLLATE NOCASE,
+  CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
+  UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, GrossAmount DECIMAL,
+  Cost DECIMAL, CostRef DECIMAL, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, IDDRStore INTEGER,
+  IDGRCompany INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER,
+  IDBRAccount INTEGER, IDGRCPriceList INTEGER, StatAmount DECIMAL, DeliveryDate DATETIME, Country TEXT, NetMass DECIMAL, CNQuantity DECIMAL, IDGRPriceList INTEGER,
+  IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
+
+INSERT INTO SDInvoice (ID, IDGRDocType, SourceDocNo, DocDate, DealDate, PromptDate, DeliveryDate, DocState, DealState, IDGRCompany, IDPartner,
+  CompanyName, IDGRCurrency, ExchangeRate, IDGRPriceList, PriceCut, IDDRStore, IDGRTax, TotalAmount, TotalAmountBase)
+  VALUES (1, 1, '1001', '2026-12-01', '2026-12-01', '2026-12-15', '2026-12-01', '', '', 2, 2, 'Acme Corp', 1, 0, 1, 0, 1, 1, 30, 30);
+INSERT INTO SDInvoiceRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionType, IDGRUnit, Quantity, BaseQuantity, UnitPrice, Price,
+  DiscountPercent, Amount, GrossAmount, IDGRTax, IDDRStore)
+  VALUES (1, 1, 1, 'Ball pen', 'G', '', 1, 10, 10, 2.5, 2.5, 0, 25, 30, 1, 1);
+
+-- Every document, as the scripts look documents up.
+CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, SourceDocNo, DocDate, DocState, IDGRCompany, IDPartner, TotalAmount,
+  TotalAmountBase FROM SDInvoice;
