@@ -254,6 +254,8 @@ exception:
                     .Field("BaseQuantity") = Quantity
                     .Field("@OrigQ") = 0
                     .Field("@AltOrigQ") = 0
+                    ' The scanned quantity gives the base quantity, price and amount.
+                    If Not AltBarRow.EOF Then VQuantity()
                     _needRefreshRow = True
 
                 End If

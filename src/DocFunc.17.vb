@@ -115,7 +115,7 @@ On Error GoTo L0
                             ' and every other row with its current quantity.
                             If CDec(.Bookmark) = CDec(origBM) Then
                                 otherQ += CDec(.Field("@OrigQ"))
-                                otherAltQ += CDec(.Field("@OrigAltQ"))
+                                otherAltQ += CDec(.Field("@AltOrigQ"))
                             Else
                                 otherQ += CDec(.Field("Quantity"))
                                 otherAltQ += CDec(.Field("AltQuantity"))
@@ -133,7 +133,7 @@ On Error GoTo L0
                 ' free-quantity fields.
                 If VerticalRow Then
                     StockRS.Field("Quantity") = CDec(sr.Field("ResQ")) - otherQ + CDec(sr.Field("@OrigQ"))
-                    StockRS.Field("AltQuantity") = CDec(sr.Field("ResAltQ")) - otherAltQ + CDec(sr.Field("@OrigAltQ"))
+                    StockRS.Field("AltQuantity") = CDec(sr.Field("ResAltQ")) - otherAltQ + CDec(sr.Field("@AltOrigQ"))
                 End If
             End If
             _needRefreshRow = True

@@ -192,7 +192,7 @@ Resume [Finally]
         ' Each name in RowTotals is a row field whose sum goes to the header field
         ' "@Total_<name>". The fields are zeroed first, so repeated calls do not accumulate.
         lArrtotal = Split(CStr(Doc.Values("RowTotals")), ",")
-        If UBound(lArrTotal) >= 0 Then
+        If CStr(Doc.Values("RowTotals")) <> "" Then
             For lIndex = 0 To UBound(lArrTotal)
                 lArrTotal(lIndex) = Trim(lArrTotal(lIndex))
                 DocData.Field("@Total_" & lArrTotal(lIndex)) = 0

@@ -124,7 +124,7 @@ Exit_Function:
 
             ' Set only on the first call for the row, so later edits don't overwrite the original
             ' alternate quantity.
-            If _rowOB.Field("@OrigAltQ") Is Nothing Then _rowOB.Field("@OrigAltQ") = _oldAltQuantity
+            If _rowOB.Field("@AltOrigQ") Is Nothing Then _rowOB.Field("@AltOrigQ") = _oldAltQuantity
         End If
 
 Exit_Function:

@@ -182,6 +182,10 @@ Public Class HostForm
         Server.Show("refresh row")
     End Sub
 
+    Private Sub Proxy_DoOnNewRow(ByRef RetVal As Boolean) Handles Proxy.DoOnNewRow
+        RetVal = Rows IsNot Nothing AndAlso Rows.CurrentRow IsNot Nothing AndAlso Rows.CurrentRow.IsNew
+    End Sub
+
     Private Sub Proxy_DoDataChanged() Handles Proxy.DoDataChanged
         Server.Show("data changed")
     End Sub

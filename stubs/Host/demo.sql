@@ -21,7 +21,7 @@ INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'BaseCurrency', 1);
 CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
 CREATE TABLE GRCurRate (IDGRCurrency INTEGER, RateDate DATETIME, Rate DECIMAL);
 CREATE TABLE GRTax (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, TaxPercent DECIMAL);
-CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, Relation DECIMAL);
+CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, Relation DECIMAL, WholeNumber INTEGER);
 CREATE TABLE GRDocType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DocType TEXT COLLATE NOCASE);
 CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, LocationAddr TEXT, RegNo TEXT,
   IDGRCompanyPriceCat INTEGER, IDGRCompanyPriceCatP INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL, IDGRCurrency INTEGER,
@@ -31,6 +31,7 @@ CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name T
   IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
   CompletionTypeOut TEXT COLLATE NOCASE, IDGRArticlePriceCat INTEGER, MnQuantity DECIMAL, ContentQuantity DECIMAL,
   IDRealAccount INTEGER, IDExpenseAccount INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, Country TEXT, NetMass DECIMAL, IDDRIntrCNCode INTEGER, IDGRCompany INTEGER);
+CREATE TABLE GRArticleCat (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
 CREATE TABLE GRBarCode (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, IDGRArticle INTEGER, IDGRUnit INTEGER, ContentQuantity DECIMAL);
 CREATE TABLE GRPriceList (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, IsBruto INTEGER,
   WithoutPriceCut INTEGER, IDGRCurrency INTEGER, BeginDate DATETIME, EndDate DATETIME, PriceCut DECIMAL);
@@ -51,17 +52,20 @@ CREATE TABLE DCurBalanceStore (IDGRArticle INTEGER, IDDRStore INTEGER, Quantity 
 
 INSERT INTO GRCurrency VALUES (1, 'EUR', 'Euro');
 INSERT INTO GRTax VALUES (1, '20%', 20), (2, '0%', 0);
-INSERT INTO GRUnit VALUES (1, 'pcs', 'pieces', 0, 1), (2, 'box', 'box of 12', 1, 12);
+INSERT INTO GRUnit VALUES (1, 'pcs', 'pieces', 0, 1, 1), (2, 'box', 'box of 12', 1, 12, 0), (3, 'kg', 'kilogram', 0, 1, 0);
+INSERT INTO GRBarCode VALUES (1, '4740000000017', 1, 2, 1), (2, '2312345000000', 3, 3, 2);
 INSERT INTO GRDocType VALUES (1, 'INV', 'Invoice', 'SDInvoice');
 INSERT INTO GRCompany (ID, Code, Name, LocationAddr, IDGRPriceList, PriceCut, IDGRCurrency, CreditLimit)
   VALUES (1, 'OWN', 'Demo Ltd', 'Main St 1', 1, 0, 1, 0), (2, 'ACME', 'Acme Corp', 'Harbour Rd 5', 1, 0, 1, 0);
 INSERT INTO DRStore VALUES (1, 'MAIN', 'Main warehouse', 1);
 INSERT INTO GRArticle (ID, Code, Name, IDGRUnit, IDGRTax, IDDRStore, ArticleType, QuantityType, CompletionTypeIn, CompletionTypeOut, MnQuantity, ContentQuantity)
-  VALUES (1, 'PEN', 'Ball pen', 1, 1, 1, 'G', '', '', '', 0, 1), (2, 'PAPER', 'Paper A4', 1, 1, 1, 'G', '', '', '', 0, 1);
+  VALUES (1, 'PEN', 'Ball pen', 1, 1, 1, 'G', '', '', '', 0, 1), (2, 'PAPER', 'Paper A4', 1, 1, 1, 'G', '', '', '', 0, 1),
+  (3, 'CHEESE', 'Cheese', 3, 1, 1, 'G', '', '', '', 0, 1);
+INSERT INTO GRArticleCat VALUES (1, 'OFFICE', 'Office supplies');
 INSERT INTO GRPriceList (ID, Code, Name, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, PriceCut)
   VALUES (1, 'BASE', 'Base prices', 0, 0, 0, 1, '2020-01-01', 0);
 INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit)
-  VALUES (1, 1, 1, 2.5, '2020-01-01', 1), (2, 1, 2, 4.2, '2020-01-01', 1);
+  VALUES (1, 1, 1, 2.5, '2020-01-01', 1), (2, 1, 2, 4.2, '2020-01-01', 1), (3, 1, 3, 8, '2020-01-01', 3);
 INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity, AmountBase) VALUES (1, 1, 100, 120), (2, 1, 50, 150);
 
 -- The sales invoice and its rows.
@@ -73,7 +77,7 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeri
   IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDTermPayment INTEGER, IDTermDelivery INTEGER, PenaltyPercent DECIMAL,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL, Memo TEXT);
-CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, Name TEXT, ArticleType TEXT COLLATE NOCASE,
+CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
   UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, GrossAmount DECIMAL,
   Cost DECIMAL, CostRef DECIMAL, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, IDDRStore INTEGER,

@@ -1,0 +1,129 @@
+''' <summary>J6–J8: entering an article, a barcode, a quantity or a unit on a row.</summary>
+Public Class RowTests
+
+    ''' <summary>The demo data with a store document (SDConsignmD, rows DDStoreDRow) beside the invoice.</summary>
+    Friend Shared ReadOnly StoreDocument() As String = {
+        "CREATE TABLE SDConsignmD AS SELECT * FROM SDInvoice WHERE 0",
+        "CREATE TABLE DDStoreDRow AS SELECT * FROM SDInvoiceRow WHERE 0",
+        "ALTER TABLE DDStoreDRow ADD IDSenderStore INTEGER",
+        "ALTER TABLE DDStoreDRow ADD IDReceiverStore INTEGER",
+        "ALTER TABLE DDStoreDRow ADD IDRealIncomeAccount INTEGER",
+        "ALTER TABLE DDStoreDRow ADD DealState TEXT",
+        "INSERT INTO SDConsignmD SELECT * FROM SDInvoice"}
+
+    Private Shared Function Row(host As HostRun, field As String) As Object
+        Return host.Form.Rows(field)
+    End Function
+
+    <Fact>
+    Public Sub EnteringAnArticle_FillsTheNewRowAndTheTotals()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 2", "call VArticle")
+        Assert.Equal("Paper A4", Row(host, "Name"))
+        Assert.Equal(1, Row(host, "IDGRUnit"))
+        Assert.Equal(1, Row(host, "IDGRTax"))
+        Assert.Equal(1, Row(host, "IDDRStore"))
+        Assert.Equal(1D, CDec(Row(host, "Quantity")))
+        Assert.Equal(4.2D, CDec(Row(host, "UnitPrice")))
+        Assert.Equal(4.2D, CDec(Row(host, "Amount")))
+        Assert.Equal(35.04D, CDec(host.Form.DocData("TotalAmount")))
+    End Sub
+
+    <Fact>
+    Public Sub AClearedArticle_FillsNothing()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 0", "call VArticle")
+        Assert.Null(Row(host, "Name"))
+        Assert.Null(Row(host, "Quantity"))
+    End Sub
+
+    <Fact>
+    Public Sub ChoosingACategory_ClearsTheRow_AndCategoryZeroChangesNothing()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "row 1", "set Row.IDGRArticleCat 0", "call VArticleCat")
+        Assert.Equal(1, Row(host, "IDGRArticle"))
+        Assert.Equal(25D, CDec(Row(host, "Amount")))
+        host.Run("set Row.IDGRArticleCat 1", "call VArticleCat")
+        Assert.Equal(0, Row(host, "IDGRArticle"))
+        Assert.Equal(0D, CDec(Row(host, "Quantity")))
+        Assert.Equal(0D, CDec(Row(host, "Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub TheArticleType_SetsThePurchaseAccount()
+        Dim host As New HostRun("CREATE TABLE PDInvoice AS SELECT * FROM SDInvoice", "CREATE TABLE PDInvoiceRow AS SELECT * FROM SDInvoiceRow",
+                                "INSERT INTO SAFUserOption VALUES (0, 'PDInvoice', 'FillBRAccount', 1), (0, 'Default_BRAccount', 'GoodsInTransit', 77)",
+                                "UPDATE GRArticle SET IDExpenseAccount = 55")
+        host.Run("open PDInvoice 1", "row 1", "set Row.ArticleType S", "call VArticleType")
+        Assert.Equal(55, Row(host, "IDBRAccount"))
+        host.Run("set Row.ArticleType G", "call VArticleType")
+        Assert.Equal(77, Row(host, "IDBRAccount"))
+    End Sub
+
+    <Fact>
+    Public Sub ScanningABarcode_FillsArticleUnitAndQuantity()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRBarCode 1", "call VBarCode")
+        Assert.Equal(1, Row(host, "IDGRArticle"))
+        Assert.Equal(2, Row(host, "IDGRUnit"))
+        Assert.Equal(12D, CDec(Row(host, "BaseQuantity")))
+        Assert.Equal(30D, CDec(Row(host, "Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub AWeightBarcode_GivesTheWeightAsQuantity_AndItsAmount()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "newrow", "set Row.AltBarCode 2312345012507", "call VAltBarCode")
+        Assert.Equal(3, Row(host, "IDGRArticle"))
+        Assert.Equal(2.5D, CDec(Row(host, "Quantity")))
+        Assert.Equal(20D, CDec(Row(host, "Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub BarcodeZero_OrACodeThatIsNoWeightCode_DoesNothing()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRBarCode 0", "call VBarCode", "set Row.AltBarCode 4740000000017", "call VAltBarCode")
+        Assert.Null(Row(host, "IDGRArticle"))
+        Assert.Null(Row(host, "Quantity"))
+    End Sub
+
+    <Fact>
+    Public Sub ThreeBoxesOfTwelve_GiveBaseQuantity36_AndTheAmountAtTheListPrice()
+        Dim host As New HostRun("UPDATE GRPriceListRel SET Price = 10 WHERE IDGRArticle = 1")
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 1", "call VArticle", "set Row.IDGRUnit 2", "call VUnit", "set Row.Quantity 3", "call VQuantity")
+        Assert.Equal(36D, CDec(Row(host, "BaseQuantity")))
+        Assert.Equal(360D, CDec(Row(host, "Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub TheQuantity_IsRoundedAsTheUserOptionSays()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (1, 'GDocument', 'RoundingQuantity', 2)")
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 3", "call VArticle", "set Row.Quantity 1.23456", "call VQuantity")
+        Assert.Equal(1.23D, CDec(Row(host, "Quantity")))
+    End Sub
+
+    <Fact>
+    Public Sub AFractionInAWholeNumberUnit_ShowsTheMessage_AndKeepsTheValue()
+        Dim host As New HostRun()
+        Dim shown As String = host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 1", "call VArticle", "set Row.Quantity 2.5", "call VQuantity")
+        Assert.Contains("message: Whole number is required for 'pcs'", shown)
+        Assert.Equal(2.5D, CDec(Row(host, "Quantity")))
+    End Sub
+
+    <Fact>
+    Public Sub AQuantityBelowTheMinimumStock_IsWarned()
+        Dim host As New HostRun(StoreDocument.Concat({"INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'MinQuantityMessage', 1)", "UPDATE GRArticle SET MnQuantity = 45 WHERE ID = 2"}).ToArray())
+        Dim shown As String = host.Run("open SDConsignmD 1", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.Quantity 8", "call VQuantity")
+        Assert.Contains("message: On hand after this movement 42 is below the minimum quantity 45", shown)
+        Assert.Equal(33.6D, CDec(Row(host, "Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub ALotArticleWithoutALot_LocksTheQuantity()
+        Dim host As New HostRun(StoreDocument)
+        Dim shown As String = host.Run("open SDConsignmD 1", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.AltQuantity 4", "call WAltQuantity")
+        Assert.Contains("WAltQuantity = False", shown)
+        Assert.Equal(0D, CDec(Row(host, "@OrigQ")))
+    End Sub
+
+End Class
