@@ -34,7 +34,7 @@ Partial Public Class DocFunc
                     .let_Field("@UnitPrice", CDec(.Field("Amount")) / CDec(.Field("Quantity")))
                     If _storeRows Then
                         If CDec(.Field("Cost")) <> 0 Then
-                            .let_Field("@RetailPercent", CDec(Round((If(CDec(_headerOB.Field("ExchangeRate")) = 0, CDec(.Field("Amount")), CDec(.Field("Amount")) * CDec(_headerOB.Field("ExchangeRate"))) - CDec(.Field("Cost"))) / 1 * 100, 2)))
+                            .let_Field("@RetailPercent", CDec(Round((If(CDec(_headerOB.Field("ExchangeRate")) = 0, CDec(.Field("Amount")), CDec(.Field("Amount")) * CDec(_headerOB.Field("ExchangeRate"))) - CDec(.Field("Cost"))) / CDec(.Field("Cost")) * 100, 2)))
                         Else
                             .let_Field("@RetailPercent", 0)
                         End If
@@ -173,7 +173,7 @@ L0:
                 If CDec(.Field("Quantity")) <> 0 Then
                     If _storeRows Then
                         If CDec(.Field("Cost")) <> 0 Then
-                            .let_Field("@RetailPercent", CDec(Round((If(CDec(_headerOB.Field("ExchangeRate")) = 0, CDec(.Field("Amount")), CDec(.Field("Amount")) * CDec(_headerOB.Field("ExchangeRate"))) - CDec(.Field("Cost"))) / 1 * 100, 2)))
+                            .let_Field("@RetailPercent", CDec(Round((If(CDec(_headerOB.Field("ExchangeRate")) = 0, CDec(.Field("Amount")), CDec(.Field("Amount")) * CDec(_headerOB.Field("ExchangeRate"))) - CDec(.Field("Cost"))) / CDec(.Field("Cost")) * 100, 2)))
                         Else
                             .let_Field("@RetailPercent", 0)
                         End If

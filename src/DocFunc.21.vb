@@ -305,6 +305,7 @@ On Error GoTo [Finally]
             End If
         End If
         lQuantityDiscount = CDec(lRowOB.Field(_unitPriceField))
+        lBrutoUnitPrice = CDec(lRowOB.Field("@BrutoUnitPrice"))
 
 Label2:
         ' The cuts compound rather than add. For example, -10 and -5 give 0.9 * 0.95 * 100 - 100 =

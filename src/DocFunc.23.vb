@@ -28,9 +28,9 @@ Partial Public Class DocFunc
         ' keep the flag from the previous call.
         _isCampaignPrice = Not _isOutGo And _isCampaignPrice
         _priceListPriceCut = 0
-        ' "@NoPriceList" skips the lookup. NoPrice leaves both relations as empty recordsets, so
+        ' "@NoPriceList" (or "@NoGRPriceList") skips the lookup. NoPrice leaves both relations as empty recordsets, so
         ' callers test EOF rather than Nothing.
-        If _priceListField = "@NoPriceList" Then
+        If _priceListField = "@NoPriceList" OrElse _priceListField = "@NoGRPriceList" Then
             GoTo NoPrice
         End If
 

@@ -7,7 +7,6 @@ Public Class RowTests
         "CREATE TABLE DDStoreDRow AS SELECT * FROM SDInvoiceRow WHERE 0",
         "ALTER TABLE DDStoreDRow ADD IDSenderStore INTEGER",
         "ALTER TABLE DDStoreDRow ADD IDReceiverStore INTEGER",
-        "ALTER TABLE DDStoreDRow ADD IDRealIncomeAccount INTEGER",
         "ALTER TABLE DDStoreDRow ADD DealState TEXT",
         "INSERT INTO SDConsignmD SELECT * FROM SDInvoice"}
 

@@ -6,7 +6,8 @@
 '
 ' Commands: open TYPE [ID] | row N | newrow | set FIELD VALUE | call NAME [ARGS] | answer N |
 ' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | new NAME PROGID |
-' call NAME.MEMBER [ARGS]. "Row.FIELD" names a field of the current row.
+' call NAME.MEMBER [ARGS] | cell PROPERTY VALUE (of Doc.Cell, as the form defines the cell).
+' "Row.FIELD" names a field of the current row.
 Imports System.Globalization
 
 Public Class HostSession
@@ -43,6 +44,10 @@ Public Class HostSession
                 Case "set"
                     Dim a() As String = Split(rest, " ", 2)
                     Form.SetField(a(0), ParseValue(If(a.Length > 1, a(1), "")))
+                Case "cell"
+                    Dim a() As String = Split(rest, " ", 2)
+                    If Form.Proxy.Cell Is Nothing Then Form.Proxy.Cell = New Mellaria.SAF.ScriptProxy.Cellinfo
+                    CallByName(Form.Proxy.Cell, a(0), CallType.Let, ParseValue(If(a.Length > 1, a(1), "")))
                 Case "call"
                     Dim a() As String = Split(rest, " ")
                     Dim args() As Object = Array.ConvertAll(a.Skip(1).ToArray(), Function(s) ParseValue(s))

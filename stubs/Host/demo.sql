@@ -11,7 +11,7 @@ CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, ID
 
 INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1);
 INSERT INTO SAFLink VALUES ('Partner', 'GRCompany'), ('SenderStore', 'DRStore'), ('ReceiverStore', 'DRStore'),
-  ('Owner', 'GRCompany'), ('TermPayment', 'GRTermPayment'), ('TermDelivery', 'GRTermDelivery');
+  ('Owner', 'GRCompany');
 INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
   ('GRCompany', 0, 1, 0), ('GRUnit', 0, 1, 0), ('GRTax', 0, 1, 0), ('DRStore', 0, 1, 0), ('GRPriceList', 0, 1, 0);
 INSERT INTO SAFTranslation VALUES ('SDInvoice', 'Sales invoice'), ('Err_CurRateMissing', 'Currency rate is missing');
@@ -24,8 +24,8 @@ CREATE TABLE GRTax (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, TaxPercent
 CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, Relation DECIMAL, WholeNumber INTEGER);
 CREATE TABLE GRDocType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DocType TEXT COLLATE NOCASE);
 CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, LocationAddr TEXT, RegNo TEXT,
-  IDGRCompanyPriceCat INTEGER, IDGRCompanyPriceCatP INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL, IDGRCurrency INTEGER,
-  CreditLimit DECIMAL, Memo TEXT, IDTermPayment INTEGER, IDTermDelivery INTEGER, UnitPriceAccuracy INTEGER);
+  IDGRCompanyPriceCat INTEGER, IDGRCompanyPriceCatP INTEGER, IDGRPriceList INTEGER, IDGRPriceListC INTEGER, PriceCut DECIMAL, IDGRCurrency INTEGER,
+  CreditLimit DECIMAL, Memo TEXT, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, UnitPriceAccuracy INTEGER);
 CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRCompany INTEGER);
 CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRUnit INTEGER, IDGRTax INTEGER,
   IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
@@ -40,9 +40,10 @@ CREATE TABLE GRPriceListRel (ID INTEGER PRIMARY KEY, IDGRPriceList INTEGER, IDGR
 CREATE TABLE GRPriceLQuantity (ID INTEGER PRIMARY KEY, IDGRPriceListRel INTEGER, Quantity DECIMAL, Price DECIMAL, QuantityPercent DECIMAL);
 CREATE TABLE GRCPriceList (ID INTEGER PRIMARY KEY, IDGRPriceList INTEGER, IsCertified INTEGER, ValidForAll INTEGER,
   ValidForAllExceptions INTEGER, IsBruto INTEGER, IDGRCurrency INTEGER, BeginDate DATETIME, EndDate DATETIME);
-CREATE TABLE GRCPriceListRel (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, IDGRArticle INTEGER, Price DECIMAL, DiscountPercent DECIMAL);
+CREATE TABLE GRCPriceListRel (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, IDGRArticle INTEGER, Price DECIMAL, DiscountPercent DECIMAL,
+  IDGRUnit INTEGER, MNQuantity DECIMAL, PriceCut DECIMAL);
 CREATE TABLE GRCPriceLCompany (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, IDGRCompany INTEGER);
-CREATE TABLE GRPriceCatRel (ID INTEGER PRIMARY KEY, IDGRArticlePriceCat INTEGER, IDGRCompanyPriceCat INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL);
+CREATE TABLE GRPriceCatRel (ID INTEGER PRIMARY KEY, IDGRArticlePriceCat INTEGER, IDGRCompanyPriceCat INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL, MinMarkup DECIMAL);
 CREATE TABLE GRCompanyPriceCat (ID INTEGER PRIMARY KEY, Code TEXT, IDBasePriceList INTEGER);
 CREATE TABLE GRArtCompletion (ID INTEGER PRIMARY KEY, IDGRArticle INTEGER, IDDRStore INTEGER, Quantity DECIMAL);
 CREATE TABLE GRArtCompletionRow (ID INTEGER PRIMARY KEY, IDGRArtCompletion INTEGER, IDGRArticle INTEGER, Quantity DECIMAL);
@@ -74,15 +75,20 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeri
   BookState TEXT COLLATE NOCASE, Record_State TEXT COLLATE NOCASE, IDGRCompany INTEGER, IDPartner INTEGER, IDOwner INTEGER,
   CompanyName TEXT, CompanyAddr TEXT, IDGRBankAccount INTEGER, IDGRCurrency INTEGER, ExchangeRate DECIMAL, ExchangeRateRef DECIMAL,
   IDGRPriceList INTEGER, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
-  IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDTermPayment INTEGER, IDTermDelivery INTEGER, PenaltyPercent DECIMAL,
+  IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, PenaltyPercent DECIMAL,
+  IDGRCompContPerson INTEGER, IDOwnerBAcc INTEGER, IDPartnerBAcc INTEGER, IDDebtAccount INTEGER, IDEREmployee INTEGER, PartnerName TEXT,
+  PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
+  IDSRStatus INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
-  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL, Memo TEXT);
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
 CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
-  UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, GrossAmount DECIMAL,
-  Cost DECIMAL, CostRef DECIMAL, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, IDDRStore INTEGER,
+  UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, AmountBase DECIMAL, AmountRef DECIMAL,
+  GrossAmount DECIMAL, Cost DECIMAL, CostRef DECIMAL, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, IDDRStore INTEGER,
   IDGRCompany INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER,
-  IDBRAccount INTEGER, IDGRCPriceList INTEGER, StatAmount DECIMAL, DeliveryDate DATETIME, Country TEXT, NetMass DECIMAL, CNQuantity DECIMAL, IDGRPriceList INTEGER,
+  IDBRAccount INTEGER, IDPurchaseAccount INTEGER, IDRealExpenseAccount INTEGER, IDRealIncomeAccount INTEGER, OrderRowID INTEGER,
+  OrderedQuantity DECIMAL, ShippedQuantity DECIMAL, IDGRCPriceList INTEGER, StatAmount DECIMAL, DeliveryDate DATETIME, Country TEXT, NetMass DECIMAL, CNQuantity DECIMAL, IDGRPriceList INTEGER,
   IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
 
@@ -92,6 +98,9 @@ INSERT INTO SDInvoice (ID, IDGRDocType, SourceDocNo, DocDate, DealDate, PromptDa
 INSERT INTO SDInvoiceRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionType, IDGRUnit, Quantity, BaseQuantity, UnitPrice, Price,
   DiscountPercent, Amount, GrossAmount, IDGRTax, IDDRStore)
   VALUES (1, 1, 1, 'Ball pen', 'G', '', 1, 10, 10, 2.5, 2.5, 0, 25, 30, 1, 1);
+
+CREATE TABLE GDTax (ID INTEGER PRIMARY KEY, IDGDocument INTEGER, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL);
+INSERT INTO GDTax VALUES (1, 1, 1, 5, 5, 0);
 
 -- Every document, as the scripts look documents up.
 CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, SourceDocNo, DocDate, DocState, IDGRCompany, IDPartner, TotalAmount,
