@@ -47,7 +47,7 @@ Public Class SAFSBEproxy
     Public Event DoReloadLayout(Layout As Object, AreaName As String, ByRef RetVal As Boolean)
     Public Event DoPrintReport(ReportID As Integer, Selection As Object, ByRef RetVal As Object)
     Public Event DoPrintReport2(ReportID As Integer, Selection As Object, ByRef RetVal As Object, ByRef Params As ISAFParams)
-    Public Event DoShowReport(ByRef Params As ISAFParams, RetVal As Object)
+    Public Event DoShowReport(ByRef Params As ISAFParams, ByRef RetVal As Object)
     Public Event DoSendReport(ReportID As Integer, Selection As Object, Address As String, AttachmentType As String, ByRef RetVal As Object)
     Public Event DoSendMail(ByRef Params As ISAFParams, ByRef RetVal As Object)
     Public Event DoProperties(Name As String, WriteEnabled As Boolean, ByRef Value As Object)

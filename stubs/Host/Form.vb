@@ -3,6 +3,7 @@
 ' through SAFSBEproxy, printing what the host would show.
 Imports Mellaria.SAF.ScriptProxy
 Imports Mellaria.SAF.ServFunctions
+Imports Microsoft.VisualBasic.CompilerServices
 
 Public Class HostForm
     Public WithEvents Proxy As SAFSBEproxy
@@ -43,6 +44,7 @@ Public Class HostForm
         AddHandler form.PropertiesSet, Sub(name As String, ByRef value As Object) UIProperties(name) = value
         UIProperties("Caption") = SAFType
         Proxy.AddUIOB("_form_", form)
+        Proxy.AddDataOB("DocData", DocData)
 
         Script = CreateObject("DocFunc_NET.DocFunc")
         Script.Doc = Proxy
@@ -93,7 +95,7 @@ Public Class HostForm
 
     ''' <summary>The host calls a handler or menu function of the script by name.</summary>
     Public Function CallScript(Name As String, ParamArray Args() As Object) As Object
-        Return CallByName(Script, Name.TrimStart("@"c, "*"c), CallType.Method, Args)
+        Return NewLateBinding.LateGet(Script, Nothing, Name.TrimStart("@"c, "*"c), Args, Nothing, Nothing, Enumerable.Repeat(True, Args.Length).ToArray())
     End Function
 
     ''' <summary>Saving: the script's Doc_Valid decides, then the header and the rows are written.</summary>
@@ -251,6 +253,184 @@ Public Class HostForm
     Private Sub Proxy_DoShowForm(FormID As Object, Filter As String, Order As String, Linked As Boolean, DataOB As ISAFObject, OpenMode As String) Handles Proxy.DoShowForm
         Server.Show("show form " & CStr(FormID) & If(Filter = "", "", " filter " & Filter) & If(OpenMode = "", "", " mode " & OpenMode))
     End Sub
+
+    ' The host's services that can't be had here (reports, mail, plugins, registries, Excel, the
+    ' file panel) print the request and answer from the data or the user's queued answer.
+
+    Private Sub Proxy_DoReloadSheet(newID As Integer, ByRef RetVal As Boolean) Handles Proxy.DoReloadSheet
+        Server.Show("reload sheet " & newID)
+        RetVal = True
+    End Sub
+
+    Private Sub Proxy_DoReloadLayout(Layout As Object, AreaName As String, ByRef RetVal As Boolean) Handles Proxy.DoReloadLayout
+        Server.Show("reload layout " & TypeName(Layout) & " " & AreaName)
+        RetVal = True
+    End Sub
+
+    Private Sub Proxy_DoRefreshData(sWhat As String) Handles Proxy.DoRefreshData
+        Server.Show("refresh data " & sWhat)
+    End Sub
+
+    Private Sub Proxy_DoRefreshCrosstab(sWhat As String) Handles Proxy.DoRefreshCrosstab
+        Server.Show("refresh crosstab " & sWhat)
+    End Sub
+
+    Private Sub Proxy_DoAddCmdTarget(Cmd As String, FuncName As String, ProcessAfterSAF As Boolean, ByRef RetVal As Boolean) Handles Proxy.DoAddCmdTarget
+        Server.Show("command target: " & Cmd & " -> " & FuncName)
+        RetVal = True
+    End Sub
+
+    ''' <summary>A cross-tab object is the table of that name.</summary>
+    Private Sub Proxy_DoGetCTObject(Name As String, Mode As SAFSBEproxy.EnuObjectModes, ByRef DataOB As ISAFObject) Handles Proxy.DoGetCTObject
+        If Server.Database.Columns(Name) IsNot Nothing Then DataOB = Server.InitObject(Name)
+    End Sub
+
+    Private Sub Proxy_DoSAFExecuteCB(DataOB As ISAFObject, FuncName As String, FuncParms As ISAFParams, Caption As String, ByRef RetVal As Object) Handles Proxy.DoSAFExecuteCB
+        Server.Show("execute " & FuncName & " " & Caption & " " & HostServer.Describe(FuncParms))
+        RetVal = True
+    End Sub
+
+    ''' <summary>The file dialog takes the queued FileName, or is cancelled by answer 2.</summary>
+    Private Sub Proxy_DoFileDialog(Params As ISAFParams) Handles Proxy.DoFileDialog
+        Dim chosen As Boolean
+        Proxy_DoInputBox(Params, SAFMsgBoxStyle.vbOKCancel, "file dialog", chosen)
+        If Not chosen Then SAFServFunctions.ParamsValue(Params, "Cancelled") = True
+    End Sub
+
+    Private Sub Proxy_DoInitProccessForm(Params As ISAFParams) Handles Proxy.DoInitProccessForm
+        Server.Show("process form: " & HostServer.Describe(Params))
+    End Sub
+
+    Private Sub Proxy_DoDestroyProccessForm(Params As ISAFParams) Handles Proxy.DoDestroyProccessForm
+        Server.Show("process form closed: " & HostServer.Describe(Params))
+    End Sub
+
+    Private Sub Proxy_DoGetPassword(ByRef Params As ISAFParams) Handles Proxy.DoGetPassword
+        Proxy_DoInputBox(Params, SAFMsgBoxStyle.vbOKCancel, "password", False)
+    End Sub
+
+    Private Sub Proxy_DoSetPassword(ByRef Params As ISAFParams) Handles Proxy.DoSetPassword
+        Server.Show("set password: " & HostServer.Describe(Params))
+    End Sub
+
+    Private Sub Proxy_DoGetVersion(ByRef Params As ISAFParams) Handles Proxy.DoGetVersion
+        SAFServFunctions.ParamsValue(Params, "SAFVersion") = GetType(HostForm).Assembly.GetName().Version.ToString()
+    End Sub
+
+    Private Sub Proxy_DoPrintReport2(ReportID As Integer, Selection As Object, ByRef RetVal As Object, ByRef Params As ISAFParams) Handles Proxy.DoPrintReport2
+        Server.Show("print report " & ReportID & " " & HostServer.Describe(Params))
+        RetVal = True
+    End Sub
+
+    Private Sub Proxy_DoShowReport(ByRef Params As ISAFParams, ByRef RetVal As Object) Handles Proxy.DoShowReport
+        Server.Show("show report " & HostServer.Describe(Params))
+        RetVal = True
+    End Sub
+
+    Private Sub Proxy_DoSendReport(ReportID As Integer, Selection As Object, Address As String, AttachmentType As String, ByRef RetVal As Object) Handles Proxy.DoSendReport
+        Server.Show("send report " & ReportID & " to " & Address & " as " & AttachmentType)
+        RetVal = True
+    End Sub
+
+    Private Sub Proxy_DoExportReport(ReportID As Integer, Selection As Object, FileName As String, ByRef Params As ISAFParams, ByRef RetVal As Object) Handles Proxy.DoExportReport
+        Server.Show("export report " & ReportID & " to " & FileName)
+        RetVal = True
+    End Sub
+
+    Private Sub Proxy_DoSendMail(ByRef Params As ISAFParams, ByRef RetVal As Object) Handles Proxy.DoSendMail
+        Server.Show("send mail " & HostServer.Describe(Params))
+        RetVal = True
+    End Sub
+
+    Private Sub Proxy_DoShowMailForm(ByRef pParams As ISAFParams, ByRef outErr As Object) Handles Proxy.DoShowMailForm
+        Server.Show("mail form " & HostServer.Describe(pParams))
+        outErr = ""
+    End Sub
+
+    ''' <summary>The plugin reports through the script's callback, and its answer is the result.</summary>
+    Private Sub Proxy_DoPluginImport(PluginName As String, Filename As String, Params As ISAFParams, Callback As ISAFCallback, ByRef RetVal As Object) Handles Proxy.DoPluginImport
+        Server.Show("plugin import " & PluginName & " " & Filename)
+        If Callback IsNot Nothing Then RetVal = Callback.Notify(0, enuSAFNotifies.safNotifyNone, "import " & Filename)
+    End Sub
+
+    Private Sub Proxy_DoPluginExport(PluginName As String, OB As ISAFObject, Selection As Object, Filename As String, Params As ISAFParams, Callback As ISAFCallback, ByRef RetVal As Object) Handles Proxy.DoPluginExport
+        Server.Show("plugin export " & PluginName & " " & Filename)
+        If Callback IsNot Nothing Then RetVal = Callback.Notify(0, enuSAFNotifies.safNotifyNone, "export " & Filename)
+    End Sub
+
+    Private Sub Proxy_DoExcelWagesImport(FormulasFileName As String, DataFileName As String, ByRef outResultOB As ISAFObject) Handles Proxy.DoExcelWagesImport
+        Server.Show("excel wages import " & FormulasFileName & " " & DataFileName)
+    End Sub
+
+    Private Sub Proxy_DoExcelExcelTermTableImport(DataFileName As String, ByRef outResult As String) Handles Proxy.DoExcelExcelTermTableImport
+        Server.Show("excel term table import " & DataFileName)
+    End Sub
+
+    ''' <summary>The tax registry's answer comes from the companies in the data.</summary>
+    Private Sub Proxy_DoCheckKMKR(CompanyRegNo As String, ByRef tResult As String, ByRef Status As Integer) Handles Proxy.DoCheckKMKR
+        Server.Show("registry check " & CompanyRegNo)
+        Dim found As ISAFObject = Server.SAFConnect.Execute("SELECT Name FROM GRCompany WHERE RegNo = @RegNo", HostServer.Params("RegNo", CompanyRegNo))
+        Status = If(found.EOF, 0, 1)
+        tResult = If(found.EOF, "", CStr(found("Name")))
+    End Sub
+
+    Private Sub Proxy_DoGetRIKCompanyInfo(CompanyName As String, ByRef outResultXML As String, ByRef bResult As Boolean) Handles Proxy.DoGetRIKCompanyInfo
+        Server.Show("registry company " & CompanyName)
+        outResultXML = CompaniesXML("Name LIKE @Key", CompanyName & "%")
+        bResult = outResultXML <> "<companies></companies>"
+    End Sub
+
+    Private Sub Proxy_DoGetRIKEInvoiceInfo(RegNo() As String, ReturnName As Boolean, Page As String, ByRef outResultXML As String, ByRef bResult As Boolean) Handles Proxy.DoGetRIKEInvoiceInfo
+        Server.Show("registry e-invoice " & Join(RegNo, ","))
+        outResultXML = "<companies>"
+        For Each r As String In RegNo
+            outResultXML &= Mid(CompaniesXML("RegNo = @Key", r), 12).Replace("</companies>", "")
+        Next
+        outResultXML &= "</companies>"
+        bResult = True
+    End Sub
+
+    Private Function CompaniesXML(Where As String, Key As String) As String
+        Dim found As ISAFObject = Server.SAFConnect.Execute("SELECT Name, RegNo FROM GRCompany WHERE " & Where, HostServer.Params("Key", Key))
+        Dim xml As New Text.StringBuilder("<companies>")
+        Do While Not found.EOF
+            xml.Append("<company><name>" & Security.SecurityElement.Escape(CStr(found("Name"))) & "</name><regno>" & Security.SecurityElement.Escape(CStr(found("RegNo"))) & "</regno></company>")
+            found.NextRec()
+        Loop
+        Return xml.Append("</companies>").ToString()
+    End Function
+
+    Private Sub Proxy_DoGetExplanation(pParams As ISAFParams, ByRef outExplanation As String) Handles Proxy.DoGetExplanation
+        Server.Show("explanation " & HostServer.Describe(pParams))
+        outExplanation = Server.Translate(CStr(SAFServFunctions.ParamsValue(pParams, "Key")))
+    End Sub
+
+    Private Sub Proxy_DoExecute(pCommand As String, pParams As ISAFParams, ByRef outErr As String) Handles Proxy.DoExecute
+        Server.Show("execute " & pCommand & " " & HostServer.Describe(pParams))
+        outErr = "OK"
+    End Sub
+
+    Private Sub Proxy_DoCmdHide(pCommand As String, pParams As ISAFParams, ByRef outErr As String) Handles Proxy.DoCmdHide
+        Server.Show("hide " & pCommand & " " & HostServer.Describe(pParams))
+        outErr = "OK"
+    End Sub
+
+    Private Sub Proxy_DoShowFile(FileSrc() As Object, ScreenNum As Integer, PanelPos As Integer) Handles Proxy.DoShowFile
+        Server.Show("show file " & DescribeFiles(FileSrc) & " screen " & ScreenNum & " panel " & PanelPos)
+    End Sub
+
+    Private Sub Proxy_DoSetFileSource(FileSrc() As Object) Handles Proxy.DoSetFileSource
+        Server.Show("files: " & DescribeFiles(FileSrc))
+    End Sub
+
+    Private Sub Proxy_DoSetActiveFile(FileKey As String) Handles Proxy.DoSetActiveFile
+        Server.Show("active file " & FileKey)
+    End Sub
+
+    Private Shared Function DescribeFiles(FileSrc() As Object) As String
+        If FileSrc Is Nothing Then Return ""
+        Return Join(Array.ConvertAll(FileSrc, Function(f) If(TypeOf f Is FileInfo, DirectCast(f, FileInfo).FileKey & "=" & DirectCast(f, FileInfo).FileName, CStr(f))), ", ")
+    End Function
 End Class
 
 ''' <summary>The rows the user selected, as bookmarks.</summary>

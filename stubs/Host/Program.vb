@@ -5,10 +5,14 @@
 '   SAFHost.exe DATA.sql [SCRIPT]
 '
 ' Commands: open TYPE [ID] | row N | newrow | set FIELD VALUE | call NAME [ARGS] | answer N |
-' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | new NAME PROGID |
-' call NAME.MEMBER [ARGS] | cell PROPERTY VALUE (of Doc.Cell, as the form defines the cell).
-' "Row.FIELD" names a field of the current row.
+' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | cell PROPERTY VALUE
+' (of Doc.Cell, as the form defines the cell) | new NAME PROGID | new NAME OBJECT.MEMBER [ARGS] |
+' call NAME.MEMBER [ARGS] | let NAME.MEMBER [ARGS] VALUE. "Row.FIELD" names a field of the
+' current row. The open form's proxy is the object "Doc" and the server "SAFServer". "…" keeps
+' spaces in one argument ("" is a quote), Nothing is no value, and an argument that names an
+' object made with "new" passes that object.
 Imports System.Globalization
+Imports Microsoft.VisualBasic.CompilerServices
 
 Public Class HostSession
     Public ReadOnly Server As HostServer
@@ -35,6 +39,8 @@ Public Class HostSession
                 Case "open"
                     Dim a() As String = Split(rest, " ")
                     Form = New HostForm(Server, a(0), If(a.Length > 1, CInt(a(1)), 0), mAnswers, mInputs, Form)
+                    Objects("Doc") = Form.Proxy
+                    Objects("SAFServer") = Server
                 Case "row"
                     Form.Rows.MoveTo(CInt(rest) - 1)
                     Form.Script.SetRowOB(Form.Rows)
@@ -48,16 +54,26 @@ Public Class HostSession
                     Dim a() As String = Split(rest, " ", 2)
                     If Form.Proxy.Cell Is Nothing Then Form.Proxy.Cell = New Mellaria.SAF.ScriptProxy.Cellinfo
                     CallByName(Form.Proxy.Cell, a(0), CallType.Let, ParseValue(If(a.Length > 1, a(1), "")))
-                Case "call"
-                    Dim a() As String = Split(rest, " ")
-                    Dim args() As Object = Array.ConvertAll(a.Skip(1).ToArray(), Function(s) ParseValue(s))
-                    Dim result As Object
-                    If InStr(a(0), ".") > 0 Then
-                        result = CallByName(Objects(Left(a(0), InStr(a(0), ".") - 1)), Mid(a(0), InStr(a(0), ".") + 1), CallType.Method, args)
-                    Else
+                Case "call", "let"
+                    Dim a() As String = Tokens(rest)
+                    Dim args() As Object = Array.ConvertAll(a.Skip(1).ToArray(), Function(t) Argument(t))
+                    Dim shownArgs() As Object = DirectCast(args.Clone(), Object())
+                    Dim result As Object = Nothing
+                    If InStr(a(0), ".") = 0 Then
                         result = Form.CallScript(a(0), args)
+                    Else
+                        Dim target As Object = Objects(Left(a(0), InStr(a(0), ".") - 1))
+                        Dim member As String = Mid(a(0), InStr(a(0), ".") + 1)
+                        If LCase(words(0)) = "let" Then
+                            CallByName(target, member, CallType.Let, args)
+                        Else
+                            result = NewLateBinding.LateGet(target, Nothing, member, args, Nothing, Nothing, Enumerable.Repeat(True, args.Length).ToArray())
+                        End If
                     End If
-                    mOutput.WriteLine(a(0) & " = " & Show(result))
+                    If LCase(words(0)) = "call" Then mOutput.WriteLine(a(0) & " = " & Show(result))
+                    For i As Integer = 0 To args.Length - 1
+                        If Not Equals(args(i), shownArgs(i)) Then mOutput.WriteLine("  argument " & (i + 1) & " = " & Show(args(i)))
+                    Next
                 Case "answer"
                     mAnswers.Enqueue(CInt(rest))
                 Case "input"
@@ -79,8 +95,13 @@ Public Class HostSession
                 Case "sql"
                     If rest Like "SELECT *" Then ShowObject("", DirectCast(Server.InitObject(rest), HostObject)) Else Server.Database.Execute(rest)
                 Case "new"
-                    Dim a() As String = Split(rest, " ")
-                    Objects(a(0)) = CreateObject(a(1))
+                    Dim a() As String = Tokens(rest)
+                    Dim factory As String = Left(a(1), Math.Max(InStr(a(1), ".") - 1, 0))
+                    If Objects.ContainsKey(factory) Then
+                        Objects(a(0)) = CallByName(Objects(factory), Mid(a(1), Len(factory) + 2), CallType.Method, Array.ConvertAll(a.Skip(2).ToArray(), Function(t) Argument(t)))
+                    Else
+                        Objects(a(0)) = CreateObject(a(1))
+                    End If
                     mOutput.WriteLine(a(0) & " = " & TypeName(Objects(a(0))))
                 Case Else
                     mOutput.WriteLine("unknown command " & words(0))
@@ -97,16 +118,34 @@ Public Class HostSession
     ''' <summary>Numbers (with a dot) as Decimal, yyyy-MM-dd as a date, anything else as text.</summary>
     Public Shared Function ParseValue(Text As String) As Object
         Dim d As Decimal, dt As Date
+        If Text = "Nothing" Then Return Nothing
         If Decimal.TryParse(Text, NumberStyles.Number, CultureInfo.InvariantCulture, d) Then Return d
         If Date.TryParseExact(Text, "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then Return dt
         Return Text
+    End Function
+
+    ''' <summary>Words of a command line; "…" keeps spaces inside one word.</summary>
+    Public Shared Function Tokens(Text As String) As String()
+        Dim list As New List(Of String)
+        For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(Text, """((?:[^""]|"""")*)""|(\S+)")
+            list.Add(If(m.Groups(1).Success, m.Groups(1).Value.Replace("""""", """"), m.Groups(2).Value))
+        Next
+        Return list.ToArray()
+    End Function
+
+    ''' <summary>An argument: an object made with "new" by its name, else a value.</summary>
+    Private Function Argument(Text As String) As Object
+        If Objects.ContainsKey(Text) Then Return Objects(Text)
+        Return ParseValue(Text)
     End Function
 
     Public Shared Function Show(Value As Object) As String
         If Value Is Nothing Then Return "(nothing)"
         If TypeOf Value Is Date Then Return CDate(Value).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
         If TypeOf Value Is Decimal OrElse TypeOf Value Is Double Then Return CDec(Value).ToString(CultureInfo.InvariantCulture)
-        Return CStr(Value)
+        If Value.GetType().IsEnum Then Return CStr(CInt(Value))
+        If TypeOf Value Is String OrElse Value.GetType().IsPrimitive Then Return CStr(Value)
+        Return TypeName(Value)
     End Function
 
     Private Sub ShowObject(Title As String, OB As HostObject)
