@@ -41,11 +41,11 @@ Public Class CIStyle
         With oNewClone
             .BackColor = mBackColor
             .HeadBackColor = mHeadBackColor
-            .FontBold = mFontBold
-            .FontItalic = mFontItalic
+            .mFontBold = mFontBold
+            .mFontItalic = mFontItalic
             .FontName = mFontName
             .FontSize = mFontSize
-            .FontUnderline = mFontUnderline
+            .mFontUnderline = mFontUnderline
             .ForeColor = mForeColor
             .HeadForeColor = mHeadForeColor
             .FontSizeModifier = mFontSizeModifier
@@ -75,8 +75,8 @@ Public Class CIStyle
                 mFontName = "" AndAlso
                 mFontSize = 0 AndAlso
                 (mFontSizeModifier = "" OrElse mFontSizeModifier = "0") AndAlso
-                mHeadBackColor = mHeadBackColor AndAlso
-                mHeadForeColor = mHeadForeColor Then Return True
+                mHeadBackColor = 0 AndAlso
+                mHeadForeColor = 0 Then Return True
             Return False
         End Get
     End Property
@@ -241,7 +241,7 @@ Public Class CIStyle
         If [mFontItalic] Then sc = sc & ML(".FontItalic=True", Tabs)
         If [mFontUnderline] Then sc = sc & ML(".FontUnderline=True", Tabs)
         If mFontName <> "" Then sc = sc & ML(".FontName=" & CHQ(mFontName), Tabs)
-        If mFontSize Then sc = sc & ML(".FontSize=" & mFontSize, Tabs)
+        If mFontSize Then sc = sc & ML(".FontSize=" & Replace(CStr(mFontSize), ",", "."), Tabs)
         ' "0" is treated like "", matching bIsEmpty.
         If mFontSizeModifier <> "" And mFontSizeModifier <> "0" Then sc = sc & ML(".FontSizeModifier=" & CHQ(mFontSizeModifier), Tabs)
         Return sc

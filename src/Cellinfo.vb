@@ -576,7 +576,7 @@ Public Class Cellinfo
 
         m_NN_RelTable = NFD(0)
         m_NN_RelIDFld = "FILTER(" & m_NN_RelTable & ".ID;" & DF & ")"
-        m_NN_RelNIDFld = "ID" & NFD(1)
+        m_NN_RelNIDFld = "ID" & Split(mExpr, ".")(1)
       ' Any other number of parts falls back to the plain expression and its derived ID field,
       ' with no relation table.
       Case Else
@@ -688,18 +688,15 @@ Public Class Cellinfo
       .ButtonScript = ButtonScript
       OrgLid = LangID
 
-      ' This cell's LangID is switched per language so the Caption getter returns that language's
-      ' text for the copy. It is restored before the base caption is copied.
+      ' The base caption is copied first, then each language's text from this cell's table, so
+      ' this cell's LangID is left as it is.
+      .Caption = mCaption
       For Lid = 3 To 8 'LangEn To LangSe
         If mVTexts IsNot Nothing AndAlso mVTexts.Exists("_" & Lid) Then
-          LangID = Lid
-          .LangID = Lid
-          .Caption = Caption
+          .AddLangString(mVTexts("_" & Lid)(0), Lid, False, True)
         End If
       Next
-      LangID = OrgLid
       .LangID = OrgLid
-      .Caption = Caption
 
       .CDFilter = CDFilter
       .CDOrder = CDOrder
@@ -714,7 +711,7 @@ Public Class Cellinfo
       .DispCType = DispCType
       .Dynamic = Dynamic
       .Editable = Editable
-      .Expr = Expr
+      .Expr = mExpr
       .Feature = Feature
       .FilterScript = FilterScript
       .Flags = Flags

@@ -72,7 +72,7 @@ Public Class HostSession
                     End If
                     If LCase(words(0)) = "call" Then mOutput.WriteLine(a(0) & " = " & Show(result))
                     For i As Integer = 0 To args.Length - 1
-                        If Not Equals(args(i), shownArgs(i)) Then mOutput.WriteLine("  argument " & (i + 1) & " = " & Show(args(i)))
+                        If Not Equals(args(i), shownArgs(i)) AndAlso Not Equals(args(i), result) Then mOutput.WriteLine("  argument " & (i + 1) & " = " & Show(args(i)))
                     Next
                 Case "answer"
                     mAnswers.Enqueue(CInt(rest))
