@@ -40,7 +40,7 @@ Imports SAFVB6Helper
                 'READIN ALL
                 mArr = Split(value, vbCrLf)
                 mCount = UBound(mArr) + 1
-                If mCount Mod 10 <> 1 Then ReDim Preserve mArr(mCount + 10 - mCount Mod 10)
+                ReDim Preserve mArr(mCount + 10 - mCount Mod 10)
             ElseIf Line >= 1 Then
                 If Line > mCount Then
                     ReDim Preserve mArr(Line + 10 - Line Mod 10)

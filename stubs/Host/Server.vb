@@ -121,14 +121,14 @@ Public Class HostServer
         End Get
     End Property
 
-    ''' <summary>No licence of any kind; English as the default language.</summary>
+    ''' <summary>No licence of any kind; the default language from the option SAF/Language, else English.</summary>
     Public ReadOnly Property Attributes(Attr As SAFServerAttributeEnum) As Object Implements ISAFServer.Attributes
         Get
             Select Case Attr
                 Case SAFServerAttributeEnum.SAFServerAttribute_NoMCuLicense, SAFServerAttributeEnum.SAFServerAttribute_NoCuLicense
                     Return True
                 Case SAFServerAttributeEnum.Sat_DefSAFLanguage
-                    Return SAFLanguageEnum.saflangEnglish
+                    Return CInt(mConnect.GetOption(0, "SAF", "Language", SAFLanguageEnum.saflangEnglish))
             End Select
             Return False
         End Get
