@@ -36,7 +36,7 @@ Public Class TextHelperTests
         items.Remove("Color")
         Assert.Equal(source, copy.ToString())
         Dim host As New HostRun()
-        Assert.Contains("DV.ToString = [Size]" & vbCrLf & "*=10" & vbCrLf, host.Run("new DV DVItems_NET.DVItems", "call DV.Add Size 10", "call DV.ToString False").Replace(Environment.NewLine, vbCrLf))
+        Assert.Contains("DV.ToString = [Size]" & vbCrLf & "*=10" & vbCrLf, host.Run("new DV DVItems_NET.DVItems", "call DV.Add Size 10", "call DV.ToString False"))
     End Sub
 
     <Fact>
