@@ -1,5 +1,8 @@
 Imports Mellaria.SAF.Host
 
+' The scripts keep their language in a module-level variable, as the host runs one script at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Runs the host stand-in on the demo data, as a user runs it, and keeps what it printed.</summary>
 Public Class HostRun
     Public ReadOnly Output As New IO.StringWriter
