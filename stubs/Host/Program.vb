@@ -67,7 +67,9 @@ Public Class HostSession
                         If LCase(words(0)) = "let" Then
                             CallByName(target, member, CallType.Let, args)
                         Else
-                            result = NewLateBinding.LateGet(target, Nothing, member, args, Nothing, Nothing, Enumerable.Repeat(True, args.Length).ToArray())
+                            Using New DialogUser(mAnswers, mOutput)
+                                result = NewLateBinding.LateGet(target, Nothing, member, args, Nothing, Nothing, Enumerable.Repeat(True, args.Length).ToArray())
+                            End Using
                         End If
                     End If
                     If LCase(words(0)) = "call" Then mOutput.WriteLine(a(0) & " = " & Show(result))
@@ -157,6 +159,49 @@ Public Class HostSession
             Next
             mOutput.WriteLine(If(OB.Rows.Count > 1, (i + 1) & ": ", "") & Join(parts.ToArray(), ", "))
         Next
+    End Sub
+End Class
+
+''' <summary>
+''' The user at a dialog that an object opens (a file, folder, colour or font dialog): the next
+''' queued answer presses its OK button, or Cancel for answer 2.
+''' </summary>
+Public Class DialogUser
+    Implements IDisposable
+
+    Private WithEvents mTimer As New Windows.Forms.Timer With {.Interval = 200}
+    Private ReadOnly mAnswers As Queue(Of Integer)
+    Private ReadOnly mOutput As IO.TextWriter
+
+    Public Sub New(Answers As Queue(Of Integer), Output As IO.TextWriter)
+        mAnswers = Answers
+        mOutput = Output
+        If Answers.Count > 0 Then mTimer.Start()
+    End Sub
+
+    Private Sub Answer(sender As Object, e As EventArgs) Handles mTimer.Tick
+        For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms
+            If f.Modal AndAlso mAnswers.Count > 0 Then
+                Dim cancel As Boolean = mAnswers.Dequeue() = MsgBoxResult.Cancel
+                Dim button As Windows.Forms.IButtonControl = If(If(cancel, f.CancelButton, f.AcceptButton), Find(f, If(cancel, "Cancel", "OK")))
+                mOutput.WriteLine("dialog: " & f.Text & " -> " & If(cancel, "Cancel", "OK"))
+                If button Is Nothing Then f.Close() Else button.PerformClick()
+                Exit For
+            End If
+        Next
+    End Sub
+
+    Private Function Find(Parent As Windows.Forms.Control, Text As String) As Windows.Forms.Button
+        For Each c As Windows.Forms.Control In Parent.Controls
+            If TypeOf c Is Windows.Forms.Button AndAlso c.Text.Replace("&", "") = Text Then Return DirectCast(c, Windows.Forms.Button)
+            Dim inner As Windows.Forms.Button = Find(c, Text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mTimer.Dispose()
     End Sub
 End Class
 
