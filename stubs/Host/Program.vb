@@ -169,14 +169,17 @@ End Class
 Public Class DialogUser
     Implements IDisposable
 
-    Private WithEvents mTimer As New Windows.Forms.Timer With {.Interval = 200}
+    Private WithEvents mTimer As Windows.Forms.Timer
     Private ReadOnly mAnswers As Queue(Of Integer)
     Private ReadOnly mOutput As IO.TextWriter
 
     Public Sub New(Answers As Queue(Of Integer), Output As IO.TextWriter)
         mAnswers = Answers
         mOutput = Output
-        If Answers.Count > 0 Then mTimer.Start()
+        ' Without a display no dialog can open, so there is none to answer.
+        If Answers.Count = 0 OrElse (Environment.OSVersion.Platform = PlatformID.Unix AndAlso Environment.GetEnvironmentVariable("DISPLAY") = "") Then Exit Sub
+        mTimer = New Windows.Forms.Timer With {.Interval = 200}
+        mTimer.Start()
     End Sub
 
     Private Sub Answer(sender As Object, e As EventArgs) Handles mTimer.Tick
@@ -201,7 +204,7 @@ Public Class DialogUser
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        mTimer.Dispose()
+        If mTimer IsNot Nothing Then mTimer.Dispose()
     End Sub
 End Class
 
