@@ -381,7 +381,7 @@ FuncError:
         ' After any row tax change, row tax amounts count as unchecked again.
         _rowTaxAmountsChecked = False
         _existRowTaxAmounts = False
-        _adjustAmounts = True
+        _needAdjustAmountsAll = True
 
         VRowTax = True
 

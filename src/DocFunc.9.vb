@@ -81,10 +81,6 @@ Partial Public Class DocFunc
                                 .NextRec()
                             Loop
                         End With
-                        ' C and D rows hand the store to their sub-rows and then clear their own
-                        ' store field to 0.
-                        .Field(newState) = 0
-
                         If _fillCost = True AndAlso CInt(.Field("@IsCreditByOld")) = False Then
                             .Field("@StockRes") = Nothing
                             .Field("@AltStockRes") = Nothing
@@ -114,6 +110,9 @@ Partial Public Class DocFunc
                                 .Field(_costFieldName & "Ref") = refValue
                             End If
                         End If
+                        ' C and D rows hand the store to their sub-rows and then, once costed,
+                        ' clear their own store field to 0.
+                        .Field(newState) = 0
 
                     Case "A", "P"
                         ' For A and P rows, only a sender store change cascades to the sub-rows.
@@ -141,7 +140,6 @@ Partial Public Class DocFunc
                                     .NextRec()
                                 Loop
                             End With
-                            .Field(newState) = 0
 
                             If _fillCost = True AndAlso CInt(.Field("@IsCreditByOld")) = False Then
                                 .Field("@StockRes") = Nothing
@@ -168,6 +166,7 @@ Partial Public Class DocFunc
                                     .Field(_costFieldName & "Ref") = refValue
                                 End If
                             End If
+                            .Field(newState) = 0
                         End If
 
                     Case "R"

@@ -93,28 +93,26 @@ Public Class PriceTests
         Assert.Equal(20D, Row(host, "Amount"))
     End Sub
 
-    ''' <summary>A store document with one row of amount 100 and cost 150, and a reference currency at 2.5.</summary>
+    ''' <summary>The shipment's row of 4 pieces for 100, at cost 150, and a reference currency at 2.5.</summary>
     Private Shared Function StoreRow() As HostRun
-        Return New HostRun(RowTests.StoreDocument.Concat({
-            "INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Quantity, BaseQuantity, Amount, GrossAmount, Cost, IDSenderStore, IDGRTax, IDGRUnit) VALUES (1, 1, 1, 10, 10, 100, 120, 150, 1, 1, 1)",
-            "INSERT INTO GRCurrency VALUES (2, 'USD', 'Dollar')", "INSERT INTO GRCurRate VALUES (2, '2000-01-01', 2.5)",
-            "INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'RefCurrency', 2)"}).ToArray())
+        Return New HostRun("UPDATE DDStoreDRow SET Cost = 150 WHERE ID = 1", "INSERT INTO GRCurrency VALUES (2, 'USD', 'Dollar')",
+                           "INSERT INTO GRCurRate VALUES (2, '2000-01-01', 2.5)", "INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'RefCurrency', 2)")
     End Function
 
     <Fact>
     Public Sub AnAmountOverItsCost_GivesCoverAndMarkup()
         Dim host As HostRun = StoreRow()
-        host.Run("open SDConsignmD 1", "row 1", "call WAmount", "set Row.Amount 200", "call VAmount")
+        host.Run("open SDConsignmD 2", "row 1", "call WAmount", "set Row.Amount 200", "call VAmount")
         Assert.Equal(25D, Row(host, "@CoverPercent"))
         Assert.Equal(50D, Row(host, "@CoverAmount"))
         Assert.Equal(33.33D, Row(host, "@RetailPercent"))
-        Assert.Equal(20D, Row(host, "@UnitPrice"))
+        Assert.Equal(50D, Row(host, "@UnitPrice"))
     End Sub
 
     <Fact>
     Public Sub QuantityZero_ClearsTheUnitPriceAndMargins()
         Dim host As HostRun = StoreRow()
-        host.Run("open SDConsignmD 1", "row 1", "set Row.Quantity 0", "call WAmount", "set Row.Amount 200", "call VAmount")
+        host.Run("open SDConsignmD 2", "row 1", "set Row.Quantity 0", "call WAmount", "set Row.Amount 200", "call VAmount")
         Assert.Equal(0D, Row(host, "@UnitPrice"))
         Assert.Equal(0D, Row(host, "@CoverPercent"))
     End Sub
@@ -122,7 +120,7 @@ Public Class PriceTests
     <Fact>
     Public Sub AReferenceCost_GivesTheCostAtTheReferenceRate()
         Dim host As HostRun = StoreRow()
-        host.Run("open SDConsignmD 1", "row 1", "call WCost", "set Row.CostRef 5", "cell CostMode REF", "cell CellType 18", "call VCost")
+        host.Run("open SDConsignmD 2", "row 1", "call WCost", "set Row.CostRef 5", "cell CostMode REF", "cell CellType 18", "call VCost")
         Assert.Equal(12.5D, Row(host, "Cost"))
         host.Run("call WCost", "set Row.Cost 30", "call VCost")
         Assert.Equal(12D, Row(host, "CostRef"))
@@ -130,15 +128,15 @@ Public Class PriceTests
 
     <Fact>
     Public Sub WithoutAReferenceRate_TheReferenceCostIsZero()
-        Dim host As New HostRun(RowTests.StoreDocument.Concat({"INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Quantity, BaseQuantity, Amount, Cost, IDSenderStore) VALUES (1, 1, 1, 10, 10, 100, 150, 1)"}).ToArray())
-        host.Run("open SDConsignmD 1", "row 1", "call WCost", "set Row.Cost 30", "call VCost")
+        Dim host As New HostRun()
+        host.Run("open SDConsignmD 2", "row 1", "call WCost", "set Row.Cost 30", "call VCost")
         Assert.Equal(0D, Row(host, "CostRef"))
     End Sub
 
     <Fact>
     Public Sub TheComputedColumns_ShowTheMarkupOverCost()
         Dim host As HostRun = StoreRow()
-        Dim shown As String = host.Run("open SDConsignmD 1", "row 1", "set Row.Amount 120", "set Row.Cost 100", "cell Expr @RetailPercent", "call DRowDiscount")
+        Dim shown As String = host.Run("open SDConsignmD 2", "row 1", "set Row.Amount 120", "set Row.Cost 100", "cell Expr @RetailPercent", "call DRowDiscount")
         Assert.Contains("DRowDiscount = 20", shown)
     End Sub
 

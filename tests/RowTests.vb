@@ -1,15 +1,6 @@
 ''' <summary>J6–J8: entering an article, a barcode, a quantity or a unit on a row.</summary>
 Public Class RowTests
 
-    ''' <summary>The demo data with a store document (SDConsignmD, rows DDStoreDRow) beside the invoice.</summary>
-    Friend Shared ReadOnly StoreDocument() As String = {
-        "CREATE TABLE SDConsignmD AS SELECT * FROM SDInvoice WHERE 0",
-        "CREATE TABLE DDStoreDRow AS SELECT * FROM SDInvoiceRow WHERE 0",
-        "ALTER TABLE DDStoreDRow ADD IDSenderStore INTEGER",
-        "ALTER TABLE DDStoreDRow ADD IDReceiverStore INTEGER",
-        "ALTER TABLE DDStoreDRow ADD DealState TEXT",
-        "INSERT INTO SDConsignmD SELECT * FROM SDInvoice"}
-
     Private Shared Function Row(host As HostRun, field As String) As Object
         Return host.Form.Rows(field)
     End Function
@@ -111,16 +102,16 @@ Public Class RowTests
 
     <Fact>
     Public Sub AQuantityBelowTheMinimumStock_IsWarned()
-        Dim host As New HostRun(StoreDocument.Concat({"INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'MinQuantityMessage', 1)", "UPDATE GRArticle SET MnQuantity = 45 WHERE ID = 2"}).ToArray())
-        Dim shown As String = host.Run("open SDConsignmD 1", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.Quantity 8", "call VQuantity")
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'MinQuantityMessage', 1)", "UPDATE GRArticle SET MnQuantity = 45 WHERE ID = 2")
+        Dim shown As String = host.Run("open SDConsignmD 2", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.Quantity 8", "call VQuantity")
         Assert.Contains("message: On hand after this movement 42 is below the minimum quantity 45", shown)
         Assert.Equal(33.6D, CDec(Row(host, "Amount")))
     End Sub
 
     <Fact>
     Public Sub ALotArticleWithoutALot_LocksTheQuantity()
-        Dim host As New HostRun(StoreDocument)
-        Dim shown As String = host.Run("open SDConsignmD 1", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.AltQuantity 4", "call WAltQuantity")
+        Dim host As New HostRun()
+        Dim shown As String = host.Run("open SDConsignmD 2", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.AltQuantity 4", "call WAltQuantity")
         Assert.Contains("WAltQuantity = False", shown)
         Assert.Equal(0D, CDec(Row(host, "@OrigQ")))
     End Sub

@@ -98,6 +98,15 @@ Public Class HostForm
         Return NewLateBinding.LateGet(Script, Nothing, Name.TrimStart("@"c, "*"c), Args, Nothing, Nothing, Enumerable.Repeat(True, Args.Length).ToArray())
     End Function
 
+    ''' <summary>The user deletes the current row, or undeletes a deleted one, when the script's DelRow agrees.</summary>
+    Public Sub DeleteRow()
+        Dim deleted As Boolean = CBool(If(Rows.Attributes(ISAFObjectAttributeEnum.vbDeleted), False))
+        If CBool(CallScript("DelRow")) Then
+            Rows.Attributes(ISAFObjectAttributeEnum.vbDeleted) = Not deleted
+            Server.Show(If(deleted, "row undeleted", "row deleted"))
+        End If
+    End Sub
+
     ''' <summary>Saving: the script's Doc_Valid decides, then the header and the rows are written.</summary>
     Public Function Save() As Boolean
         If Not CBool(CallScript("Doc_Valid")) Then
@@ -111,9 +120,14 @@ Public Class HostForm
                 Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(RowName) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
             Next
             part.DeletedRows.Clear()
-            For Each r As HostRow In part.Rows
-                r.Values("IDDoc") = DocData("ID")
-                Server.WriteRow(RowName, r)
+            For Each r As HostRow In part.Rows.ToArray()
+                If CBool(If(r.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), r.Flags(ISAFObjectAttributeEnum.vbDeleted), False)) Then
+                    part.Rows.Remove(r)
+                    If Not r.IsNew Then Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(RowName) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
+                Else
+                    r.Values("IDDoc") = DocData("ID")
+                    Server.WriteRow(RowName, r)
+                End If
             Next
         End If
         Server.Show("saved " & SAFType & " " & CStr(DocData("ID")))

@@ -4,7 +4,7 @@
 '
 '   SAFHost.exe DATA.sql [SCRIPT]
 '
-' Commands: open TYPE [ID] | row N | newrow | set FIELD VALUE | call NAME [ARGS] | answer N |
+' Commands: open TYPE [ID] | row N | newrow | delete | set FIELD VALUE | call NAME [ARGS] | answer N |
 ' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | cell PROPERTY VALUE
 ' (of Doc.Cell, as the form defines the cell) | new NAME PROGID | new NAME OBJECT.MEMBER [ARGS] |
 ' call NAME.MEMBER [ARGS] | let NAME.MEMBER [ARGS] VALUE. "Row.FIELD" names a field of the
@@ -83,6 +83,8 @@ Public Class HostSession
                     mInputs(a(0)) = a(1)
                 Case "select"
                     Form.Selection = New List(Of Integer)(Array.ConvertAll(Split(rest, " "), Function(s) CInt(s)))
+                Case "delete"
+                    Form.DeleteRow()
                 Case "save"
                     Form.Save()
                 Case "print"

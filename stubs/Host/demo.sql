@@ -1,6 +1,6 @@
--- Demo data for the host stand-in: a sales invoice (SDInvoice) with its rows, and the articles,
--- units, taxes, price lists, companies, stores and options it needs. Text that the scripts
--- compare without regard to case is COLLATE NOCASE.
+-- Demo data for the host stand-in: a sales invoice (SDInvoice) and a shipment (SDConsignmD) with
+-- their rows, and the articles, units, taxes, price lists, companies, stores and options they
+-- need. Text that the scripts compare without regard to case is COLLATE NOCASE.
 
 -- The host's own tables: options, translations, table information, link names, users.
 CREATE TABLE SAFUserOption (IDSAFUser INTEGER, Section TEXT COLLATE NOCASE, OptKey TEXT COLLATE NOCASE, OptValue);
@@ -12,7 +12,7 @@ CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, ID
 INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1);
 INSERT INTO SAFLink VALUES ('Partner', 'GRCompany'), ('SenderStore', 'DRStore'), ('ReceiverStore', 'DRStore'),
   ('Owner', 'GRCompany');
-INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
+INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDConsignmD', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
   ('GRCompany', 0, 1, 0), ('GRUnit', 0, 1, 0), ('GRTax', 0, 1, 0), ('DRStore', 0, 1, 0), ('GRPriceList', 0, 1, 0);
 INSERT INTO SAFTranslation VALUES ('SDInvoice', 'Sales invoice'), ('Err_CurRateMissing', 'Currency rate is missing');
 INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'BaseCurrency', 1);
@@ -45,8 +45,12 @@ CREATE TABLE GRCPriceListRel (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, ID
 CREATE TABLE GRCPriceLCompany (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, IDGRCompany INTEGER);
 CREATE TABLE GRPriceCatRel (ID INTEGER PRIMARY KEY, IDGRArticlePriceCat INTEGER, IDGRCompanyPriceCat INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL, MinMarkup DECIMAL);
 CREATE TABLE GRCompanyPriceCat (ID INTEGER PRIMARY KEY, Code TEXT, IDBasePriceList INTEGER);
-CREATE TABLE GRArtCompletion (ID INTEGER PRIMARY KEY, IDGRArticle INTEGER, IDDRStore INTEGER, Quantity DECIMAL);
-CREATE TABLE GRArtCompletionRow (ID INTEGER PRIMARY KEY, IDGRArtCompletion INTEGER, IDGRArticle INTEGER, Quantity DECIMAL);
+CREATE TABLE GRArtCompletion (ID INTEGER PRIMARY KEY, IDGRArticle INTEGER, IDDRStore INTEGER, Quantity DECIMAL, IDGRDepartment INTEGER,
+  IDGRProject INTEGER, IDWorker INTEGER);
+CREATE TABLE GRArtCompletionRow (ID INTEGER PRIMARY KEY, IDGRArtCompletion INTEGER, IDGRArticle INTEGER, Quantity DECIMAL, PriceRegulations DECIMAL,
+  IDDRStore INTEGER, IDGRUnit INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, IDWorker INTEGER, IDGARegister1 INTEGER, IDGARegister2 INTEGER,
+  IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER, IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER,
+  IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
 CREATE TABLE DCurBalanceStore (IDGRArticle INTEGER, IDDRStore INTEGER, Quantity DECIMAL DEFAULT 0, RQuantity DECIMAL DEFAULT 0,
   PQuantity DECIMAL DEFAULT 0, AltQuantity DECIMAL DEFAULT 0, RAltQuantity DECIMAL DEFAULT 0, PAltQuantity DECIMAL DEFAULT 0,
   AmountBase DECIMAL DEFAULT 0, AmountRef DECIMAL DEFAULT 0, BQuantity DECIMAL DEFAULT 0);
@@ -58,7 +62,7 @@ INSERT INTO GRBarCode VALUES (1, '4740000000017', 1, 2, 1), (2, '2312345000000',
 INSERT INTO GRDocType VALUES (1, 'INV', 'Invoice', 'SDInvoice');
 INSERT INTO GRCompany (ID, Code, Name, LocationAddr, IDGRPriceList, PriceCut, IDGRCurrency, CreditLimit)
   VALUES (1, 'OWN', 'Demo Ltd', 'Main St 1', 1, 0, 1, 0), (2, 'ACME', 'Acme Corp', 'Harbour Rd 5', 1, 0, 1, 0);
-INSERT INTO DRStore VALUES (1, 'MAIN', 'Main warehouse', 1);
+INSERT INTO DRStore VALUES (1, 'MAIN', 'Main warehouse', 1), (2, 'SHOP', 'Shop', 1);
 INSERT INTO GRArticle (ID, Code, Name, IDGRUnit, IDGRTax, IDDRStore, ArticleType, QuantityType, CompletionTypeIn, CompletionTypeOut, MnQuantity, ContentQuantity)
   VALUES (1, 'PEN', 'Ball pen', 1, 1, 1, 'G', '', '', '', 0, 1), (2, 'PAPER', 'Paper A4', 1, 1, 1, 'G', '', '', '', 0, 1),
   (3, 'CHEESE', 'Cheese', 3, 1, 1, 'G', '', '', '', 0, 1);
@@ -67,7 +71,7 @@ INSERT INTO GRPriceList (ID, Code, Name, IDFirst, IsBruto, WithoutPriceCut, IDGR
   VALUES (1, 'BASE', 'Base prices', 0, 0, 0, 1, '2020-01-01', 0);
 INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit)
   VALUES (1, 1, 1, 2.5, '2020-01-01', 1), (2, 1, 2, 4.2, '2020-01-01', 1), (3, 1, 3, 8, '2020-01-01', 3);
-INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity, AmountBase) VALUES (1, 1, 100, 120), (2, 1, 50, 150);
+INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity, AmountBase) VALUES (1, 1, 100, 120), (2, 1, 50, 150), (1, 2, 10, 30);
 
 -- The sales invoice and its rows.
 CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, SourceDocNo TEXT, DocDate DATETIME,
@@ -100,8 +104,46 @@ INSERT INTO SDInvoiceRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionT
   VALUES (1, 1, 1, 'Ball pen', 'G', '', 1, 10, 10, 2.5, 2.5, 0, 25, 30, 1, 1);
 
 CREATE TABLE GDTax (ID INTEGER PRIMARY KEY, IDGDocument INTEGER, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL);
-INSERT INTO GDTax VALUES (1, 1, 1, 5, 5, 0);
+INSERT INTO GDTax VALUES (1, 1, 1, 5, 5, 0), (2, 2, 1, 20, 20, 0);
+
+-- A shipment (SDConsignmD), a store document: its rows are DDStoreDRow, with lots (DRStockReserve)
+-- related to the rows (DRStockReserveRel) and their balances (DCurDRStockReserve).
+CREATE TABLE SDConsignmD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, SourceDocNo TEXT, DocDate DATETIME,
+  DealDate DATETIME, PromptDate DATETIME, DeliveryDate DATETIME, DocState TEXT COLLATE NOCASE, DealState TEXT COLLATE NOCASE,
+  BookState TEXT COLLATE NOCASE, Record_State TEXT COLLATE NOCASE, IDGRCompany INTEGER, IDPartner INTEGER, IDOwner INTEGER,
+  CompanyName TEXT, CompanyAddr TEXT, IDGRBankAccount INTEGER, IDGRCurrency INTEGER, ExchangeRate DECIMAL, ExchangeRateRef DECIMAL,
+  IDGRPriceList INTEGER, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
+  IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, PenaltyPercent DECIMAL,
+  IDGRCompContPerson INTEGER, IDOwnerBAcc INTEGER, IDPartnerBAcc INTEGER, IDDebtAccount INTEGER, IDEREmployee INTEGER, PartnerName TEXT,
+  PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
+  IDSRStatus INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
+  ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
+CREATE TABLE DDStoreDRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
+  CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
+  UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, AmountBase DECIMAL, AmountRef DECIMAL,
+  GrossAmount DECIMAL, Cost DECIMAL, CostRef DECIMAL, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, IDDRStore INTEGER, IDSenderStore INTEGER, IDReceiverStore INTEGER, DealState TEXT COLLATE NOCASE, IDFirst INTEGER,
+  IDGRCompany INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER,
+  IDBRAccount INTEGER, IDPurchaseAccount INTEGER, IDRealExpenseAccount INTEGER, IDRealIncomeAccount INTEGER, OrderRowID INTEGER,
+  OrderedQuantity DECIMAL, ShippedQuantity DECIMAL, IDGRCPriceList INTEGER, StatAmount DECIMAL, DeliveryDate DATETIME, Country TEXT, NetMass DECIMAL, CNQuantity DECIMAL, IDGRPriceList INTEGER,
+  IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
+CREATE TABLE DRStockReserve (ID INTEGER PRIMARY KEY, IDGRArticle INTEGER, SerialNo TEXT COLLATE NOCASE, Name TEXT, IDDRStore INTEGER);
+CREATE TABLE DRStockReserveRel (ID INTEGER PRIMARY KEY, IDDDStoreDRow INTEGER, IDDRStockReserve INTEGER, IDDRStore INTEGER,
+  Quantity DECIMAL, AltQuantity DECIMAL);
+CREATE TABLE DCurDRStockReserve (IDGRArticle INTEGER, IDDRStore INTEGER, IDDRStockReserve INTEGER, Quantity DECIMAL DEFAULT 0,
+  RQuantity DECIMAL DEFAULT 0, PQuantity DECIMAL DEFAULT 0, AltQuantity DECIMAL DEFAULT 0, RAltQuantity DECIMAL DEFAULT 0,
+  PAltQuantity DECIMAL DEFAULT 0);
+
+INSERT INTO SDConsignmD (ID, IDGRDocType, SourceDocNo, DocDate, DealDate, PromptDate, DeliveryDate, DocState, DealState, IDGRCompany, IDPartner,
+  CompanyName, IDGRCurrency, ExchangeRate, IDGRPriceList, PriceCut, IDDRStore, IDGRTax, TotalAmount, TotalAmountBase)
+  VALUES (2, 1, 'S-1', '2026-12-01', '2026-12-01', '2026-12-15', '2026-12-01', '', '', 2, 2, 'Acme Corp', 1, 0, 1, 0, 1, 1, 120, 120);
+INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionType, IDGRUnit, Quantity, BaseQuantity, UnitPrice, Price,
+  Amount, GrossAmount, Cost, IDGRTax, IDSenderStore)
+  VALUES (1, 2, 1, 'Ball pen', 'G', '', 1, 4, 4, 25, 25, 100, 120, 48, 1, 1);
 
 -- Every document, as the scripts look documents up.
 CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, SourceDocNo, DocDate, DocState, IDGRCompany, IDPartner, TotalAmount,
-  TotalAmountBase FROM SDInvoice;
+  TotalAmountBase FROM SDInvoice UNION ALL SELECT ID, 'SDConsignmD', SourceDocNo, DocDate, DocState, IDGRCompany, IDPartner, TotalAmount,
+  TotalAmountBase FROM SDConsignmD;
