@@ -117,3 +117,71 @@ Public Class RowTests
     End Sub
 
 End Class
+
+''' <summary>J13: the row store, leaving a row and deleting it; J14: the row tax. On the shipment's row of 100 net at 20 %.</summary>
+Public Class RowCheckTests
+
+    Private Shared Function Row(host As HostRun, field As String) As Decimal
+        Return CDec(host.Form.Rows(field))
+    End Function
+
+    Private Shared Function Header(host As HostRun, field As String) As Decimal
+        Return CDec(host.Form.DocData(field))
+    End Function
+
+    <Fact>
+    Public Sub ANewSenderStore_RecostsTheRowFromThatStore_AndReadsItsStock()
+        Dim host As New HostRun()
+        host.Run("open SDConsignmD 2", "row 1", "set Row.IDSenderStore 2", "call VDRStoreRow")
+        Assert.Equal(12D, Row(host, "Cost"))
+        Assert.Equal(10D, Row(host, "@StockRes"))
+    End Sub
+
+    <Fact>
+    Public Sub ARowWithoutAWarehouse_IsRefused()
+        Dim host As New HostRun()
+        Dim shown As String = host.Run("open SDConsignmD 2", "row 1", "set Row.IDSenderStore 0", "call VDocRow")
+        Assert.Contains("status: Warehouse required", shown)
+        Assert.Contains("VDocRow = False", shown)
+    End Sub
+
+    <Fact>
+    Public Sub MoreThanTheStock_IsToldAndTheRowRefused()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'SDConsignmD', 'CheckStockReserve', 1)", "UPDATE GRArticle SET QuantityType = 'B'")
+        Dim shown As String = host.Run("open SDConsignmD 2", "row 1", "set Row.IDSenderStore 2", "call VDRStoreRow", "call WQuantity", "set Row.Quantity 15", "call VQuantity", "call VDocRow")
+        Assert.Contains("status: Warehouse 'SHOP' has item 'PEN' on hand 14 pcs", shown)
+        Assert.Contains("VDocRow = False", shown)
+        Assert.Contains("VDocRow = True", host.Run("set Row.Quantity 14", "call VQuantity", "call VDocRow"))
+    End Sub
+
+    <Fact>
+    Public Sub DeletingARow_TakesItOffTheTotals_AndUndeletingPutsItBack()
+        Dim host As New HostRun()
+        host.Run("open SDConsignmD 2", "row 1", "delete")
+        Assert.Equal(0D, Header(host, "@NetAmount"))
+        Assert.Equal(0D, Header(host, "@TaxAmount"))
+        Assert.Equal(0D, Header(host, "TotalAmount"))
+        host.Run("delete")
+        Assert.Equal(100D, Header(host, "@NetAmount"))
+        Assert.Equal(20D, Header(host, "@TaxAmount"))
+        Assert.Equal(120D, Header(host, "TotalAmount"))
+        host.Run("delete", "save")
+        Assert.Contains("SDConsignmD=0", host.Run("sql SELECT 'SDConsignmD=' || Count(*) FROM DDStoreDRow WHERE IDDoc = 2"))
+    End Sub
+
+    <Fact>
+    Public Sub AnotherRowTax_RecomputesTheHeaderTax()
+        Dim host As New HostRun()
+        host.Run("open SDConsignmD 2", "row 1", "set Row.IDGRTax 2", "call VRowTax")
+        Assert.Equal(0D, Header(host, "@TaxAmount"))
+        Assert.Equal(100D, Header(host, "TotalAmount"))
+    End Sub
+
+    <Fact>
+    Public Sub TheRowTax_IsEditableOnlyWithoutAHeaderTax()
+        Dim host As New HostRun()
+        Assert.Contains("WRowTax = False", host.Run("open SDConsignmD 2", "row 1", "call WRowTax"))
+        Assert.Contains("WRowTax = True", host.Run("sql UPDATE SDConsignmD SET IDGRTax = 0", "open SDConsignmD 2", "row 1", "call WRowTax"))
+    End Sub
+
+End Class
