@@ -84,7 +84,7 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeri
   PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
   IDSRStatus INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
-  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
   ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
 CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
@@ -118,7 +118,7 @@ CREATE TABLE SDConsignmD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSe
   PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
   IDSRStatus INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
-  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
   ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
 CREATE TABLE DDStoreDRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
