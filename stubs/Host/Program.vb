@@ -49,7 +49,9 @@ Public Class HostSession
                     Form.Script.SetRowOB(Form.Rows)
                 Case "set"
                     Dim a() As String = Split(rest, " ", 2)
-                    Form.SetField(a(0), ParseValue(If(a.Length > 1, a(1), "")))
+                    Dim value As String = If(a.Length > 1, a(1), "")
+                    If value Like """*""" Then value = Tokens(value)(0)
+                    Form.SetField(a(0), ParseValue(value))
                 Case "cell"
                     Dim a() As String = Split(rest, " ", 2)
                     If Form.Proxy.Cell Is Nothing Then Form.Proxy.Cell = New Mellaria.SAF.ScriptProxy.Cellinfo

@@ -11,10 +11,12 @@ CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, ID
 
 INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1);
 INSERT INTO SAFLink VALUES ('Partner', 'GRCompany'), ('SenderStore', 'DRStore'), ('ReceiverStore', 'DRStore'),
-  ('Owner', 'GRCompany');
+  ('Owner', 'GRCompany'), ('PartnerBAcc', 'GRBankAccount'), ('OwnerBAcc', 'GRBankAccount');
 INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDConsignmD', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
   ('GRCompany', 0, 1, 0), ('GRUnit', 0, 1, 0), ('GRTax', 0, 1, 0), ('DRStore', 0, 1, 0), ('GRPriceList', 0, 1, 0);
-INSERT INTO SAFTranslation VALUES ('SDInvoice', 'Sales invoice'), ('Err_CurRateMissing', 'Currency rate is missing');
+INSERT INTO SAFTranslation VALUES ('SDInvoice', 'Sales invoice'), ('Err_CurRateMissing', 'Currency rate is missing'),
+  ('Err_DocDateMissing', 'Document date is missing'), ('Err_DocInClosedPeriod', 'Document date is in a closed period'),
+  ('Err_DealDateMissing', 'Deal date is missing'), ('Err_DealDateOutOfRange', 'Deal date is out of range');
 INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'BaseCurrency', 1);
 
 -- Registers.
@@ -25,7 +27,12 @@ CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT
 CREATE TABLE GRDocType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DocType TEXT COLLATE NOCASE);
 CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, LocationAddr TEXT, RegNo TEXT,
   IDGRCompanyPriceCat INTEGER, IDGRCompanyPriceCatP INTEGER, IDGRPriceList INTEGER, IDGRPriceListC INTEGER, PriceCut DECIMAL, IDGRCurrency INTEGER,
-  CreditLimit DECIMAL, Memo TEXT, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, UnitPriceAccuracy INTEGER);
+  CreditLimit DECIMAL, Memo TEXT, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, UnitPriceAccuracy INTEGER, PenaltyPercent DECIMAL,
+  ReferenceNo TEXT, ReferenceNoS TEXT);
+CREATE TABLE GRBankAccount (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, AccountNo TEXT, ReferenceNo TEXT, IsDefault INTEGER, ShowInReport INTEGER);
+CREATE TABLE GRTermPayment (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
+CREATE TABLE GRTermPaymentRow (ID INTEGER PRIMARY KEY, IDGRTermPayment INTEGER, PromptTime INTEGER, PenaltyPercent DECIMAL);
+CREATE TABLE GRTermDelivery (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DeliveryTime INTEGER);
 CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRCompany INTEGER);
 CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRUnit INTEGER, IDGRTax INTEGER,
   IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
@@ -62,6 +69,9 @@ INSERT INTO GRBarCode VALUES (1, '4740000000017', 1, 2, 1), (2, '2312345000000',
 INSERT INTO GRDocType VALUES (1, 'INV', 'Invoice', 'SDInvoice');
 INSERT INTO GRCompany (ID, Code, Name, LocationAddr, IDGRPriceList, PriceCut, IDGRCurrency, CreditLimit)
   VALUES (1, 'OWN', 'Demo Ltd', 'Main St 1', 1, 0, 1, 0), (2, 'ACME', 'Acme Corp', 'Harbour Rd 5', 1, 0, 1, 0);
+INSERT INTO GRTermPayment VALUES (1, '30D', '30 days');
+INSERT INTO GRTermPaymentRow VALUES (1, 1, 10, 0), (2, 1, 30, 0.05);
+INSERT INTO GRTermDelivery VALUES (1, '2W', 'Two weeks', 14);
 INSERT INTO DRStore VALUES (1, 'MAIN', 'Main warehouse', 1), (2, 'SHOP', 'Shop', 1);
 INSERT INTO GRArticle (ID, Code, Name, IDGRUnit, IDGRTax, IDDRStore, ArticleType, QuantityType, CompletionTypeIn, CompletionTypeOut, MnQuantity, ContentQuantity)
   VALUES (1, 'PEN', 'Ball pen', 1, 1, 1, 'G', '', '', '', 0, 1), (2, 'PAPER', 'Paper A4', 1, 1, 1, 'G', '', '', '', 0, 1),
