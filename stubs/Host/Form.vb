@@ -20,8 +20,11 @@ Public Class HostForm
     Private ReadOnly mCaches As New Dictionary(Of String, HostObject)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly mSettings As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
-    ''' <summary>Opens record ID of a type (0 = a new record) and runs the form's script on it.</summary>
-    Public Sub New(Server As HostServer, SAFType As String, ID As Integer, Answers As Queue(Of Integer), Inputs As Dictionary(Of String, String), Optional ParentForm As HostForm = Nothing)
+    ''' <summary>
+    ''' Opens record ID of a type (0 = a new record, or a copy of CopyOf's document) and runs the
+    ''' form's script on it: a new record or copy gets AddNewDocument, an existing one WhenDocument.
+    ''' </summary>
+    Public Sub New(Server As HostServer, SAFType As String, ID As Integer, Answers As Queue(Of Integer), Inputs As Dictionary(Of String, String), Optional ParentForm As HostForm = Nothing, Optional CopyOf As HostForm = Nothing)
         Me.Server = Server
         Me.SAFType = SAFType
         mAnswers = Answers
@@ -30,6 +33,7 @@ Public Class HostForm
             DocData = DirectCast(Server.NewObject(SAFType), HostObject)
             DocData.Immediate = False
             DocData.AddNew()
+            If CopyOf IsNot Nothing Then Copy(CopyOf.DocData.CurrentRow, DocData.CurrentRow)
         Else
             DocData = New HostObject(Server, SAFType, "SELECT * FROM " & HostDatabase.QuoteName(SAFType) & " WHERE ID = @ID", HostServer.Params("ID", ID))
             If DocData.EOF Then Throw New ArgumentException(SAFType & " " & ID & " not found")
@@ -46,6 +50,14 @@ Public Class HostForm
         Proxy.AddUIOB("_form_", form)
         Proxy.AddDataOB("DocData", DocData)
 
+        If CopyOf IsNot Nothing AndAlso Rows IsNot Nothing Then
+            For Each r As HostRow In CopyOf.Rows.Rows
+                Rows.AddNew()
+                Copy(r, Rows.CurrentRow)
+            Next
+            Rows.FirstRec()
+        End If
+
         Script = CreateObject("DocFunc_NET.DocFunc")
         Script.Doc = Proxy
         Script.DocData = DocData
@@ -55,6 +67,7 @@ Public Class HostForm
         Script.Doc_Activate()
         Script.Doc_Show()
         If Rows IsNot Nothing Then Script.SetRowOB(Rows)
+        CallScript(If(ID = 0, "AddNewDocument", "WhenDocument"))
         For Each list As KeyValuePair(Of String, ValueTexts) In Proxy.CValuelists
             Dim items As New List(Of String)
             For Each vt As ValueText In list.Value
@@ -63,6 +76,13 @@ Public Class HostForm
             Server.Show("values " & list.Key & ": " & Join(items.ToArray(), ", "))
         Next
         Server.Show("opened " & SAFType & " " & CStr(DocData("ID")) & " (" & CStr(UIProperties("Caption")) & ")")
+    End Sub
+
+    ''' <summary>A record's values on a new record, but for its own ID and its document link.</summary>
+    Private Shared Sub Copy(Source As HostRow, Target As HostRow)
+        For Each v As KeyValuePair(Of String, Object) In Source.Values
+            If Not v.Key.Equals("ID", StringComparison.OrdinalIgnoreCase) AndAlso Not v.Key.Equals("IDDoc", StringComparison.OrdinalIgnoreCase) Then Target.Values(v.Key) = v.Value
+        Next
     End Sub
 
     ''' <summary>The form's row part, or Nothing for a form without rows.</summary>

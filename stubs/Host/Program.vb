@@ -4,7 +4,7 @@
 '
 '   SAFHost.exe DATA.sql [SCRIPT]
 '
-' Commands: open TYPE [ID] | row N | newrow | delete | set FIELD VALUE | call NAME [ARGS] | answer N |
+' Commands: open TYPE [ID] | copy | row N | newrow | delete | set FIELD VALUE | call NAME [ARGS] | answer N |
 ' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | cell PROPERTY VALUE
 ' (of Doc.Cell, as the form defines the cell) | new NAME PROGID | new NAME OBJECT.MEMBER [ARGS] |
 ' call NAME.MEMBER [ARGS] | let NAME.MEMBER [ARGS] VALUE. "Row.FIELD" names a field of the
@@ -38,7 +38,11 @@ Public Class HostSession
             Select Case LCase(words(0))
                 Case "open"
                     Dim a() As String = Split(rest, " ")
-                    Form = New HostForm(Server, a(0), If(a.Length > 1, CInt(a(1)), 0), mAnswers, mInputs, Form)
+                    Form = New HostForm(Server, a(0), If(a.Length > 1, CInt(a(1)), 0), mAnswers, mInputs)
+                    Objects("Doc") = Form.Proxy
+                    Objects("SAFServer") = Server
+                Case "copy"
+                    Form = New HostForm(Server, Form.SAFType, 0, mAnswers, mInputs, CopyOf:=Form)
                     Objects("Doc") = Form.Proxy
                     Objects("SAFServer") = Server
                 Case "row"

@@ -58,7 +58,10 @@ Public Class HostServer
     ''' <summary>A field of a row, following dotted link names.</summary>
     Public Function PathValue(Row As HostRow, Path As String) As Object
         Dim dot As Integer = InStr(Path, ".")
-        If dot = 0 Then Return If(Row.Values.ContainsKey(Path), Row.Values(Path), Nothing)
+        If dot = 0 Then
+            If Row.Values.ContainsKey(Path) Then Return Row.Values(Path)
+            Throw New ArgumentException("Field '" & Path & "' not found")
+        End If
         Dim linked As HostRow = LinkedRow(Left(Path, dot - 1), PathValue(Row, "ID" & Left(Path, dot - 1)))
         If linked Is Nothing Then Return Nothing
         Return PathValue(linked, Mid(Path, dot + 1))

@@ -7,9 +7,9 @@ CREATE TABLE SAFUserOption (IDSAFUser INTEGER, Section TEXT COLLATE NOCASE, OptK
 CREATE TABLE SAFTranslation (SAFKey TEXT COLLATE NOCASE PRIMARY KEY, Text TEXT);
 CREATE TABLE SAFTableInfo (TableName TEXT COLLATE NOCASE PRIMARY KEY, isDocument INTEGER, isRegister INTEGER, SystemTable INTEGER);
 CREATE TABLE SAFLink (LinkName TEXT COLLATE NOCASE PRIMARY KEY, TableName TEXT);
-CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, IDDRStore INTEGER);
+CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, IDDRStore INTEGER, IDEREmployee INTEGER);
 
-INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1);
+INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1, 4);
 INSERT INTO SAFLink VALUES ('Partner', 'GRCompany'), ('SenderStore', 'DRStore'), ('ReceiverStore', 'DRStore'),
   ('Owner', 'GRCompany'), ('PartnerBAcc', 'GRBankAccount'), ('OwnerBAcc', 'GRBankAccount');
 INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDConsignmD', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
@@ -23,12 +23,17 @@ INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'BaseCurrency', 1);
 CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
 CREATE TABLE GRCurRate (IDGRCurrency INTEGER, RateDate DATETIME, Rate DECIMAL);
 CREATE TABLE GRTax (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, TaxPercent DECIMAL);
-CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, Relation DECIMAL, WholeNumber INTEGER);
+CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, Relation DECIMAL, WholeNumber INTEGER, Code_ENG TEXT);
 CREATE TABLE GRDocType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DocType TEXT COLLATE NOCASE);
 CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, LocationAddr TEXT, RegNo TEXT,
   IDGRCompanyPriceCat INTEGER, IDGRCompanyPriceCatP INTEGER, IDGRPriceList INTEGER, IDGRPriceListC INTEGER, PriceCut DECIMAL, IDGRCurrency INTEGER,
   CreditLimit DECIMAL, Memo TEXT, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, UnitPriceAccuracy INTEGER, PenaltyPercent DECIMAL,
-  ReferenceNo TEXT, ReferenceNoS TEXT);
+  ReferenceNo TEXT, ReferenceNoS TEXT, Country TEXT, Factoring INTEGER DEFAULT 0, IDDRIntrTermDelivery INTEGER DEFAULT 0,
+  IDDRIntrTransport INTEGER DEFAULT 0, IDDRIntrCustomsProc INTEGER DEFAULT 0, DeliveryLocation TEXT, IDDebtAccount INTEGER DEFAULT 0,
+  IDGRTax INTEGER DEFAULT 0, IDPurchaseAccount INTEGER DEFAULT 0, IDPurchasingAgent INTEGER DEFAULT 0, IDSalesManager INTEGER DEFAULT 0,
+  IDSettlCompany INTEGER DEFAULT 0, InRegionFlow INTEGER DEFAULT 0, Message TEXT DEFAULT '', ReferenceNoReq INTEGER DEFAULT 0);
+CREATE TABLE GRCompContPerson (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, Name TEXT, CardNo TEXT COLLATE NOCASE, IsDefault INTEGER,
+  ShowInReport INTEGER);
 CREATE TABLE GRBankAccount (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, AccountNo TEXT, ReferenceNo TEXT, IsDefault INTEGER, ShowInReport INTEGER);
 CREATE TABLE GRTermPayment (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
 CREATE TABLE GRTermPaymentRow (ID INTEGER PRIMARY KEY, IDGRTermPayment INTEGER, PromptTime INTEGER, PenaltyPercent DECIMAL);
@@ -37,7 +42,8 @@ CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEX
 CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRUnit INTEGER, IDGRTax INTEGER,
   IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
   CompletionTypeOut TEXT COLLATE NOCASE, IDGRArticlePriceCat INTEGER, MnQuantity DECIMAL, ContentQuantity DECIMAL,
-  IDRealAccount INTEGER, IDExpenseAccount INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, Country TEXT, NetMass DECIMAL, IDDRIntrCNCode INTEGER, IDGRCompany INTEGER);
+  IDRealAccount INTEGER, IDExpenseAccount INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, Country TEXT, NetMass DECIMAL, IDDRIntrCNCode INTEGER, IDGRCompany INTEGER, Cost DECIMAL);
+CREATE TABLE DRIntrCNCode (ID INTEGER PRIMARY KEY, Code TEXT, IDGRUnit INTEGER);
 CREATE TABLE GRArticleCat (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
 CREATE TABLE GRBarCode (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, IDGRArticle INTEGER, IDGRUnit INTEGER, ContentQuantity DECIMAL);
 CREATE TABLE GRPriceList (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, IsBruto INTEGER,
@@ -64,7 +70,7 @@ CREATE TABLE DCurBalanceStore (IDGRArticle INTEGER, IDDRStore INTEGER, Quantity 
 
 INSERT INTO GRCurrency VALUES (1, 'EUR', 'Euro');
 INSERT INTO GRTax VALUES (1, '20%', 20), (2, '0%', 0);
-INSERT INTO GRUnit VALUES (1, 'pcs', 'pieces', 0, 1, 1), (2, 'box', 'box of 12', 1, 12, 0), (3, 'kg', 'kilogram', 0, 1, 0);
+INSERT INTO GRUnit VALUES (1, 'pcs', 'pieces', 0, 1, 1, 'pcs'), (2, 'box', 'box of 12', 1, 12, 0, 'box'), (3, 'kg', 'kilogram', 0, 1, 0, 'kg');
 INSERT INTO GRBarCode VALUES (1, '4740000000017', 1, 2, 1), (2, '2312345000000', 3, 3, 2);
 INSERT INTO GRDocType VALUES (1, 'INV', 'Invoice', 'SDInvoice');
 INSERT INTO GRCompany (ID, Code, Name, LocationAddr, IDGRPriceList, PriceCut, IDGRCurrency, CreditLimit)
@@ -84,15 +90,15 @@ INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, ID
 INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity, AmountBase) VALUES (1, 1, 100, 120), (2, 1, 50, 150), (1, 2, 10, 30);
 
 -- The sales invoice and its rows.
-CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, SourceDocNo TEXT, DocDate DATETIME,
+CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, DocNo INTEGER, SourceDocNo TEXT, DocDate DATETIME,
   DealDate DATETIME, PromptDate DATETIME, DeliveryDate DATETIME, DocState TEXT COLLATE NOCASE, DealState TEXT COLLATE NOCASE,
   BookState TEXT COLLATE NOCASE, Record_State TEXT COLLATE NOCASE, IDGRCompany INTEGER, IDPartner INTEGER, IDOwner INTEGER,
   CompanyName TEXT, CompanyAddr TEXT, IDGRBankAccount INTEGER, IDGRCurrency INTEGER, ExchangeRate DECIMAL, ExchangeRateRef DECIMAL,
-  IDGRPriceList INTEGER, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
+  IDGRPriceList INTEGER, PriceList TEXT, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
   IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, PenaltyPercent DECIMAL,
   IDGRCompContPerson INTEGER, IDOwnerBAcc INTEGER, IDPartnerBAcc INTEGER, IDDebtAccount INTEGER, IDEREmployee INTEGER, PartnerName TEXT,
   PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
-  IDSRStatus INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
+  IDSRStatus INTEGER, IDPurchasingAgent INTEGER, IDSalesManager INTEGER, IDSettlCompany INTEGER, IDSAFUser INTEGER, IDSDInvoice INTEGER, IDSDOrder INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
   ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
@@ -118,15 +124,15 @@ INSERT INTO GDTax VALUES (1, 1, 1, 5, 5, 0), (2, 2, 1, 20, 20, 0);
 
 -- A shipment (SDConsignmD), a store document: its rows are DDStoreDRow, with lots (DRStockReserve)
 -- related to the rows (DRStockReserveRel) and their balances (DCurDRStockReserve).
-CREATE TABLE SDConsignmD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, SourceDocNo TEXT, DocDate DATETIME,
+CREATE TABLE SDConsignmD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, DocNo INTEGER, SourceDocNo TEXT, DocDate DATETIME,
   DealDate DATETIME, PromptDate DATETIME, DeliveryDate DATETIME, DocState TEXT COLLATE NOCASE, DealState TEXT COLLATE NOCASE,
   BookState TEXT COLLATE NOCASE, Record_State TEXT COLLATE NOCASE, IDGRCompany INTEGER, IDPartner INTEGER, IDOwner INTEGER,
   CompanyName TEXT, CompanyAddr TEXT, IDGRBankAccount INTEGER, IDGRCurrency INTEGER, ExchangeRate DECIMAL, ExchangeRateRef DECIMAL,
-  IDGRPriceList INTEGER, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
+  IDGRPriceList INTEGER, PriceList TEXT, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
   IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, PenaltyPercent DECIMAL,
   IDGRCompContPerson INTEGER, IDOwnerBAcc INTEGER, IDPartnerBAcc INTEGER, IDDebtAccount INTEGER, IDEREmployee INTEGER, PartnerName TEXT,
   PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
-  IDSRStatus INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
+  IDSRStatus INTEGER, IDPurchasingAgent INTEGER, IDSalesManager INTEGER, IDSettlCompany INTEGER, IDSAFUser INTEGER, IDSDInvoice INTEGER, IDSDOrder INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
   ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
@@ -154,6 +160,10 @@ INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionTy
   VALUES (1, 2, 1, 'Ball pen', 'G', '', 1, 4, 4, 25, 25, 100, 120, 48, 1, 1);
 
 -- Every document, as the scripts look documents up.
-CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, SourceDocNo, DocDate, DocState, IDGRCompany, IDPartner, TotalAmount,
-  TotalAmountBase FROM SDInvoice UNION ALL SELECT ID, 'SDConsignmD', SourceDocNo, DocDate, DocState, IDGRCompany, IDPartner, TotalAmount,
-  TotalAmountBase FROM SDConsignmD;
+CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, 'SDInvoice' AS DocName, SourceDocNo, DocDate, DocState, IDGRCompany,
+  IDPartner, TotalAmount, TotalAmountBase FROM SDInvoice UNION ALL SELECT ID, 'SDConsignmD', 'SDConsignmD', SourceDocNo, DocDate,
+  DocState, IDGRCompany, IDPartner, TotalAmount, TotalAmountBase FROM SDConsignmD;
+-- Which document was made from which, and the accounting years.
+CREATE TABLE GDocRel (ID INTEGER PRIMARY KEY, PrevDocName TEXT COLLATE NOCASE, IDPrevDoc INTEGER, NextDocName TEXT COLLATE NOCASE, IDNextDoc INTEGER);
+CREATE TABLE BRAccountingYear (ID INTEGER PRIMARY KEY, AccYearBegin DATETIME);
+INSERT INTO BRAccountingYear VALUES (1, '2025-01-01'), (2, '2026-01-01');
