@@ -59,6 +59,15 @@ Public Class DateTests
     End Sub
 
     <Fact>
+    Public Sub ACopiedDocument_TakesABlankReferenceNumberFromThePartner()
+        Dim host As New HostRun("UPDATE GRCompany SET ReferenceNoS = '77770' WHERE ID = 2")
+        host.Run("open SDInvoice 1", "copy")
+        Assert.Equal("77770", Field(host, "ReferenceNo"))
+        host.Run("open SDInvoice 1", "set ReferenceNo 123453", "call VGRBankAccount")
+        Assert.Equal("123453", Field(host, "ReferenceNo"))
+    End Sub
+
+    <Fact>
     Public Sub BlankNames_TakeTheCompanysName()
         Dim host As New HostRun()
         host.Run("open SDInvoice 1", "set PartnerName """"", "set CompanyName ""Acme Corp""", "call VCompanyName")
