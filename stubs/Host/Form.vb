@@ -19,6 +19,7 @@ Public Class HostForm
     Private ReadOnly mInputs As Dictionary(Of String, String)
     Private ReadOnly mCaches As New Dictionary(Of String, HostObject)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly mSettings As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+    Private mTyped As HostObject
 
     ''' <summary>
     ''' Opens record ID of a type (0 = a new record, or a copy of CopyOf's document) and runs the
@@ -106,6 +107,7 @@ Public Class HostForm
     Public Sub SetField(Name As String, Value As Object)
         Dim ob As HostObject = Target(Name)
         Dim cell As New Cellinfo With {.xExpr = Name, .Expr = Name, .OldValue = ob(Name), .Value = Value}
+        mTyped = ob
         ob(Name) = Value
         Proxy.Cell = cell
         Proxy.ActiveCell = cell
@@ -113,8 +115,21 @@ Public Class HostForm
         Proxy.Text = CStr(Value)
     End Sub
 
-    ''' <summary>The host calls a handler or menu function of the script by name.</summary>
+    ''' <summary>
+    ''' The host calls a handler or menu function of the script by name. A field's V handler that
+    ''' answers False refuses the value the user typed: the field gets its old value back (the row
+    ''' and document checks VDocRow and VDocument refuse the row or the save instead).
+    ''' </summary>
     Public Function CallScript(Name As String, ParamArray Args() As Object) As Object
+        Dim result As Object = Invoke(Name, Args)
+        If Name Like "V*" AndAlso Name <> "VDocRow" AndAlso Name <> "VDocument" AndAlso Equals(result, False) AndAlso mTyped IsNot Nothing AndAlso Proxy.Cell IsNot Nothing Then
+            mTyped(Proxy.Cell.xExpr) = Proxy.Cell.OldValue
+            Server.Show("refused: " & Proxy.Cell.xExpr & " stays " & HostSession.Show(Proxy.Cell.OldValue))
+        End If
+        Return result
+    End Function
+
+    Private Function Invoke(Name As String, Args() As Object) As Object
         Return NewLateBinding.LateGet(Script, Nothing, Name.TrimStart("@"c, "*"c), Args, Nothing, Nothing, Enumerable.Repeat(True, Args.Length).ToArray())
     End Function
 
@@ -203,7 +218,7 @@ Public Class HostForm
     End Sub
 
     Private Sub Proxy_DoInvokeFunc(FuncName As String, ByRef RetVal As Object) Handles Proxy.DoInvokeFunc
-        RetVal = CallScript(FuncName)
+        RetVal = Invoke(FuncName, {})
     End Sub
 
     Private Sub Proxy_DoRefreshHeader(sWhat As String) Handles Proxy.DoRefreshHeader

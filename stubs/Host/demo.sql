@@ -163,7 +163,8 @@ INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionTy
 CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, 'SDInvoice' AS DocName, SourceDocNo, DocDate, DocState, IDGRCompany,
   IDPartner, TotalAmount, TotalAmountBase FROM SDInvoice UNION ALL SELECT ID, 'SDConsignmD', 'SDConsignmD', SourceDocNo, DocDate,
   DocState, IDGRCompany, IDPartner, TotalAmount, TotalAmountBase FROM SDConsignmD;
--- Which document was made from which, and the accounting years.
+-- Payments against documents, which document was made from which, and the accounting years.
+CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDSourceDoc INTEGER, AmountBase DECIMAL);
 CREATE TABLE GDocRel (ID INTEGER PRIMARY KEY, PrevDocName TEXT COLLATE NOCASE, IDPrevDoc INTEGER, NextDocName TEXT COLLATE NOCASE, IDNextDoc INTEGER);
 CREATE TABLE BRAccountingYear (ID INTEGER PRIMARY KEY, AccYearBegin DATETIME);
 INSERT INTO BRAccountingYear VALUES (1, '2025-01-01'), (2, '2026-01-01');
