@@ -609,7 +609,7 @@ NextBalance:
 
                                                 If Not doMsg1 AndAlso StockRes(j, 6) = "0" Then
                                                     StockRes(j, 6) = "1"
-                                                    If Doc.MsgBox(SStr(str_NoQuantityOnHand, StockRes(j, 2), StockRes(j, 3), StockRes(j, 4), StockRes(j, 5)), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
+                                                    If Doc.MsgBox(SStr(str_NoQuantityOnHand, StockRes(j, 3), StockRes(j, 2), StockRes(j, 4), StockRes(j, 5)), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
                                                         doMsg1 = True
                                                     End If
                                                 End If
@@ -638,7 +638,7 @@ NextBalance:
                         If Not doMsg1 Then
                             doMsg1 = True
                             For j = 0 To UBound(StockRes, 1) : If StockRes(j, 6) = "0" Then
-                                    If Doc.MsgBox(SStr(str_NoQuantityOnHand, StockRes(j, 2), StockRes(j, 3), StockRes(j, 4), StockRes(j, 5)), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
+                                    If Doc.MsgBox(SStr(str_NoQuantityOnHand, StockRes(j, 3), StockRes(j, 2), StockRes(j, 4), StockRes(j, 5)), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
                                         Exit For
                                     End If
                                 End If : Next
@@ -679,7 +679,7 @@ EndStockResCheck:
 
                                 FillStockRes(_rowOB, CInt(.Field("IDSenderStore")), False)
 
-                                If .Field("@BQuantity") IsNot Nothing Then FillBookedBalance(_rowOB)
+                                If .Field("@BQuantity") Is Nothing Then FillBookedBalance(_rowOB)
 
                                 ' Available = @StockRes + @OrigQ - @BQuantity; with 10 in stock, 3
                                 ' originally on this row and 5 booked, 8 is available and 9 fails.
@@ -723,7 +723,7 @@ EndStockResCheck:
                                                 ' FillStockRes reading the "Next" cache.
                                                 FillStockRes(Doc.CachedRows(_rowName, "Next"), CInt(.Field("IDSenderStore")), False)
 
-                                                If .Field("@BQuantity") IsNot Nothing Then FillBookedBalance(_rowOB)
+                                                If .Field("@BQuantity") Is Nothing Then FillBookedBalance(Doc.CachedRows(_rowName, "Next"))
 
                                                 If .Field("BaseQuantity") > .Field("@StockRes") + .Field("@OrigQ") - .Field("@BQuantity") Then
                                                     If _useBookings AndAlso _findBookedQuantity AndAlso Not _createPreReservation AndAlso CInt(_SAFConnect.GetUserOption(_SAFConnect.UserID, "SDConsignmD", "AllowBookedQuantitySale", 0, False)) = 0 Then

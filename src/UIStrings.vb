@@ -350,7 +350,7 @@ Module UIStrings
         Map_Str(safStrings.str_EUR_EEK_Msg, "%s documents can be entered up to %s. Save the document?", "")
         Map_Str(safStrings.str_InvoiceNoNotCorrect, "Invoice no. is not correct, the last figure must be %s", "")
         Map_Str(safStrings.str_LotQNotAvailable, "Item '%s' lot '%s' in warehouse '%s'." & vbCrLf & "Required quantity %s lot on hand %s", "")
-        Map_Str(safStrings.str_NoQuantityOnHandLot, "Item '%s' lot '%s' in warehouse '%s' is not on hand." & vbCrLf & "Required quantity %s lot on hand %s", "")
+        Map_Str(safStrings.str_NoQuantityOnHandLot, "Item set '%s' element '%s' is not on hand in warehouse '%s'." & vbCrLf & "Required quantity %s on hand %s", "")
         Map_Str(safStrings.str_NoQuantityOnHand, "Warehouse '%s' has not enough of item '%s'." & vbCrLf & "Required quantity %s on hand %s %s", "")
         Map_Str(safStrings.str_NoReserveForLot, "Item '%s' lot '%s' is not reserved enough in warehouse '%s'." & vbCrLf & "Required quantity %s reserved %s", "")
         Map_Str(safStrings.str_StockResNotValidBooking, "Warehouse '%s' has item '%s' on hand only in bookings %s %s", "")

@@ -232,10 +232,31 @@ Public Class HostObject
             Case "RemoveAddedDeletedRows"
                 Rows.RemoveAll(Function(r) r.IsNew AndAlso CBool(If(r.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), r.Flags(ISAFObjectAttributeEnum.vbDeleted), False)))
                 Return True
+            Case "MakeReport"
+                If mType = "DPInventoryB" Then
+                    MakeStockReport()
+                    Return True
+                End If
         End Select
         mServer.Show("execute " & mType & " " & Command & " " & HostServer.Describe(Params))
         Return True
     End Function
+
+    ''' <summary>
+    ''' The host's stock report of the current DPInventoryB record: for each of its articles
+    ''' (GRArticleIDs) and store, the quantity on hand (less reservations with ReservedD) and the
+    ''' pre-reserved quantity, as lines of DPInventoryBRow.
+    ''' </summary>
+    Private Sub MakeStockReport()
+        Dim articles As New List(Of String)(Array.ConvertAll(Split(CStr(Field("GRArticleIDs")), ","), Function(a) Trim(a)))
+        Dim reserved As Boolean = CBool(If(Field("ReservedD"), False))
+        For Each r As DataRow In mServer.Database.Query("SELECT IDGRArticle, IDDRStore, Sum(Quantity) AS Q, Sum(RQuantity) AS R, Sum(PQuantity) AS P FROM DCurBalanceStore GROUP BY IDGRArticle, IDDRStore").Rows
+            If articles.Contains(CStr(r("IDGRArticle"))) Then
+                mServer.Database.Execute("INSERT INTO DPInventoryBRow (IDDPInventoryB, IDGRArticle, IDDRStore, TotalQuantity, PreReservedQuantity) VALUES (@ID, @Article, @Store, @Total, @Pre)",
+                    HostServer.Params("ID", Field("ID"), "Article", r("IDGRArticle"), "Store", r("IDDRStore"), "Total", CDec(r("Q")) - If(reserved, CDec(r("R")), 0D), "Pre", -CDec(r("P"))))
+            End If
+        Next
+    End Sub
 
     ''' <summary>Removes the current row; the next row becomes current.</summary>
     Public Sub Delete() Implements ISAFObject.Delete

@@ -142,9 +142,9 @@ Public Class HostForm
         End If
     End Sub
 
-    ''' <summary>Saving: the script's Doc_Valid decides, then the header and the rows are written.</summary>
+    ''' <summary>Saving: the script's VDocument and Doc_Valid decide, then the header and the rows are written.</summary>
     Public Function Save() As Boolean
-        If Not CBool(CallScript("Doc_Valid")) Then
+        If Not CBool(CallScript("VDocument")) OrElse Not CBool(CallScript("Doc_Valid")) Then
             Server.Show("not saved")
             Return False
         End If

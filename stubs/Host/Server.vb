@@ -10,6 +10,7 @@ Public Class HostServer
     Public ReadOnly Database As HostDatabase
     Private ReadOnly mOutput As IO.TextWriter
     Private ReadOnly mConnect As HostConnect
+    Private ReadOnly mLastIDs As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
 
     Public Sub New(Database As HostDatabase, Output As IO.TextWriter)
         Me.Database = Database
@@ -80,7 +81,11 @@ Public Class HostServer
         Next
         Dim q As String = HostDatabase.QuoteName(Table)
         If Row.IsNew OrElse CInt(If(Row.Values("ID"), 0)) = 0 Then
-            Row.Values("ID") = CInt(Database.Query("SELECT IfNull(Max(ID), 0) + 1 FROM " & q).Rows(0)(0))
+            ' IDs are not given twice, even after the last record was deleted.
+            Dim lastID As Integer = CInt(Database.Query("SELECT IfNull(Max(ID), 0) FROM " & q).Rows(0)(0))
+            If mLastIDs.ContainsKey(Table) Then lastID = Math.Max(lastID, mLastIDs(Table))
+            mLastIDs(Table) = lastID + 1
+            Row.Values("ID") = lastID + 1
             p.Add("ID").Value = Row.Values("ID")
             names.Add("ID")
             Database.Execute("INSERT INTO " & q & " (" & Join(names.ConvertAll(Function(n) HostDatabase.QuoteName(n)).ToArray(), ", ") & ") VALUES (" & Join(names.ConvertAll(Function(n) "@" & n).ToArray(), ", ") & ")", p, False)

@@ -163,6 +163,11 @@ INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionTy
 CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, 'SDInvoice' AS DocName, SourceDocNo, DocDate, DocState, IDGRCompany,
   IDPartner, TotalAmount, TotalAmountBase FROM SDInvoice UNION ALL SELECT ID, 'SDConsignmD', 'SDConsignmD', SourceDocNo, DocDate,
   DocState, IDGRCompany, IDPartner, TotalAmount, TotalAmountBase FROM SDConsignmD;
+-- The stock report that the host builds on request (Execute "MakeReport").
+CREATE TABLE DPInventoryB (ID INTEGER PRIMARY KEY, Documents INTEGER, ReservedD INTEGER, PreReservedD INTEGER, GRArticleIDs TEXT);
+CREATE TABLE DPInventoryBRow (ID INTEGER PRIMARY KEY, IDDPInventoryB INTEGER, IDGRArticle INTEGER, IDDRStore INTEGER, TotalQuantity DECIMAL,
+  PreReservedQuantity DECIMAL);
+
 -- Payments against documents, which document was made from which, and the accounting years.
 CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDSourceDoc INTEGER, AmountBase DECIMAL);
 CREATE TABLE GDocRel (ID INTEGER PRIMARY KEY, PrevDocName TEXT COLLATE NOCASE, IDPrevDoc INTEGER, NextDocName TEXT COLLATE NOCASE, IDNextDoc INTEGER);
