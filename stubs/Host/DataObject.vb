@@ -105,8 +105,11 @@ Public Class HostObject
     Public Sub let_Field(Name As Object, Value As Object) Implements ISAFObject.let_Field
         Dim n As String = CStr(Name)
         Dim row As HostRow = If(CurrentRow, mMemory)
-        If Not n.StartsWith("@") AndAlso Not HasColumn(n) Then
-            If mType <> "" OrElse InStr(n, ".") > 0 Then Throw New ArgumentException("Field '" & n & "' not found in " & mType)
+        Dim dot As Integer = InStr(n, ".")
+        If dot > 0 AndAlso HasColumn("ID" & Left(n, dot - 1)) Then
+            ' A field of a linked record is kept with the row, and written to that record on save.
+        ElseIf Not n.StartsWith("@") AndAlso Not HasColumn(n) Then
+            If mType <> "" OrElse dot > 0 Then Throw New ArgumentException("Field '" & n & "' not found in " & mType)
             Columns.Add(n)
         End If
         row.Values(n) = Value
@@ -331,8 +334,9 @@ Public Class HostFields
         mObject = OB
     End Sub
 
+    ''' <summary>A column, or a link field named without its "ID" (SAFFile for IDSAFFile).</summary>
     Public Function Exists(Name As String) As Boolean Implements ISAFFields.Exists
-        Return mObject.Columns.Exists(Function(c) String.Equals(c, Name, StringComparison.OrdinalIgnoreCase))
+        Return mObject.Columns.Exists(Function(c) String.Equals(c, Name, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(c, "ID" & Name, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Default Public ReadOnly Property Item(Name As Object) As ISAFField Implements ISAFFields.Item

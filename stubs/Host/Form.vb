@@ -50,6 +50,12 @@ Public Class HostForm
         UIProperties("Caption") = SAFType
         Proxy.AddUIOB("_form_", form)
         Proxy.AddDataOB("DocData", DocData)
+        For Each name As String In Parts()
+            Dim grid As New ISAFUIObject
+            Dim part As String = name
+            AddHandler grid.PropertiesSet, Sub(prop As String, ByRef value As Object) GridProperty(part, prop, value)
+            Proxy.AddUIOB(name, grid)
+        Next
 
         If CopyOf IsNot Nothing AndAlso Rows IsNot Nothing Then
             For Each r As HostRow In CopyOf.Rows.Rows
@@ -77,6 +83,37 @@ Public Class HostForm
             Server.Show("values " & list.Key & ": " & Join(items.ToArray(), ", "))
         Next
         Server.Show("opened " & SAFType & " " & CStr(DocData("ID")) & " (" & CStr(UIProperties("Caption")) & ")")
+    End Sub
+
+    ''' <summary>A script sets a property of a part's grid: SetCurrentRow by bookmark moves to that row.</summary>
+    Private Sub GridProperty(Part As String, Name As String, Value As Object)
+        Server.Show("grid " & Part & ": " & Name & " " & If(TypeOf Value Is ISAFParams, HostServer.Describe(DirectCast(Value, ISAFParams)), CStr(Value)))
+        If Name = "SetCurrentRow" AndAlso TypeOf Value Is ISAFParams AndAlso CStr(SAFServFunctions.ParamsValue(DirectCast(Value, ISAFParams), "Mode")) = "Bookmark" Then
+            Proxy(Part).Bookmark = SAFServFunctions.ParamsValue(DirectCast(Value, ISAFParams), "Bookmark")
+        End If
+    End Sub
+
+    ''' <summary>The files the viewer shows, as the script last handed them over.</summary>
+    Public Files() As Object = {}
+
+    ''' <summary>The viewer asks the script for the document's files.</summary>
+    Public Sub QueryFiles()
+        CallScript("Doc_QueryFiles", Server.newISAFParams())
+    End Sub
+
+    ''' <summary>The user drops a file on the form, from the grid of a part or on the header.</summary>
+    Public Sub DropFile(FileName As String, Sender As String)
+        Dim p As ISAFParams = HostServer.Params("Sender", Sender, "FileName", FileName, "FileData", IO.File.ReadAllBytes(FileName))
+        Server.Show("Doc_FileDropped = " & CStr(CallScript("Doc_FileDropped", p)))
+    End Sub
+
+    ''' <summary>The user deletes a file in the viewer; the script may refuse (Cancel).</summary>
+    Public Sub DeleteFile(Key As String)
+        Dim f As FileInfo = Files.Cast(Of FileInfo).First(Function(x) x.FileKey = Key)
+        Dim p As ISAFParams = HostServer.Params("Caption", f.FileName, "SourceTable", f.SourceTable, "SourceTableField", f.SourceTableField, "SourceTableID", f.SourceTableID,
+                                                "SourceTableLinkName", f.SourceTableLinkName, "IsDeletable", f.IsDeletable, "FileKey", f.FileKey)
+        CallScript("Doc_BeforeFileDelete", p)
+        Server.Show(If(CBool(If(SAFServFunctions.ParamsValue(p, "Cancel"), False)), "file kept " & Key, "file deleted " & Key))
     End Sub
 
     ''' <summary>A record's values on a new record, but for its own ID and its document link.</summary>
@@ -149,22 +186,22 @@ Public Class HostForm
             Return False
         End If
         Server.WriteRow(SAFType, DocData.CurrentRow)
-        Dim part As HostObject = Rows
-        If part IsNot Nothing Then
+        For Each name As String In Parts()
+            Dim part As HostObject = DirectCast(Proxy(name), HostObject)
             For Each r As HostRow In part.DeletedRows
-                Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(RowName) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
+                Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(name) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
             Next
             part.DeletedRows.Clear()
             For Each r As HostRow In part.Rows.ToArray()
                 If CBool(If(r.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), r.Flags(ISAFObjectAttributeEnum.vbDeleted), False)) Then
                     part.Rows.Remove(r)
-                    If Not r.IsNew Then Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(RowName) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
+                    If Not r.IsNew Then Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(name) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
                 Else
                     r.Values("IDDoc") = DocData("ID")
-                    Server.WriteRow(RowName, r)
+                    Server.WriteRow(name, r)
                 End If
             Next
-        End If
+        Next
         Server.Show("saved " & SAFType & " " & CStr(DocData("ID")))
         Return True
     End Function
@@ -174,12 +211,21 @@ Public Class HostForm
         Return DefaultAnswer
     End Function
 
+    ''' <summary>The form's parts: its rows and its comment files, where the data has them.</summary>
+    Public Function Parts() As List(Of String)
+        Dim list As New List(Of String)
+        If RowName <> "" Then list.Add(RowName)
+        If Server.Database.Columns(CommentFiles) IsNot Nothing Then list.Add(CommentFiles)
+        Return list
+    End Function
+
+    Public Const CommentFiles As String = "GRCommentFiles"
+
     Private Sub Proxy_DoGetObject(Name As String, Mode As SAFSBEproxy.EnuObjectModes, ByRef DataOB As ISAFObject) Handles Proxy.DoGetObject
         If Name = "DocData" Then
             DataOB = DocData
-        ElseIf Name = RowName AndAlso RowName <> "" Then
-            Dim part As New HostObject(Server, RowName, "SELECT * FROM " & HostDatabase.QuoteName(RowName) & " WHERE IDDoc = @ID ORDER BY ID", HostServer.Params("ID", If(DocData("ID"), 0))) With {.LinkField = "IDDoc", .Parent = DocData}
-            DataOB = part
+        ElseIf Parts.Contains(Name) Then
+            DataOB = New HostObject(Server, Name, "SELECT * FROM " & HostDatabase.QuoteName(Name) & " WHERE IDDoc = @ID ORDER BY ID", HostServer.Params("ID", If(DocData("ID"), 0))) With {.LinkField = "IDDoc", .Parent = DocData}
         End If
     End Sub
 
@@ -469,6 +515,7 @@ Public Class HostForm
     End Sub
 
     Private Sub Proxy_DoSetFileSource(FileSrc() As Object) Handles Proxy.DoSetFileSource
+        Files = If(FileSrc, {})
         Server.Show("files: " & DescribeFiles(FileSrc))
     End Sub
 

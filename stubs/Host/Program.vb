@@ -4,7 +4,8 @@
 '
 '   SAFHost.exe DATA.sql [SCRIPT]
 '
-' Commands: open TYPE [ID] | copy | row N | newrow | delete | set FIELD VALUE | call NAME [ARGS] | answer N |
+' Commands: open TYPE [ID] | copy | row [PART] N | newrow | delete | files | drop FILE [SENDER] |
+' delfile KEY | set FIELD VALUE | call NAME [ARGS] | answer N |
 ' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | cell PROPERTY VALUE
 ' (of Doc.Cell, as the form defines the cell) | new NAME PROGID | new NAME OBJECT.MEMBER [ARGS] |
 ' call NAME.MEMBER [ARGS] | let NAME.MEMBER [ARGS] VALUE. "Row.FIELD" names a field of the
@@ -46,8 +47,20 @@ Public Class HostSession
                     Objects("Doc") = Form.Proxy
                     Objects("SAFServer") = Server
                 Case "row"
-                    Form.Rows.MoveTo(CInt(rest) - 1)
-                    Form.Script.SetRowOB(Form.Rows)
+                    Dim a() As String = Split(rest, " ")
+                    If a.Length = 1 Then
+                        Form.Rows.MoveTo(CInt(rest) - 1)
+                        Form.Script.SetRowOB(Form.Rows)
+                    Else
+                        DirectCast(Form.Proxy(a(0)), HostObject).MoveTo(CInt(a(1)) - 1)
+                    End If
+                Case "files"
+                    Form.QueryFiles()
+                Case "drop"
+                    Dim a() As String = Tokens(rest)
+                    Form.DropFile(a(0), If(a.Length > 1, a(1), "Grid"))
+                Case "delfile"
+                    Form.DeleteFile(rest)
                 Case "newrow"
                     Form.Rows.AddNew()
                     Form.Script.SetRowOB(Form.Rows)
@@ -103,7 +116,7 @@ Public Class HostSession
                     ShowObject(Form.SAFType, Form.DocData)
                     If Form.Rows IsNot Nothing Then ShowObject(Form.RowName, Form.Rows)
                 Case "sql"
-                    If rest Like "SELECT *" Then ShowObject("", DirectCast(Server.InitObject(rest), HostObject)) Else Server.Database.Execute(rest)
+                    If HostServer.IsQuery(rest) Then ShowObject("", DirectCast(Server.InitObject(rest), HostObject)) Else Server.Database.Execute(rest)
                 Case "new"
                     Dim a() As String = Tokens(rest)
                     Dim factory As String = Left(a(1), Math.Max(InStr(a(1), ".") - 1, 0))

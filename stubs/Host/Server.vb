@@ -68,8 +68,22 @@ Public Class HostServer
         Return PathValue(linked, Mid(Path, dot + 1))
     End Function
 
-    ''' <summary>Writes a row to its table: a new row gets the next free ID.</summary>
+    ''' <summary>
+    ''' Writes a row to its table: a new row gets the next free ID. Fields written through a link
+    ''' ("SAFFile.FileName") go to the linked record first, a new one when the link is empty.
+    ''' </summary>
     Public Sub WriteRow(Table As String, Row As HostRow)
+        For Each link As String In (From k In Row.Values.Keys Where InStr(k, ".") > 0 Select Left(k, InStr(k, ".") - 1) Distinct).ToList()
+            Dim linked As New HostRow
+            For Each k As String In Row.Values.Keys.Where(Function(x) x.StartsWith(link & ".", StringComparison.OrdinalIgnoreCase)).ToList()
+                linked.Values(Mid(k, Len(link) + 2)) = Row.Values(k)
+                Row.Values.Remove(k)
+            Next
+            linked.Values("ID") = If(Row.Values.ContainsKey("ID" & link), Row.Values("ID" & link), 0)
+            linked.IsNew = CInt(If(linked.Values("ID"), 0)) = 0
+            WriteRow(LinkTable(link), linked)
+            Row.Values("ID" & link) = linked.Values("ID")
+        Next
         Dim cols As List(Of String) = Database.Columns(Table)
         Dim p As New SAFParams()
         Dim names As New List(Of String)
@@ -96,10 +110,15 @@ Public Class HostServer
         End If
     End Sub
 
+    ''' <summary>True for SQL text that reads (SELECT, in any case), as opposed to a table name.</summary>
+    Public Shared Function IsQuery(Text As String) As Boolean
+        Return Text.TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) AndAlso Text.TrimStart().Length > 6 AndAlso Char.IsWhiteSpace(Text.TrimStart()(6))
+    End Function
+
     ''' <summary>A SELECT, or a table name with an optional filter and order.</summary>
     Public Function InitObject(Source As Object, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.SNAPSHOT) As ISAFObject Implements ISAFServer.InitObject
         Dim src As String = Trim(CStr(Source))
-        If Not src Like "SELECT *" AndAlso Not src Like "SELECT" & vbCr & "*" AndAlso Not src Like "SELECT" & vbLf & "*" Then
+        If Not IsQuery(src) Then
             Dim sql As String = "SELECT " & If(Fields = "", "*", Fields) & " FROM " & HostDatabase.QuoteName(src) & If(Filter = "", "", " WHERE " & Filter) & If(Order = "", "", " ORDER BY " & Order)
             Return New HostObject(Me, src, sql) With {.Immediate = True}
         End If
@@ -184,7 +203,7 @@ Public Class HostConnect
 
     ''' <summary>A SELECT with @parameters gives its rows; Lock and UnLock always succeed (one user).</summary>
     Public Function Execute(Command As String, Params As ISAFParams) As Object Implements ISAFConnect.Execute
-        If Trim(Command) Like "SELECT *" Then Return New HostObject(mServer, "", Command, Params)
+        If HostServer.IsQuery(Command) Then Return New HostObject(mServer, "", Command, Params)
         mServer.Show(LCase(Command) & " " & HostServer.Describe(Params))
         Return True
     End Function

@@ -98,7 +98,8 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeri
   IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, PenaltyPercent DECIMAL,
   IDGRCompContPerson INTEGER, IDOwnerBAcc INTEGER, IDPartnerBAcc INTEGER, IDDebtAccount INTEGER, IDEREmployee INTEGER, PartnerName TEXT,
   PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
-  IDSRStatus INTEGER, IDPurchasingAgent INTEGER, IDSalesManager INTEGER, IDSettlCompany INTEGER, IDSAFUser INTEGER, IDSDInvoice INTEGER, IDSDOrder INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
+  IDSRStatus INTEGER, IDPurchasingAgent INTEGER, IDSalesManager INTEGER, IDSettlCompany INTEGER, IDSAFUser INTEGER, IDSDInvoice INTEGER, IDSDOrder INTEGER, IDSAFFile INTEGER, FileSource TEXT,
+  RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
   ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
@@ -132,7 +133,8 @@ CREATE TABLE SDConsignmD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSe
   IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, PenaltyPercent DECIMAL,
   IDGRCompContPerson INTEGER, IDOwnerBAcc INTEGER, IDPartnerBAcc INTEGER, IDDebtAccount INTEGER, IDEREmployee INTEGER, PartnerName TEXT,
   PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
-  IDSRStatus INTEGER, IDPurchasingAgent INTEGER, IDSalesManager INTEGER, IDSettlCompany INTEGER, IDSAFUser INTEGER, IDSDInvoice INTEGER, IDSDOrder INTEGER, RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
+  IDSRStatus INTEGER, IDPurchasingAgent INTEGER, IDSalesManager INTEGER, IDSettlCompany INTEGER, IDSAFUser INTEGER, IDSDInvoice INTEGER, IDSDOrder INTEGER, IDSAFFile INTEGER, FileSource TEXT,
+  RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
   ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
@@ -163,6 +165,15 @@ INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionTy
 CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, 'SDInvoice' AS DocName, SourceDocNo, DocDate, DocState, IDGRCompany,
   IDPartner, TotalAmount, TotalAmountBase FROM SDInvoice UNION ALL SELECT ID, 'SDConsignmD', 'SDConsignmD', SourceDocNo, DocDate,
   DocState, IDGRCompany, IDPartner, TotalAmount, TotalAmountBase FROM SDConsignmD;
+-- Files: the document's own file (IDSAFFile) and its comment rows (GRCommentFiles) of a file type.
+CREATE TABLE SAFFile (ID INTEGER PRIMARY KEY, Name TEXT, FileName TEXT, FilePath TEXT, FileData BLOB);
+CREATE TABLE GRCommentType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, SAFIndex TEXT COLLATE NOCASE, isfile INTEGER);
+CREATE TABLE GRCommentFiles (ID INTEGER PRIMARY KEY, IDDoc INTEGER, idgrcommenttype INTEGER, IDSAFFile INTEGER DEFAULT 0, FileLink TEXT, Name TEXT);
+INSERT INTO GRCommentType VALUES (1, 'FILE', 'SAFFail', 1), (2, 'NOTE', 'Note', 0);
+INSERT INTO SAFFile VALUES (1, 'invoice.pdf', 'invoice.pdf', '/scans/invoice.pdf', X'255044462D'), (2, 'delivery.pdf', 'delivery.pdf', '/scans/delivery.pdf', X'2550');
+UPDATE SDInvoice SET IDSAFFile = 1 WHERE ID = 1;
+INSERT INTO GRCommentFiles VALUES (1, 1, 1, 2, '', 'Delivery note');
+
 -- The stock report that the host builds on request (Execute "MakeReport").
 CREATE TABLE DPInventoryB (ID INTEGER PRIMARY KEY, Documents INTEGER, ReservedD INTEGER, PreReservedD INTEGER, GRArticleIDs TEXT);
 CREATE TABLE DPInventoryBRow (ID INTEGER PRIMARY KEY, IDDPInventoryB INTEGER, IDGRArticle INTEGER, IDDRStore INTEGER, TotalQuantity DECIMAL,
