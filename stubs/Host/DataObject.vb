@@ -178,6 +178,8 @@ Public Class HostObject
                     Return Rows.Count
                 Case ISAFObjectAttributeEnum.safSaved
                     Return row IsNot Nothing AndAlso Not row.IsNew
+                Case ISAFObjectAttributeEnum.saDBRowsInfo
+                    Return mServer.RowsInfo(mType)
             End Select
             If row IsNot Nothing AndAlso row.Flags.ContainsKey(Attr) Then Return row.Flags(Attr)
             Return Nothing

@@ -23,7 +23,7 @@ Public Class HostForm
 
     ''' <summary>
     ''' Opens record ID of a type (0 = a new record, or a copy of CopyOf's document) and runs the
-    ''' form's script on it: a new record or copy gets AddNewDocument, an existing one WhenDocument.
+    ''' form's script on it: a new document or copy gets AddNewDocument, an existing one WhenDocument.
     ''' </summary>
     Public Sub New(Server As HostServer, SAFType As String, ID As Integer, Answers As Queue(Of Integer), Inputs As Dictionary(Of String, String), Optional ParentForm As HostForm = Nothing, Optional CopyOf As HostForm = Nothing)
         Me.Server = Server
@@ -74,7 +74,7 @@ Public Class HostForm
         Script.Doc_Activate()
         Script.Doc_Show()
         If Rows IsNot Nothing Then Script.SetRowOB(Rows)
-        CallScript(If(ID = 0, "AddNewDocument", "WhenDocument"))
+        If SAFServFunctions.isDocument(Server.SAFConnect, Server, SAFType) Then CallScript(If(ID = 0, "AddNewDocument", "WhenDocument"))
         For Each list As KeyValuePair(Of String, ValueTexts) In Proxy.CValuelists
             Dim items As New List(Of String)
             For Each vt As ValueText In list.Value
@@ -235,11 +235,18 @@ Public Class HostForm
         RetVal = CType(answer, SAFMsgBoxResult)
     End Sub
 
+    ''' <summary>
+    ''' The input box takes the queued inputs; a list the user picks from that got no input takes
+    ''' its default, else its first entry.
+    ''' </summary>
     Private Sub Proxy_DoInputBox(Params As ISAFParams, Buttons As SAFMsgBoxStyle, Title As String, ByRef RetVal As Boolean) Handles Proxy.DoInputBox
         For Each key As String In mInputs.Keys
             SAFServFunctions.ParamsValue(Params, key) = mInputs(key)
         Next
         mInputs.Clear()
+        For Each p As ISAFParams In Params
+            If TypeOf p.Value Is Array Then p.Value = If(CStr(SAFServFunctions.ParamsValue(p, "DefaultValue")) <> "", SAFServFunctions.ParamsValue(p, "DefaultValue"), DirectCast(p.Value, Array).GetValue(0))
+        Next
         RetVal = NextAnswer(MsgBoxResult.Ok) <> MsgBoxResult.Cancel
         Server.Show("input: " & Title & " " & HostServer.Describe(Params) & " -> " & If(RetVal, "OK", "Cancel"))
     End Sub
@@ -260,6 +267,7 @@ Public Class HostForm
 
     Private Sub Proxy_DoCmdExecute(Cmd As String, Posted As Boolean, Param As Object, ByRef Result As Boolean) Handles Proxy.DoCmdExecute
         Server.Show("command: " & Cmd)
+        If Cmd = "cmdViewRefreshAll" AndAlso DocData.Filter <> "" Then ShowFiltered()
         Result = If(Cmd = "cmdDataSave", Save(), True)
     End Sub
 
@@ -277,6 +285,14 @@ Public Class HostForm
 
     Private Sub Proxy_DoRefreshRow() Handles Proxy.DoRefreshRow
         Server.Show("refresh row")
+    End Sub
+
+    ''' <summary>The list view of a register under its filter ("{…}" holds plain SQL): the IDs it lets through.</summary>
+    Private Sub ShowFiltered()
+        Server.Show("filter: " & DocData.Filter)
+        Dim where As String = DocData.Filter.Replace("{", "(").Replace("}", ")")
+        Dim shown As HostObject = DirectCast(Server.InitObject("SELECT ID FROM " & HostDatabase.QuoteName(SAFType) & " WHERE " & where & " ORDER BY ID"), HostObject)
+        Server.Show("list: " & Join(shown.Rows.ConvertAll(Function(r) CStr(r.Values("ID"))).ToArray(), ", "))
     End Sub
 
     Private Sub Proxy_DoOnNewRow(ByRef RetVal As Boolean) Handles Proxy.DoOnNewRow
@@ -347,6 +363,7 @@ Public Class HostForm
 
     Private Sub Proxy_DoShowForm(FormID As Object, Filter As String, Order As String, Linked As Boolean, DataOB As ISAFObject, OpenMode As String) Handles Proxy.DoShowForm
         Server.Show("show form " & CStr(FormID) & If(Filter = "", "", " filter " & Filter) & If(OpenMode = "", "", " mode " & OpenMode))
+        If TypeOf DataOB Is HostObject Then Server.ShowRows("", DirectCast(DataOB, HostObject))
     End Sub
 
     ' The host's services that can't be had here (reports, mail, plugins, registries, Excel, the

@@ -113,10 +113,10 @@ Public Class HostSession
                         mOutput.WriteLine(name & " = " & Show(ob(field)))
                     Next
                 Case "show"
-                    ShowObject(Form.SAFType, Form.DocData)
-                    If Form.Rows IsNot Nothing Then ShowObject(Form.RowName, Form.Rows)
+                    Server.ShowRows(Form.SAFType, Form.DocData)
+                    If Form.Rows IsNot Nothing Then Server.ShowRows(Form.RowName, Form.Rows)
                 Case "sql"
-                    If HostServer.IsQuery(rest) Then ShowObject("", DirectCast(Server.InitObject(rest), HostObject)) Else Server.Database.Execute(rest)
+                    If HostServer.IsQuery(rest) Then Server.ShowRows("", DirectCast(Server.InitObject(rest), HostObject)) Else Server.Database.Execute(rest)
                 Case "new"
                     Dim a() As String = Tokens(rest)
                     Dim factory As String = Left(a(1), Math.Max(InStr(a(1), ".") - 1, 0))
@@ -170,17 +170,6 @@ Public Class HostSession
         If TypeOf Value Is String OrElse Value.GetType().IsPrimitive Then Return CStr(Value)
         Return TypeName(Value)
     End Function
-
-    Private Sub ShowObject(Title As String, OB As HostObject)
-        If Title <> "" Then mOutput.WriteLine("[" & Title & "]")
-        For i As Integer = 0 To OB.Rows.Count - 1
-            Dim parts As New List(Of String)
-            For Each entry As KeyValuePair(Of String, Object) In OB.Rows(i).Values
-                If entry.Value IsNot Nothing AndAlso CStr(entry.Value) <> "" Then parts.Add(entry.Key & "=" & Show(entry.Value))
-            Next
-            mOutput.WriteLine(If(OB.Rows.Count > 1, (i + 1) & ": ", "") & Join(parts.ToArray(), ", "))
-        Next
-    End Sub
 End Class
 
 ''' <summary>

@@ -23,6 +23,18 @@ Public Class HostServer
         mOutput.WriteLine(Text)
     End Sub
 
+    ''' <summary>Prints the rows of a data object, one a line, with their filled fields.</summary>
+    Public Sub ShowRows(Title As String, OB As HostObject)
+        If Title <> "" Then Show("[" & Title & "]")
+        For i As Integer = 0 To OB.Rows.Count - 1
+            Dim parts As New List(Of String)
+            For Each entry As KeyValuePair(Of String, Object) In OB.Rows(i).Values
+                If entry.Value IsNot Nothing AndAlso HostSession.Show(entry.Value) <> "" Then parts.Add(entry.Key & "=" & HostSession.Show(entry.Value))
+            Next
+            Show(If(OB.Rows.Count > 1, (i + 1) & ": ", "") & Join(parts.ToArray(), ", "))
+        Next
+    End Sub
+
     Public Shared Function Params(ParamArray NamesAndValues() As Object) As ISAFParams
         Dim p As New SAFParams()
         For i As Integer = 0 To UBound(NamesAndValues) Step 2
@@ -37,7 +49,7 @@ Public Class HostServer
         Dim parts As New List(Of String)
         For Each item As ISAFParams In P
             Dim inner As String = Describe(item)
-            parts.Add(item.Name & "=" & CStr(item.Value) & If(inner = "", "", "[" & inner & "]"))
+            parts.Add(item.Name & "=" & If(TypeOf item.Value Is Array, Join(Array.ConvertAll(DirectCast(item.Value, Object()), Function(v) CStr(v)), "|"), HostSession.Show(item.Value)) & If(inner = "", "", "[" & inner & "]"))
         Next
         Return Join(parts.ToArray(), " ")
     End Function
@@ -47,6 +59,27 @@ Public Class HostServer
         Dim t As DataTable = Database.Query("SELECT TableName FROM SAFLink WHERE LinkName = @LinkName", Params("LinkName", LinkName))
         If t.Rows.Count > 0 Then Return CStr(t.Rows(0)(0))
         Return LinkName
+    End Function
+
+    ''' <summary>
+    ''' The tables whose records point to records of a table (through an ID<table> field), as rows
+    ''' of (table, field, True for rows of documents: a table with IDDoc or DocDate); Nothing for none.
+    ''' </summary>
+    Public Function RowsInfo(Table As String) As Object(,)
+        Dim found As New List(Of Object())
+        For Each t As DataRow In Database.Query("SELECT name FROM sqlite_master WHERE type = 'table' ORDER BY name").Rows
+            Dim cols As List(Of String) = Database.Columns(CStr(t(0)))
+            Dim link As String = cols.Find(Function(c) String.Equals(c, "ID" & Table, StringComparison.OrdinalIgnoreCase))
+            If link IsNot Nothing Then found.Add({CStr(t(0)), link, cols.Exists(Function(c) c.Equals("IDDoc", StringComparison.OrdinalIgnoreCase) OrElse c.Equals("DocDate", StringComparison.OrdinalIgnoreCase))})
+        Next
+        If found.Count = 0 Then Return Nothing
+        Dim info(found.Count - 1, 2) As Object
+        For i As Integer = 0 To found.Count - 1
+            For j As Integer = 0 To 2
+                info(i, j) = found(i)(j)
+            Next
+        Next
+        Return info
     End Function
 
     ''' <summary>The row that a link field's ID points to, or Nothing.</summary>
@@ -187,7 +220,7 @@ Public Class HostConnect
 
     ''' <summary>The user's option from SAFUserOption, else the global one (user 0), else the default.</summary>
     Public Function GetUserOption(UserID As Integer, Section As String, Key As String, Optional DefaultValue As Object = Nothing, Optional UseCache As Boolean = True) As Object Implements ISAFConnect.GetUserOption
-        Dim t As DataTable = mServer.Database.Query("SELECT OptValue FROM SAFUserOption WHERE Section = @Section AND OptKey = @Key AND IDSAFUser IN (0, @User) ORDER BY IDSAFUser DESC",
+        Dim t As DataTable = mServer.Database.Query("SELECT OptValue FROM SAFUserOption WHERE Category = @Section AND Name = @Key AND IDSAFUser IN (0, @User) ORDER BY IDSAFUser DESC",
                                                      HostServer.Params("Section", Section, "Key", Key, "User", UserID))
         If t.Rows.Count = 0 Then Return DefaultValue
         Return HostDatabase.FromDb(t.Rows(0)(0))

@@ -3,7 +3,8 @@
 -- need. Text that the scripts compare without regard to case is COLLATE NOCASE.
 
 -- The host's own tables: options, translations, table information, link names, users.
-CREATE TABLE SAFUserOption (IDSAFUser INTEGER, Section TEXT COLLATE NOCASE, OptKey TEXT COLLATE NOCASE, OptValue);
+CREATE TABLE SAFUserOption (IDSAFUser INTEGER, Category TEXT COLLATE NOCASE, Name TEXT COLLATE NOCASE, OptValue);
+CREATE TABLE SAFOptionList (Category TEXT COLLATE NOCASE, Name TEXT COLLATE NOCASE, TableName TEXT COLLATE NOCASE, Type TEXT);
 CREATE TABLE SAFTranslation (SAFKey TEXT COLLATE NOCASE PRIMARY KEY, Text TEXT);
 CREATE TABLE SAFTableInfo (TableName TEXT COLLATE NOCASE PRIMARY KEY, isDocument INTEGER, isRegister INTEGER, SystemTable INTEGER);
 CREATE TABLE SAFLink (LinkName TEXT COLLATE NOCASE PRIMARY KEY, TableName TEXT);
@@ -42,7 +43,7 @@ CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEX
 CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRUnit INTEGER, IDGRTax INTEGER,
   IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
   CompletionTypeOut TEXT COLLATE NOCASE, IDGRArticlePriceCat INTEGER, MnQuantity DECIMAL, ContentQuantity DECIMAL,
-  IDRealAccount INTEGER, IDExpenseAccount INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, Country TEXT, NetMass DECIMAL, IDDRIntrCNCode INTEGER, IDGRCompany INTEGER, Cost DECIMAL);
+  IDRealAccount INTEGER, IDExpenseAccount INTEGER, Record_State TEXT COLLATE NOCASE DEFAULT '', IDGRDepartment INTEGER, IDGRProject INTEGER, Country TEXT, NetMass DECIMAL, IDDRIntrCNCode INTEGER, IDGRCompany INTEGER, Cost DECIMAL);
 CREATE TABLE DRIntrCNCode (ID INTEGER PRIMARY KEY, Code TEXT, IDGRUnit INTEGER);
 CREATE TABLE GRArticleCat (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
 CREATE TABLE GRBarCode (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, IDGRArticle INTEGER, IDGRUnit INTEGER, ContentQuantity DECIMAL);
@@ -102,7 +103,7 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeri
   RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
-  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, Memo TEXT);
 CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
   UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, AmountBase DECIMAL, AmountRef DECIMAL,
@@ -137,7 +138,7 @@ CREATE TABLE SDConsignmD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSe
   RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
-  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, Memo TEXT);
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, Memo TEXT);
 CREATE TABLE DDStoreDRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
   UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, AmountBase DECIMAL, AmountRef DECIMAL,
@@ -178,6 +179,13 @@ INSERT INTO GRCommentFiles VALUES (1, 1, 1, 2, '', 'Delivery note');
 CREATE TABLE DPInventoryB (ID INTEGER PRIMARY KEY, Documents INTEGER, ReservedD INTEGER, PreReservedD INTEGER, GRArticleIDs TEXT);
 CREATE TABLE DPInventoryBRow (ID INTEGER PRIMARY KEY, IDDPInventoryB INTEGER, IDGRArticle INTEGER, IDDRStore INTEGER, TotalQuantity DECIMAL,
   PreReservedQuantity DECIMAL);
+
+-- Reports, penalty rows of invoices, and the host's log.
+CREATE TABLE GRReport (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, SAFType TEXT COLLATE NOCASE);
+CREATE TABLE SDInvoiceRowPenalty (ID INTEGER PRIMARY KEY, IDSDInvoiceRow INTEGER, IDSourceDoc INTEGER, PenaltyDate DATETIME, Amount DECIMAL);
+CREATE TABLE SAFLog (ID INTEGER PRIMARY KEY, TS DATETIME, Action INTEGER, Description TEXT, SAFType TEXT, RecID INTEGER, Name TEXT, IDSAFUser INTEGER);
+INSERT INTO GRReport VALUES (1, 'INVOICE', 'SDInvoice'), (2, 'PREPAY', 'SDInvoice');
+INSERT INTO GRCompContPerson VALUES (1, 2, 'Ann Acme', 'C100=3012', 1, 1), (2, 2, 'Bob Acme', 'C200=2001', 0, 1);
 
 -- Payments against documents, which document was made from which, and the accounting years.
 CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDSourceDoc INTEGER, AmountBase DECIMAL);

@@ -1,0 +1,73 @@
+''' <summary>J22–J25, J29: the menu commands client card, prepayment invoice, archive, unused records, interest note.</summary>
+Public Class MenuTests
+
+    Private Shared Function Header(host As HostRun, field As String) As Object
+        Return host.Form.DocData(field)
+    End Function
+
+    <Fact>
+    Public Sub AClientCard_SetsTheCustomerAndContact()
+        Dim host As New HostRun("UPDATE SDInvoice SET IDGRCompany = 1, IDPartner = 1")
+        host.Run("open SDInvoice 1", "input Client card=C100=3012", "call ClientCard")
+        Assert.Equal(2, Header(host, "IDGRCompany"))
+        Assert.Equal(1, Header(host, "IDGRCompContPerson"))
+        Assert.Equal("Acme Corp", Header(host, "CompanyName"))
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownCard_ChangesNothing_AndAnExpiredOneIsTold()
+        Dim host As New HostRun("UPDATE SDInvoice SET IDGRCompany = 1, IDPartner = 1")
+        Dim shown As String = host.Run("open SDInvoice 1", "input Client card=NOPE", "call ClientCard")
+        Assert.Contains("message: Client card does not exist", shown)
+        Assert.Equal(1, Header(host, "IDGRCompany"))
+        Assert.Contains("message: Client card has expired", host.Run("input Client card=C200=2001", "call ClientCard"))
+    End Sub
+
+    <Fact>
+    Public Sub APrepaymentInvoice_PrintsWithTheChosenReport()
+        Dim host As New HostRun("INSERT INTO SDInvoice (ID, SourceDocNo, DocDate, TotalAmountBase, APInvoice) VALUES (9, 'AP-9', '2026-11-20', 12, 1)",
+                                "INSERT INTO GDocRel VALUES (1, 'SDConsignmD', 2, 'SDInvoice', 9)")
+        Dim shown As String = host.Run("open SDConsignmD 2", "input Report form=PREPAY", "call PrintAPInvoice")
+        Assert.Contains("Prepayment invoice=AP-9", shown)
+        Assert.Contains("print report 2", shown)
+        Assert.Contains("PrintAPInvoice = True", shown)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutALinkedPrepaymentInvoice_ItIsTold()
+        Dim host As New HostRun()
+        Dim shown As String = host.Run("open SDConsignmD 2", "call PrintAPInvoice")
+        Assert.Contains("message: No prepayment invoices", shown)
+        Assert.DoesNotContain("print report", shown)
+    End Sub
+
+    <Fact>
+    Public Sub ArchivingRecords_MarksAndLogsThemAfterYes_AndOnlyThen()
+        Dim host As New HostRun()
+        host.Run("open GRArticle 1", "answer 7", "call ArchiveRecords")
+        Assert.Contains("count=0", host.Run("sql SELECT 'count=' || Count(*) FROM GRArticle WHERE Record_State = 'A'"))
+        host.Run("answer 6", "call ArchiveRecords")
+        Assert.Contains("Record_State=A", host.Run("sql SELECT Record_State FROM GRArticle WHERE ID = 1"))
+        Assert.Contains("Description=archive record, SAFType=GRArticle, RecID=1, Name=PEN", host.Run("sql SELECT * FROM SAFLog"))
+    End Sub
+
+    <Fact>
+    Public Sub UnusedRecords_AreTheOnesWithoutStockOrDocuments()
+        Dim host As New HostRun("UPDATE DCurBalanceStore SET Quantity = 0, AmountBase = 0 WHERE IDGRArticle = 2",
+                                "INSERT INTO SDInvoice (ID, DocDate) VALUES (7, '2025-05-01')", "INSERT INTO SDInvoiceRow (ID, IDDoc, IDGRArticle) VALUES (7, 7, 2)")
+        Assert.Contains("list: 2, 3", host.Run("open GRArticle 1", "input Date=2026-01-01", "call FilterUnused"))
+        Assert.Contains("list: 3" & Environment.NewLine, host.Run("open GRArticle 1", "call FilterUnused"))
+        Assert.DoesNotContain("list:", host.Run("open GRArticle 1", "answer 2", "call FilterUnused"))
+    End Sub
+
+    <Fact>
+    Public Sub TheInterestNote_ListsThePenaltyRowsOfTheInvoice()
+        Dim host As New HostRun("INSERT INTO SDInvoiceRowPenalty VALUES (1, 1, 0, '2026-12-20', 1.5), (2, 0, 1, '2026-12-21', 2.5), (3, 0, 7, '2026-12-22', 9)")
+        Dim shown As String = host.Run("open SDInvoice 1", "call InterestNoteInfo")
+        Assert.Contains("show form SAFViivisArveRead", shown)
+        Assert.Contains("Amount=1.5", shown)
+        Assert.Contains("Amount=2.5", shown)
+        Assert.DoesNotContain("Amount=9", shown)
+    End Sub
+
+End Class
