@@ -136,7 +136,7 @@ Partial Public Class DocFunc
             ' currency) counting as 1. Example: price 10, CurRate 2 gives Cost 20. Price is
             ' converted into the document currency: a price in base currency 100 at document rate
             ' 4 becomes 25.
-            _SAFConnect.ExecuteSQL("UPDATE " & lTmpProductionCostTab & " SET Price = case IDGRCurrency when " & xCur & " then Price when " & _baseCurrencyID & " then Price / " & SQLDouble(If(xCur = _refCurrencyID, xRateRef, xRate)) & " when  " & _refCurrencyID & " then Price * " & SQLDouble(xRateRef) & If(xCur = _baseCurrencyID, "", " / " & SQLDouble(xRate)) & " else Price * " & SQLDouble(xCases) & If(xCur = _baseCurrencyID, "", If(xCur = _refCurrencyID, " / " & SQLDouble(xRateRef), " / " & SQLDouble(xRate))) & " end, Cost = Price * (case when CurRate = 0 then 1 else CurRate end)")
+            _SAFConnect.ExecuteSQL("UPDATE " & lTmpProductionCostTab & " SET Price = case IDGRCurrency when " & xCur & " then Price when " & _baseCurrencyID & " then Price / " & SQLDouble(If(xCur = _refCurrencyID, xRateRef, xRate)) & " when  " & _refCurrencyID & " then Price * " & SQLDouble(xRateRef) & If(xCur = _baseCurrencyID, "", " / " & SQLDouble(xRate)) & " else Price * CurRate" & If(xCur = _baseCurrencyID, "", If(xCur = _refCurrencyID, " / " & SQLDouble(xRateRef), " / " & SQLDouble(xRate))) & " end, Cost = Price * (case when CurRate = 0 then 1 else CurRate end)")
         End If
         If _docType = "PDReceiptD" Then
             xRObj = SAFServer.InitObject("SELECT IDGRPriceList FROM PDReceiptD WHERE ID = " & CStr(pID), , , , SAFRecordSetType.Snapshot)

@@ -162,7 +162,7 @@ Err:
 		If Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsMsg), CType(4, SAFTypeLibNET.SAFMsgBoxStyle), "", Nothing) = CType(6, SAFTypeLibNET.SAFMsgBoxResult) Then
 			Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsStatus))
 			If Not DDStoreInBrowse AndAlso Doc.SelBookmarks.Count > 1 Then
-				For Each r In Doc.SelBookmarks
+				For Each r As Object In Doc.SelBookmarks
 					DocData.Bookmark = r
 					If CInt(DocData.Field("IsCertified")) = 0 Then DocProductionCost(CInt(DocData.Field("ID")))
 				Next

@@ -71,3 +71,83 @@ Public Class MenuTests
     End Sub
 
 End Class
+
+''' <summary>J26–J28: percent discounts, production costs, adding articles from the article form.</summary>
+Public Class RowMenuTests
+
+    Private Shared Function Row(host As HostRun, field As String) As Decimal
+        Return CDec(host.Form.Rows(field))
+    End Function
+
+    <Fact>
+    Public Sub APercent_ChangesTheRowsAmountsAndPrices_AndTheTotalsFollow()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "row 1", "input Percent=-10", "call ComputePercentAmount")
+        Assert.Equal(22.5D, Row(host, "Amount"))
+        Assert.Equal(2.25D, Row(host, "Price"))
+        Assert.Equal(27D, CDec(host.Form.DocData("TotalAmount")))
+    End Sub
+
+    <Fact>
+    Public Sub ThePriceListVariant_RepricesFromTheListPrice()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "row 1", "input Percent=-10", "call ComputePercentAmount", "input Percent=10", "call ComputePercentPricelist")
+        Assert.Equal(2.75D, Row(host, "Price"))
+        Assert.Equal(27.5D, Row(host, "Amount"))
+        Assert.Equal(10D, Row(host, "DiscountPercent"))
+    End Sub
+
+    <Fact>
+    Public Sub CancelOrNoCurrentRow_ChangesNothing()
+        Dim host As New HostRun()
+        Assert.Contains("ComputePercentAmount = False", host.Run("open SDInvoice 1", "row 1", "answer 2", "call ComputePercentAmount"))
+        Assert.Equal(25D, Row(host, "Amount"))
+        Assert.Contains("ComputePercentPricelist = False", host.Run("row 2", "call ComputePercentPricelist"))
+    End Sub
+
+    <Fact>
+    Public Sub ProductionCosts_RefuseACertifiedDocument()
+        Dim host As New HostRun("UPDATE SDConsignmD SET IsCertified = 1")
+        Dim shown As String = host.Run("open SDConsignmD 2", "call ComputeProductionCosts")
+        Assert.Contains("message: A certified document cannot be changed", shown)
+        Assert.DoesNotContain("lock", shown)
+    End Sub
+
+    <Fact>
+    Public Sub AMissingCurrencyRate_StopsTheRun_AndUnlocks()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GDocument', 'ConvertPriceListCurrency', 1)", "INSERT INTO GRCurrency VALUES (2, 'USD', 'Dollar')",
+                                "INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'USD', 0, 0, 0, 2, '2020-01-01', '2099-12-31')",
+                                "INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit) VALUES (30, 3, 1, 2, '2020-01-01', 1)",
+                                "UPDATE DDStoreDRow SET ArticleType = 'P'")
+        Dim shown As String = host.Run("open SDConsignmD 2", "answer 6", "call ComputeProductionCosts")
+        Assert.Contains("message: Currency rate is missing (USD)", shown)
+        Assert.Contains("unlock", shown)
+        Assert.Contains("count=0", host.Run("sql SELECT 'count=' || Count(*) FROM SAFLock"))
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentLockedByAnotherUser_IsNotCosted()
+        Dim host As New HostRun("INSERT INTO SAFLock VALUES ('SDConsignmD', 2, 2)")
+        Dim shown As String = host.Run("open SDConsignmD 2", "answer 6", "call ComputeProductionCosts")
+        Assert.Contains("message: Production costs cannot be found: document S-1 is locked by user Other User", shown)
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesChosenInTheArticleForm_BecomeRowsOfTheDocument()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'ProductAddForm', 5)")
+        Dim shown As String = host.Run("open SDInvoice 1", "call ShowAddArticles", "call AddArtToDocument", "back")
+        Assert.Contains("opened GRArticle 1 (GRArticle (INV, Acme Corp, ", shown)
+        Assert.Equal(2, host.Form.Rows.Count)
+        Assert.Equal("Ball pen", host.Form.Rows("Name"))
+        Assert.Equal(2.5D, Row(host, "Amount"))
+    End Sub
+
+    <Fact>
+    Public Sub ALockedDocument_GetsNoArticles()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'ProductAddForm', 5)", "INSERT INTO SAFLock VALUES ('SDInvoice', 1, 2)")
+        Dim shown As String = host.Run("open SDInvoice 1", "call ShowAddArticles", "call AddArtToDocument", "back")
+        Assert.Contains("message: Can't add articles - destination document is locked!", shown)
+        Assert.Equal(1, host.Form.Rows.Count)
+    End Sub
+
+End Class

@@ -12,6 +12,8 @@ Public Class HostForm
     Public ReadOnly SAFType As String
     Public DocData As HostObject
     Public ReadOnly RowName As String
+    ''' <summary>The form that opened this one, or Nothing.</summary>
+    Public ReadOnly ParentForm As HostForm
     Public ReadOnly MenuItems As New List(Of String)
     Public ReadOnly UIProperties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
     Public Selection As New List(Of Integer)
@@ -43,6 +45,7 @@ Public Class HostForm
         If RowName <> "" AndAlso Server.Database.Columns(RowName) Is Nothing Then RowName = ""
 
         Proxy = CType(CreateObject("SAFSBEproxy_NET.SAFSBEproxy"), SAFSBEproxy)
+        Me.ParentForm = ParentForm
         If ParentForm IsNot Nothing Then Proxy.Parent = ParentForm.Proxy
         Dim form As New ISAFUIObject
         AddHandler form.PropertiesGet, Sub(name As String, ByRef value As Object) value = If(UIProperties.ContainsKey(name), UIProperties(name), Nothing)
@@ -347,8 +350,10 @@ Public Class HostForm
             Case "IsAddNew"
                 Value = DocData.CurrentRow IsNot Nothing AndAlso DocData.CurrentRow.IsNew
             Case "IsEditable"
-                Value = True
-            Case "IsGrid", "IsLockedByNoAutoEdit", "IsChanged"
+                Value = Locker() = 0
+            Case "IsLockedByNoAutoEdit"
+                Value = Locker() <> 0
+            Case "IsGrid", "IsChanged"
                 Value = False
         End Select
     End Sub
@@ -361,9 +366,28 @@ Public Class HostForm
         mSettings(sKey) = vVal
     End Sub
 
+    ''' <summary>The other user who holds this document's edit lock, or 0.</summary>
+    Private Function Locker() As Integer
+        Return DirectCast(Server.SAFConnect, HostConnect).LockedBy(SAFType, CInt(If(DocData("ID"), 0)))
+    End Function
+
+    ''' <summary>A form this form opens: the user goes on in that form.</summary>
+    Public Event Opened(Form As HostForm)
+
+    ''' <summary>
+    ''' A form the script opens: its rows are listed when it shows a data object; a form of the
+    ''' data's forms (SAFForms, by ID or type) opens on its first record as a child of this form.
+    ''' </summary>
     Private Sub Proxy_DoShowForm(FormID As Object, Filter As String, Order As String, Linked As Boolean, DataOB As ISAFObject, OpenMode As String) Handles Proxy.DoShowForm
         Server.Show("show form " & CStr(FormID) & If(Filter = "", "", " filter " & Filter) & If(OpenMode = "", "", " mode " & OpenMode))
-        If TypeOf DataOB Is HostObject Then Server.ShowRows("", DirectCast(DataOB, HostObject))
+        If TypeOf DataOB Is HostObject Then
+            Server.ShowRows("", DirectCast(DataOB, HostObject))
+            Exit Sub
+        End If
+        Dim form As ISAFObject = Server.SAFConnect.Execute("SELECT SAFType FROM SAFForms WHERE CAST(ID AS TEXT) = @Form OR SAFType = @Form", HostServer.Params("Form", CStr(FormID)))
+        If form.EOF Then Exit Sub
+        Dim first As ISAFObject = Server.InitObject("SELECT Min(ID) AS ID FROM " & HostDatabase.QuoteName(CStr(form("SAFType"))))
+        RaiseEvent Opened(New HostForm(Server, CStr(form("SAFType")), CInt(If(first("ID"), 0)), mAnswers, mInputs, Me))
     End Sub
 
     ' The host's services that can't be had here (reports, mail, plugins, registries, Excel, the

@@ -4,7 +4,7 @@
 '
 '   SAFHost.exe DATA.sql [SCRIPT]
 '
-' Commands: open TYPE [ID] | copy | row [PART] N | newrow | delete | files | drop FILE [SENDER] |
+' Commands: open TYPE [ID] | copy | back | row [PART] N | newrow | delete | files | drop FILE [SENDER] |
 ' delfile KEY | set FIELD VALUE | call NAME [ARGS] | answer N |
 ' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | cell PROPERTY VALUE
 ' (of Doc.Cell, as the form defines the cell) | new NAME PROGID | new NAME OBJECT.MEMBER [ARGS] |
@@ -39,13 +39,11 @@ Public Class HostSession
             Select Case LCase(words(0))
                 Case "open"
                     Dim a() As String = Split(rest, " ")
-                    Form = New HostForm(Server, a(0), If(a.Length > 1, CInt(a(1)), 0), mAnswers, mInputs)
-                    Objects("Doc") = Form.Proxy
-                    Objects("SAFServer") = Server
+                    Show(New HostForm(Server, a(0), If(a.Length > 1, CInt(a(1)), 0), mAnswers, mInputs))
                 Case "copy"
-                    Form = New HostForm(Server, Form.SAFType, 0, mAnswers, mInputs, CopyOf:=Form)
-                    Objects("Doc") = Form.Proxy
-                    Objects("SAFServer") = Server
+                    Show(New HostForm(Server, Form.SAFType, 0, mAnswers, mInputs, CopyOf:=Form))
+                Case "back"
+                    Show(Form.ParentForm)
                 Case "row"
                     Dim a() As String = Split(rest, " ")
                     If a.Length = 1 Then
@@ -136,6 +134,14 @@ Public Class HostSession
             Loop
             mOutput.WriteLine("error: " & inner.Message)
         End Try
+    End Sub
+
+    ''' <summary>The form the user works in; forms it opens become the current form in turn.</summary>
+    Private Sub Show(NewForm As HostForm)
+        Form = NewForm
+        Objects("Doc") = Form.Proxy
+        Objects("SAFServer") = Server
+        AddHandler Form.Opened, AddressOf Show
     End Sub
 
     ''' <summary>Numbers (with a dot) as Decimal, yyyy-MM-dd as a date, anything else as text.</summary>

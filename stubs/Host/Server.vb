@@ -3,6 +3,7 @@
 ' (SAFUserOption, SAFTranslation, SAFTableInfo); link names that are not table names map to
 ' their table through SAFLink. Licence checks stay in force: there is never a licence.
 Imports System.Data
+Imports Mellaria.SAF.ServFunctions
 
 Public Class HostServer
     Implements ISAFServer
@@ -235,10 +236,33 @@ Public Class HostConnect
     End Sub
 
     ''' <summary>A SELECT with @parameters gives its rows; Lock and UnLock always succeed (one user).</summary>
+    ''' <summary>
+    ''' A SELECT with @parameters gives its rows. Lock takes the edit lock of a record (ID/1,
+    ''' SAFType) unless another user holds it (SAFLock): then it answers False with that user's
+    ''' IDSAFUser. UnLock gives the user's lock back.
+    ''' </summary>
     Public Function Execute(Command As String, Params As ISAFParams) As Object Implements ISAFConnect.Execute
         If HostServer.IsQuery(Command) Then Return New HostObject(mServer, "", Command, Params)
         mServer.Show(LCase(Command) & " " & HostServer.Describe(Params))
+        Dim record As ISAFParams = HostServer.Params("SAFType", SAFServFunctions.ParamsValue(Params, "SAFType"), "ID", SAFServFunctions.ParamsValue(Params, "ID", "1"), "User", UserID)
+        Select Case LCase(Command)
+            Case "lock"
+                Dim holder As Integer = LockedBy(CStr(SAFServFunctions.ParamsValue(record, "SAFType")), CInt(SAFServFunctions.ParamsValue(record, "ID")))
+                If holder <> 0 Then
+                    SAFServFunctions.ParamsValue(Params, "IDSAFUser") = holder
+                    Return False
+                End If
+                mServer.Database.Execute("INSERT INTO SAFLock (SAFType, RecID, IDSAFUser) VALUES (@SAFType, @ID, @User)", record)
+            Case "unlock"
+                mServer.Database.Execute("DELETE FROM SAFLock WHERE SAFType = @SAFType AND RecID = @ID AND IDSAFUser = @User", record)
+        End Select
         Return True
+    End Function
+
+    ''' <summary>The other user who holds the edit lock of a record, or 0.</summary>
+    Public Function LockedBy(SAFType As String, ID As Integer) As Integer
+        Dim t As DataTable = mServer.Database.Query("SELECT IDSAFUser FROM SAFLock WHERE SAFType = @SAFType AND RecID = @ID AND IDSAFUser <> @User", HostServer.Params("SAFType", SAFType, "ID", ID, "User", UserID))
+        Return If(t.Rows.Count = 0, 0, CInt(t.Rows(0)(0)))
     End Function
 
     Public Sub WriteLog(Action As LogActionEnum, ObjectName As String, ObjectID As Integer, Text As String, Info As String, Optional LogDate As Object = Nothing) Implements ISAFConnect.WriteLog

@@ -8,16 +8,20 @@ CREATE TABLE SAFOptionList (Category TEXT COLLATE NOCASE, Name TEXT COLLATE NOCA
 CREATE TABLE SAFTranslation (SAFKey TEXT COLLATE NOCASE PRIMARY KEY, Text TEXT);
 CREATE TABLE SAFTableInfo (TableName TEXT COLLATE NOCASE PRIMARY KEY, isDocument INTEGER, isRegister INTEGER, SystemTable INTEGER);
 CREATE TABLE SAFLink (LinkName TEXT COLLATE NOCASE PRIMARY KEY, TableName TEXT);
+CREATE TABLE SAFLock (SAFType TEXT COLLATE NOCASE, RecID INTEGER, IDSAFUser INTEGER);
+CREATE TABLE SAFForms (ID INTEGER PRIMARY KEY, SAFType TEXT COLLATE NOCASE, Name TEXT);
+INSERT INTO SAFForms VALUES (5, 'GRArticle', 'Articles');
 CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, IDDRStore INTEGER, IDEREmployee INTEGER);
 
-INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1, 4);
+INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1, 4), (2, 'Other User', 1, 1, 0);
 INSERT INTO SAFLink VALUES ('Partner', 'GRCompany'), ('SenderStore', 'DRStore'), ('ReceiverStore', 'DRStore'),
   ('Owner', 'GRCompany'), ('PartnerBAcc', 'GRBankAccount'), ('OwnerBAcc', 'GRBankAccount');
 INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDConsignmD', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
   ('GRCompany', 0, 1, 0), ('GRUnit', 0, 1, 0), ('GRTax', 0, 1, 0), ('DRStore', 0, 1, 0), ('GRPriceList', 0, 1, 0);
 INSERT INTO SAFTranslation VALUES ('SDInvoice', 'Sales invoice'), ('Err_CurRateMissing', 'Currency rate is missing'),
   ('Err_DocDateMissing', 'Document date is missing'), ('Err_DocInClosedPeriod', 'Document date is in a closed period'),
-  ('Err_DealDateMissing', 'Deal date is missing'), ('Err_DealDateOutOfRange', 'Deal date is out of range');
+  ('Err_DealDateMissing', 'Deal date is missing'), ('Err_DealDateOutOfRange', 'Deal date is out of range'),
+  ('Err_ChangeCertifiedDoc', 'A certified document cannot be changed');
 INSERT INTO SAFUserOption VALUES (0, 'GRCurrency', 'BaseCurrency', 1);
 
 -- Registers.
@@ -103,7 +107,7 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeri
   RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
-  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, Memo TEXT);
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, IsCertified INTEGER DEFAULT 0, Memo TEXT);
 CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
   UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, AmountBase DECIMAL, AmountRef DECIMAL,
@@ -138,7 +142,7 @@ CREATE TABLE SDConsignmD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSe
   RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
-  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, Memo TEXT);
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, IsCertified INTEGER DEFAULT 0, Memo TEXT);
 CREATE TABLE DDStoreDRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
   UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, AmountBase DECIMAL, AmountRef DECIMAL,
@@ -163,9 +167,10 @@ INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionTy
   VALUES (1, 2, 1, 'Ball pen', 'G', '', 1, 4, 4, 25, 25, 100, 120, 48, 1, 1);
 
 -- Every document, as the scripts look documents up.
-CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, 'SDInvoice' AS DocName, SourceDocNo, DocDate, DocState, IDGRCompany,
-  IDPartner, TotalAmount, TotalAmountBase FROM SDInvoice UNION ALL SELECT ID, 'SDConsignmD', 'SDConsignmD', SourceDocNo, DocDate,
-  DocState, IDGRCompany, IDPartner, TotalAmount, TotalAmountBase FROM SDConsignmD;
+CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, 'SDInvoice' AS DocName, SourceDocNo, DocDate, DealDate, DocState,
+  IDGRCompany, IDPartner, IDGRCurrency, ExchangeRate, ExchangeRateRef, TotalAmount, TotalAmountBase FROM SDInvoice
+  UNION ALL SELECT ID, 'SDConsignmD', 'SDConsignmD', SourceDocNo, DocDate, DealDate, DocState, IDGRCompany, IDPartner, IDGRCurrency,
+  ExchangeRate, ExchangeRateRef, TotalAmount, TotalAmountBase FROM SDConsignmD;
 -- Files: the document's own file (IDSAFFile) and its comment rows (GRCommentFiles) of a file type.
 CREATE TABLE SAFFile (ID INTEGER PRIMARY KEY, Name TEXT, FileName TEXT, FilePath TEXT, FileData BLOB);
 CREATE TABLE GRCommentType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, SAFIndex TEXT COLLATE NOCASE, isfile INTEGER);
