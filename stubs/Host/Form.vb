@@ -156,6 +156,26 @@ Public Class HostForm
     End Sub
 
     ''' <summary>
+    ''' Before a field's lookup opens, the host makes that field the current cell and calls its
+    ''' criterion; it shows the filter the criterion set and the records of the lookup's table that
+    ''' the filter lets through, or the list the criterion handed over.
+    ''' </summary>
+    Public Sub Lookup(Name As String, Criterion As String)
+        Dim ob As HostObject = Target(Name)
+        Dim cell As New Cellinfo With {.xExpr = Name, .Expr = Name, .Value = ob(Name), .OldValue = ob(Name)}
+        Proxy.Cell = cell
+        Proxy.ActiveCell = cell
+        Server.Show(Criterion & " = " & HostSession.Show(CallScript(Criterion)))
+        If cell.ItemArray IsNot Nothing Then Server.Show("list: " & Join(Array.ConvertAll(DirectCast(cell.ItemArray, Object()), Function(v) CStr(v)), " | "))
+        Server.Show("filter: " & cell.LinkFilter)
+        Dim table As String = If(Name Like "ID?*", Server.LinkTable(Mid(Name, 3)), "")
+        If table <> "" AndAlso Server.Database.Columns(table) IsNot Nothing Then
+            Dim found As HostObject = DirectCast(Server.InitObject("SELECT ID FROM " & HostDatabase.QuoteName(table) & If(cell.LinkFilter = "", "", " WHERE " & cell.LinkFilter) & " ORDER BY ID"), HostObject)
+            Server.Show("records: " & Join(found.Rows.ConvertAll(Function(r) CStr(r.Values("ID"))).ToArray(), ", "))
+        End If
+    End Sub
+
+    ''' <summary>
     ''' The host calls a handler or menu function of the script by name. A field's V handler that
     ''' answers False refuses the value the user typed: the field gets its old value back (the row
     ''' and document checks VDocRow and VDocument refuse the row or the save instead).

@@ -5,7 +5,7 @@
 '   SAFHost.exe DATA.sql [SCRIPT]
 '
 ' Commands: open TYPE [ID] | copy | back | row [PART] N | newrow | delete | files | drop FILE [SENDER] |
-' delfile KEY | set FIELD VALUE | call NAME [ARGS] | answer N |
+' delfile KEY | lookup FIELD CRITERION | set FIELD VALUE | call NAME [ARGS] | answer N |
 ' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | cell PROPERTY VALUE
 ' (of Doc.Cell, as the form defines the cell) | new NAME PROGID | new NAME OBJECT.MEMBER [ARGS] |
 ' call NAME.MEMBER [ARGS] | let NAME.MEMBER [ARGS] VALUE. "Row.FIELD" names a field of the
@@ -52,6 +52,9 @@ Public Class HostSession
                     Else
                         DirectCast(Form.Proxy(a(0)), HostObject).MoveTo(CInt(a(1)) - 1)
                     End If
+                Case "lookup"
+                    Dim a() As String = Split(rest, " ")
+                    Form.Lookup(a(0), a(1))
                 Case "files"
                     Form.QueryFiles()
                 Case "drop"
@@ -72,8 +75,8 @@ Public Class HostSession
                     If Form.Proxy.Cell Is Nothing Then Form.Proxy.Cell = New Mellaria.SAF.ScriptProxy.Cellinfo
                     CallByName(Form.Proxy.Cell, a(0), CallType.Let, ParseValue(If(a.Length > 1, a(1), "")))
                 Case "call", "let"
-                    Dim a() As String = Tokens(rest)
-                    Dim args() As Object = Array.ConvertAll(a.Skip(1).ToArray(), Function(t) Argument(t))
+                    Dim a() As String = Split(rest, " ", 2)
+                    Dim args() As Object = Arguments(If(a.Length > 1, a(1), ""))
                     Dim shownArgs() As Object = DirectCast(args.Clone(), Object())
                     Dim result As Object = Nothing
                     If InStr(a(0), ".") = 0 Then
@@ -116,10 +119,10 @@ Public Class HostSession
                 Case "sql"
                     If HostServer.IsQuery(rest) Then Server.ShowRows("", DirectCast(Server.InitObject(rest), HostObject)) Else Server.Database.Execute(rest)
                 Case "new"
-                    Dim a() As String = Tokens(rest)
+                    Dim a() As String = Split(rest, " ", 3)
                     Dim factory As String = Left(a(1), Math.Max(InStr(a(1), ".") - 1, 0))
                     If Objects.ContainsKey(factory) Then
-                        Objects(a(0)) = CallByName(Objects(factory), Mid(a(1), Len(factory) + 2), CallType.Method, Array.ConvertAll(a.Skip(2).ToArray(), Function(t) Argument(t)))
+                        Objects(a(0)) = CallByName(Objects(factory), Mid(a(1), Len(factory) + 2), CallType.Method, Arguments(If(a.Length > 2, a(2), "")))
                     Else
                         Objects(a(0)) = CreateObject(a(1))
                     End If
@@ -148,7 +151,7 @@ Public Class HostSession
     Public Shared Function ParseValue(Text As String) As Object
         Dim d As Decimal, dt As Date
         If Text = "Nothing" Then Return Nothing
-        If Decimal.TryParse(Text, NumberStyles.Number, CultureInfo.InvariantCulture, d) Then Return d
+        If Decimal.TryParse(Text, NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, d) Then Return d
         If Date.TryParseExact(Text, "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then Return dt
         Return Text
     End Function
@@ -156,17 +159,28 @@ Public Class HostSession
     ''' <summary>Words of a command line; "…" keeps spaces inside one word.</summary>
     Public Shared Function Tokens(Text As String) As String()
         Dim list As New List(Of String)
-        For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(Text, """((?:[^""]|"""")*)""|(\S+)")
-            list.Add(If(m.Groups(1).Success, m.Groups(1).Value.Replace("""""", """"), m.Groups(2).Value))
+        For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(Text, QuotedOrWord)
+            list.Add(If(m.Groups(1).Success, m.Groups(1).Value.Replace("""""", """"), m.Value))
         Next
         Return list.ToArray()
     End Function
 
-    ''' <summary>An argument: an object made with "new" by its name, else a value.</summary>
-    Private Function Argument(Text As String) As Object
-        If Objects.ContainsKey(Text) Then Return Objects(Text)
-        Return ParseValue(Text)
+    ''' <summary>Arguments: "…" is text, a name made with "new" is that object, anything else a value.</summary>
+    Private Function Arguments(Words As String) As Object()
+        Dim list As New List(Of Object)
+        For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(Words, QuotedOrWord)
+            If m.Groups(1).Success Then
+                list.Add(m.Groups(1).Value.Replace("""""", """"))
+            ElseIf Objects.ContainsKey(m.Value) Then
+                list.Add(Objects(m.Value))
+            Else
+                list.Add(ParseValue(m.Value))
+            End If
+        Next
+        Return list.ToArray()
     End Function
+
+    Private Const QuotedOrWord As String = """((?:[^""]|"""")*)""|\S+"
 
     Public Shared Function Show(Value As Object) As String
         If Value Is Nothing Then Return "(nothing)"

@@ -29,14 +29,18 @@ CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name 
 CREATE TABLE GRCurRate (IDGRCurrency INTEGER, RateDate DATETIME, Rate DECIMAL);
 CREATE TABLE GRTax (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, TaxPercent DECIMAL);
 CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDFirst INTEGER, Relation DECIMAL, WholeNumber INTEGER, Code_ENG TEXT);
-CREATE TABLE GRDocType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DocType TEXT COLLATE NOCASE);
-CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, LocationAddr TEXT, RegNo TEXT,
+CREATE TABLE GRDocType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, SAFType TEXT COLLATE NOCASE);
+CREATE TABLE GRDocSeries (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DocType TEXT COLLATE NOCASE);
+CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, Active TEXT DEFAULT '', LocationAddr TEXT,
+  DeliveryAddr TEXT, LegalAddr TEXT, RegNo TEXT,
   IDGRCompanyPriceCat INTEGER, IDGRCompanyPriceCatP INTEGER, IDGRPriceList INTEGER, IDGRPriceListC INTEGER, PriceCut DECIMAL, IDGRCurrency INTEGER,
   CreditLimit DECIMAL, Memo TEXT, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, UnitPriceAccuracy INTEGER, PenaltyPercent DECIMAL,
   ReferenceNo TEXT, ReferenceNoS TEXT, Country TEXT, Factoring INTEGER DEFAULT 0, IDDRIntrTermDelivery INTEGER DEFAULT 0,
   IDDRIntrTransport INTEGER DEFAULT 0, IDDRIntrCustomsProc INTEGER DEFAULT 0, DeliveryLocation TEXT, IDDebtAccount INTEGER DEFAULT 0,
   IDGRTax INTEGER DEFAULT 0, IDPurchaseAccount INTEGER DEFAULT 0, IDPurchasingAgent INTEGER DEFAULT 0, IDSalesManager INTEGER DEFAULT 0,
   IDSettlCompany INTEGER DEFAULT 0, InRegionFlow INTEGER DEFAULT 0, Message TEXT DEFAULT '', ReferenceNoReq INTEGER DEFAULT 0);
+CREATE TABLE GRCompDeliveryAddr (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, DeliveryAddr TEXT);
+INSERT INTO GRCompDeliveryAddr VALUES (1, 2, 'Dock 7, Harbour Rd 5');
 CREATE TABLE GRCompContPerson (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, Name TEXT, CardNo TEXT COLLATE NOCASE, IsDefault INTEGER,
   ShowInReport INTEGER);
 CREATE TABLE GRBankAccount (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, AccountNo TEXT, ReferenceNo TEXT, IsDefault INTEGER, ShowInReport INTEGER);
@@ -44,7 +48,7 @@ CREATE TABLE GRTermPayment (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Na
 CREATE TABLE GRTermPaymentRow (ID INTEGER PRIMARY KEY, IDGRTermPayment INTEGER, PromptTime INTEGER, PenaltyPercent DECIMAL);
 CREATE TABLE GRTermDelivery (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DeliveryTime INTEGER);
 CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRCompany INTEGER);
-CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRUnit INTEGER, IDGRTax INTEGER,
+CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, Active TEXT DEFAULT '', IDGRUnit INTEGER, IDGRTax INTEGER,
   IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
   CompletionTypeOut TEXT COLLATE NOCASE, IDGRArticlePriceCat INTEGER, MnQuantity DECIMAL, ContentQuantity DECIMAL,
   IDRealAccount INTEGER, IDExpenseAccount INTEGER, Record_State TEXT COLLATE NOCASE DEFAULT '', IDGRDepartment INTEGER, IDGRProject INTEGER, Country TEXT, NetMass DECIMAL, IDDRIntrCNCode INTEGER, IDGRCompany INTEGER, Cost DECIMAL);
@@ -77,7 +81,8 @@ INSERT INTO GRCurrency VALUES (1, 'EUR', 'Euro');
 INSERT INTO GRTax VALUES (1, '20%', 20), (2, '0%', 0);
 INSERT INTO GRUnit VALUES (1, 'pcs', 'pieces', 0, 1, 1, 'pcs'), (2, 'box', 'box of 12', 1, 12, 0, 'box'), (3, 'kg', 'kilogram', 0, 1, 0, 'kg');
 INSERT INTO GRBarCode VALUES (1, '4740000000017', 1, 2, 1), (2, '2312345000000', 3, 3, 2);
-INSERT INTO GRDocType VALUES (1, 'INV', 'Invoice', 'SDInvoice');
+INSERT INTO GRDocType VALUES (1, 'INV', 'Invoice', 'SDInvoice'), (2, 'PRE', 'Prepayment', 'SDInvoice'), (3, 'SHIP', 'Shipment', 'SDConsignmD');
+INSERT INTO GRDocSeries VALUES (3, 'A', 'Invoices', 'SDInvoice'), (4, 'P', 'Prepayments', 'SDInvoice'), (5, 'S', 'Stock out', 'DRStoreOut');
 INSERT INTO GRCompany (ID, Code, Name, LocationAddr, IDGRPriceList, PriceCut, IDGRCurrency, CreditLimit)
   VALUES (1, 'OWN', 'Demo Ltd', 'Main St 1', 1, 0, 1, 0), (2, 'ACME', 'Acme Corp', 'Harbour Rd 5', 1, 0, 1, 0);
 INSERT INTO GRTermPayment VALUES (1, '30D', '30 days');
@@ -90,6 +95,8 @@ INSERT INTO GRArticle (ID, Code, Name, IDGRUnit, IDGRTax, IDDRStore, ArticleType
 INSERT INTO GRArticleCat VALUES (1, 'OFFICE', 'Office supplies');
 INSERT INTO GRPriceList (ID, Code, Name, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, PriceCut)
   VALUES (1, 'BASE', 'Base prices', 0, 0, 0, 1, '2020-01-01', 0);
+UPDATE GRPriceList SET EndDate = '1899-12-30';
+UPDATE GRCompany SET LegalAddr = 'Harbour Rd 5' WHERE ID = 2;
 INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit)
   VALUES (1, 1, 1, 2.5, '2020-01-01', 1), (2, 1, 2, 4.2, '2020-01-01', 1), (3, 1, 3, 8, '2020-01-01', 3);
 INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity, AmountBase) VALUES (1, 1, 100, 120), (2, 1, 50, 150), (1, 2, 10, 30);
