@@ -96,6 +96,7 @@ Partial Public Class DocFunc
                         pRowQuantity < 0 _
                     Then
                         lDRStockResRelOB = Doc.CachedRows(_rowName, "DRStockReserveRel")
+                        lDRStockResRelOB.FirstRec()
 
                         While Not lDRStockResRelOB.EOF
                             If Not CBool(lDRStockResRelOB.Attributes(ISAFObjectAttributeEnum.isafAttrDeleted)) _

@@ -968,8 +968,8 @@ SkipNext:
                             End If
 
                             totalAmountS = totalAmountS + CDec(.Field("Amount"))
-                            totalQuantityPrice = totalQuantityPrice + totSalesPrice
-                            totalCostCount = totalCostCount + CDec(.Field(_unitPriceField))
+                            totalQuantityPrice = totalQuantityPrice + CDec(.Field(_grossAmountField))
+                            totalCostCount = totalCostCount + CDec(.Field(_unitPriceField)) * CDec(ArtRowsCount.Field("BaseQuantity"))
 
                             .Field("@CompType") = costName
                             .Field("@IDDoc") = DocData.Field("ID")

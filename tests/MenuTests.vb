@@ -55,8 +55,8 @@ Public Class MenuTests
     Public Sub UnusedRecords_AreTheOnesWithoutStockOrDocuments()
         Dim host As New HostRun("UPDATE DCurBalanceStore SET Quantity = 0, AmountBase = 0 WHERE IDGRArticle = 2",
                                 "INSERT INTO SDInvoice (ID, DocDate) VALUES (7, '2025-05-01')", "INSERT INTO SDInvoiceRow (ID, IDDoc, IDGRArticle) VALUES (7, 7, 2)")
-        Assert.Contains("list: 2, 3", host.Run("open GRArticle 1", "input Date=2026-01-01", "call FilterUnused"))
-        Assert.Contains("list: 3" & Environment.NewLine, host.Run("open GRArticle 1", "call FilterUnused"))
+        Assert.Contains("list: 2, 3, 4", host.Run("open GRArticle 1", "input Date=2026-01-01", "call FilterUnused"))
+        Assert.Contains("list: 3, 4" & Environment.NewLine, host.Run("open GRArticle 1", "call FilterUnused"))
         Assert.DoesNotContain("list:", host.Run("open GRArticle 1", "answer 2", "call FilterUnused"))
     End Sub
 

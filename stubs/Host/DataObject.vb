@@ -189,12 +189,25 @@ Public Class HostObject
         End Set
     End Property
 
+    ''' <summary>An empty in-memory object (a SAFObjCache) given a parent becomes a copy of its rows.</summary>
     Public Property Parent As ISAFObject Implements ISAFObject.Parent
         Get
             Return mParent
         End Get
         Set(value As ISAFObject)
             mParent = value
+            If mType = "" AndAlso mSQL = "" AndAlso Rows.Count = 0 AndAlso TypeOf value Is HostObject Then
+                Dim source As HostObject = DirectCast(value, HostObject)
+                Columns.AddRange(source.Columns)
+                For Each r As HostRow In source.Rows
+                    Dim copy As New HostRow
+                    For Each v As KeyValuePair(Of String, Object) In r.Values
+                        copy.Values(v.Key) = v.Value
+                    Next
+                    Rows.Add(copy)
+                Next
+                mPos = 0
+            End If
         End Set
     End Property
 

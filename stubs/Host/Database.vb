@@ -1,6 +1,6 @@
 ' Plain stand-in for the host's SQL Server database: SQLite in memory, filled from a SQL file.
 ' The T-SQL forms that the project's SQL uses and SQLite lacks are rewritten just before a
-' statement runs, or given to SQLite as functions; the SQL in src stays as written.
+' statement runs, or given to SQLite as functions (getdate, Year); the SQL in src stays as written.
 Imports System.Data
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
@@ -9,7 +9,6 @@ Public Class HostDatabase
     Private ReadOnly mConnection As SqliteConnection
 
     Shared Sub New()
-        SqliteFunction.RegisterFunction(GetType(SqlIsNull))
         SqliteFunction.RegisterFunction(GetType(SqlGetDate))
         SqliteFunction.RegisterFunction(GetType(SqlYear))
     End Sub
@@ -20,12 +19,13 @@ Public Class HostDatabase
         If SQLFile <> "" Then Execute(IO.File.ReadAllText(SQLFile), Nothing, False)
     End Sub
 
-    ''' <summary>T-SQL forms rewritten for SQLite: TOP n, N'…', WITH (NOLOCK).</summary>
+    ''' <summary>T-SQL forms rewritten for SQLite: TOP n, N'…', WITH (NOLOCK), IsNull(a, b).</summary>
     Public Shared Function Rewrite(SQL As String) As String
         Dim top As Match = Regex.Match(SQL, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", RegexOptions.IgnoreCase)
         If top.Success Then SQL = "SELECT " & top.Groups(1).Value & SQL.Substring(top.Length) & " LIMIT " & top.Groups(2).Value
         SQL = Regex.Replace(SQL, "\bN'", "'")
         SQL = Regex.Replace(SQL, "\s+WITH\s*\(\s*NOLOCK\s*\)", "", RegexOptions.IgnoreCase)
+        SQL = Regex.Replace(SQL, "\bIsNull\s*\(", "IfNull(", RegexOptions.IgnoreCase)
         Return SQL
     End Function
 
@@ -103,14 +103,6 @@ Public Class HostDatabase
         End If
         Return cmd
     End Function
-
-    <SqliteFunction(Name:="ISNULL", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Private Class SqlIsNull
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return If(args(0) Is Nothing OrElse IsDBNull(args(0)), args(1), args(0))
-        End Function
-    End Class
 
     <SqliteFunction(Name:="GETDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
     Private Class SqlGetDate

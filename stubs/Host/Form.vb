@@ -19,9 +19,11 @@ Public Class HostForm
     Public Selection As New List(Of Integer)
     Private ReadOnly mAnswers As Queue(Of Integer)
     Private ReadOnly mInputs As Dictionary(Of String, String)
-    Private ReadOnly mCaches As New Dictionary(Of String, HostObject)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly mCaches As New Dictionary(Of String, CachedRows)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly mSettings As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
     Private mTyped As HostObject
+    Private mTypedName As String
+    Private mTypedCell As Cellinfo
 
     ''' <summary>
     ''' Opens record ID of a type (0 = a new record, or a copy of CopyOf's document) and runs the
@@ -148,6 +150,8 @@ Public Class HostForm
         Dim ob As HostObject = Target(Name)
         Dim cell As New Cellinfo With {.xExpr = Name, .Expr = Name, .OldValue = ob(Name), .Value = Value}
         mTyped = ob
+        mTypedName = Name
+        mTypedCell = cell
         ob(Name) = Value
         Proxy.Cell = cell
         Proxy.ActiveCell = cell
@@ -168,7 +172,7 @@ Public Class HostForm
         Server.Show(Criterion & " = " & HostSession.Show(CallScript(Criterion)))
         If cell.ItemArray IsNot Nothing Then Server.Show("list: " & Join(Array.ConvertAll(DirectCast(cell.ItemArray, Object()), Function(v) CStr(v)), " | "))
         Server.Show("filter: " & cell.LinkFilter)
-        Dim table As String = If(Name Like "ID?*", Server.LinkTable(Mid(Name, 3)), "")
+        Dim table As String = If(Name.TrimStart("@"c) Like "ID?*", Server.LinkTable(Mid(Name.TrimStart("@"c), 3)), "")
         If table <> "" AndAlso Server.Database.Columns(table) IsNot Nothing Then
             Dim found As HostObject = DirectCast(Server.InitObject("SELECT ID FROM " & HostDatabase.QuoteName(table) & If(cell.LinkFilter = "", "", " WHERE " & cell.LinkFilter) & " ORDER BY ID"), HostObject)
             Server.Show("records: " & Join(found.Rows.ConvertAll(Function(r) CStr(r.Values("ID"))).ToArray(), ", "))
@@ -182,9 +186,9 @@ Public Class HostForm
     ''' </summary>
     Public Function CallScript(Name As String, ParamArray Args() As Object) As Object
         Dim result As Object = Invoke(Name, Args)
-        If Name Like "V*" AndAlso Name <> "VDocRow" AndAlso Name <> "VDocument" AndAlso Equals(result, False) AndAlso mTyped IsNot Nothing AndAlso Proxy.Cell IsNot Nothing Then
-            mTyped(Proxy.Cell.xExpr) = Proxy.Cell.OldValue
-            Server.Show("refused: " & Proxy.Cell.xExpr & " stays " & HostSession.Show(Proxy.Cell.OldValue))
+        If Name Like "V*" AndAlso Name <> "VDocRow" AndAlso Name <> "VDocument" AndAlso Equals(result, False) AndAlso mTypedCell IsNot Nothing AndAlso Proxy.Cell Is mTypedCell AndAlso mTypedCell.xExpr = mTypedName Then
+            mTyped(mTypedName) = mTypedCell.OldValue
+            Server.Show("refused: " & mTypedName & " stays " & HostSession.Show(mTypedCell.OldValue))
         End If
         Return result
     End Function
@@ -222,12 +226,31 @@ Public Class HostForm
                 Else
                     r.Values("IDDoc") = DocData("ID")
                     Server.WriteRow(name, r)
+                    SaveCaches(r)
                 End If
             Next
         Next
         Server.Show("saved " & SAFType & " " & CStr(DocData("ID")))
         Return True
     End Function
+
+    ''' <summary>The rows linked to a saved row, written with their link to it (deleted ones removed).</summary>
+    Private Sub SaveCaches(Owner As HostRow)
+        For Each c As CachedRows In mCaches.Values.Where(Function(x) x.OwnerRow Is Owner AndAlso x.Rows.SAFType <> "").ToList()
+            Dim hasDoc As Boolean = Server.Database.Columns(c.Table).Exists(Function(x) x.Equals("IDDoc", StringComparison.OrdinalIgnoreCase))
+            For Each r As HostRow In c.Rows.DeletedRows.Concat(c.Rows.Rows.Where(Function(x) CBool(If(x.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), x.Flags(ISAFObjectAttributeEnum.vbDeleted), False)))).ToList()
+                If Not r.IsNew Then Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(c.Table) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
+                c.Rows.Rows.Remove(r)
+            Next
+            c.Rows.DeletedRows.Clear()
+            For Each r As HostRow In c.Rows.Rows
+                r.Values(c.Rows.LinkField) = Owner.Values("ID")
+                If hasDoc Then r.Values("IDDoc") = DocData("ID")
+                Server.WriteRow(c.Table, r)
+                SaveCaches(r)
+            Next
+        Next
+    End Sub
 
     Private Function NextAnswer(DefaultAnswer As Integer) As Integer
         If mAnswers.Count > 0 Then Return mAnswers.Dequeue()
@@ -248,7 +271,8 @@ Public Class HostForm
         If Name = "DocData" Then
             DataOB = DocData
         ElseIf Parts.Contains(Name) Then
-            DataOB = New HostObject(Server, Name, "SELECT * FROM " & HostDatabase.QuoteName(Name) & " WHERE IDDoc = @ID ORDER BY ID", HostServer.Params("ID", If(DocData("ID"), 0))) With {.LinkField = "IDDoc", .Parent = DocData}
+            Dim components As Boolean = Server.Database.Columns(Name).Exists(Function(c) c.Equals("IDFirst", StringComparison.OrdinalIgnoreCase))
+            DataOB = New HostObject(Server, Name, "SELECT * FROM " & HostDatabase.QuoteName(Name) & " WHERE IDDoc = @ID" & If(components, " AND IDFirst IS NULL", "") & " ORDER BY ID", HostServer.Params("ID", If(DocData("ID"), 0))) With {.LinkField = "IDDoc", .Parent = DocData}
         End If
     End Sub
 
@@ -327,34 +351,54 @@ Public Class HostForm
     End Sub
 
     ''' <summary>The rows of the link's table that belong to the current row of a part.</summary>
+    ''' <summary>Rows linked to one row of a part, as the host keeps them while the document is open.</summary>
+    Private Class CachedRows
+        Public OwnerRow As HostRow
+        Public Table As String
+        Public Rows As HostObject
+    End Class
+
+    Private Function CacheKey(sData As String, sLink As String, ByRef Owner As HostObject) As String
+        Owner = DirectCast(Proxy(sData), HostObject)
+        If Owner Is Nothing OrElse Owner.CurrentRow Is Nothing Then Return Nothing
+        Return sData & "|" & sLink & "|" & Owner.CurrentRow.Key
+    End Function
+
+    ''' <summary>
+    ''' The rows linked to the current row of a part: a set's components ("Next") are rows of the
+    ''' same table whose IDFirst is that row; other links are the rows of the link's table whose
+    ''' ID<part> is that row. They are written with the document.
+    ''' </summary>
     Private Sub Proxy_DoGetCache(sData As String, sLink As String, ByRef obCache As ISAFObject) Handles Proxy.DoGetCache
-        Dim owner As HostObject = DirectCast(Proxy(sData), HostObject)
-        If owner Is Nothing OrElse owner.CurrentRow Is Nothing Then Exit Sub
-        Dim key As String = sData & "|" & sLink & "|" & owner.CurrentRow.Key
+        Dim owner As HostObject = Nothing
+        Dim key As String = CacheKey(sData, sLink, owner)
+        If key Is Nothing Then Exit Sub
         If Not mCaches.ContainsKey(key) Then
-            Dim table As String = Server.LinkTable(sLink)
+            Dim table As String = If(sLink = "Next", owner.SAFType, Server.LinkTable(sLink))
+            Dim linkField As String = If(sLink = "Next", "IDFirst", "ID" & owner.SAFType)
             Dim cols As List(Of String) = Server.Database.Columns(table)
-            Dim linkField As String = "ID" & owner.SAFType
             Dim cache As HostObject
-            If cols IsNot Nothing AndAlso cols.Contains(linkField) Then
-                cache = New HostObject(Server, table, "SELECT * FROM " & HostDatabase.QuoteName(table) & " WHERE " & HostDatabase.QuoteName(linkField) & " = @ID", HostServer.Params("ID", If(owner("ID"), 0))) With {.LinkField = linkField}
+            If cols IsNot Nothing AndAlso cols.Exists(Function(c) c.Equals(linkField, StringComparison.OrdinalIgnoreCase)) Then
+                cache = New HostObject(Server, table, "SELECT * FROM " & HostDatabase.QuoteName(table) & " WHERE " & HostDatabase.QuoteName(linkField) & " = @ID ORDER BY ID", HostServer.Params("ID", If(owner("ID"), 0))) With {.LinkField = linkField}
             Else
                 cache = New HostObject(Server, "", "")
             End If
             cache.Parent = owner
-            mCaches(key) = cache
+            mCaches(key) = New CachedRows With {.OwnerRow = owner.CurrentRow, .Table = table, .Rows = cache}
         End If
-        obCache = mCaches(key)
+        obCache = mCaches(key).Rows
     End Sub
 
     Private Sub Proxy_DoCheckCache(sData As String, sLink As String, ByRef bExists As Boolean) Handles Proxy.DoCheckCache
-        Dim owner As HostObject = DirectCast(Proxy(sData), HostObject)
-        bExists = owner IsNot Nothing AndAlso owner.CurrentRow IsNot Nothing AndAlso mCaches.ContainsKey(sData & "|" & sLink & "|" & owner.CurrentRow.Key)
+        Dim owner As HostObject = Nothing
+        Dim key As String = CacheKey(sData, sLink, owner)
+        bExists = key IsNot Nothing AndAlso mCaches.ContainsKey(key)
     End Sub
 
     Private Sub Proxy_DoReleaseCache(sData As String, sLink As String) Handles Proxy.DoReleaseCache
-        Dim owner As HostObject = DirectCast(Proxy(sData), HostObject)
-        If owner IsNot Nothing AndAlso owner.CurrentRow IsNot Nothing Then mCaches.Remove(sData & "|" & sLink & "|" & owner.CurrentRow.Key)
+        Dim owner As HostObject = Nothing
+        Dim key As String = CacheKey(sData, sLink, owner)
+        If key IsNot Nothing Then mCaches.Remove(key)
     End Sub
 
     Private Sub Proxy_DoGetSelBookmarks(ByRef SelBookmarks As SelectedBookmarks) Handles Proxy.DoGetSelBookmarks

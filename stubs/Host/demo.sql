@@ -16,7 +16,7 @@ CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDGRCompany INTEGER, ID
 INSERT INTO SAFUser VALUES (1, 'Demo User', 1, 1, 4), (2, 'Other User', 1, 1, 0);
 INSERT INTO SAFLink VALUES ('Partner', 'GRCompany'), ('SenderStore', 'DRStore'), ('ReceiverStore', 'DRStore'),
   ('Owner', 'GRCompany'), ('PartnerBAcc', 'GRBankAccount'), ('OwnerBAcc', 'GRBankAccount');
-INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDConsignmD', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
+INSERT INTO SAFTableInfo VALUES ('SDInvoice', 1, 0, 0), ('SDConsignmD', 1, 0, 0), ('PDReceiptD', 1, 0, 0), ('SDInvoiceRow', 0, 0, 0), ('GRArticle', 0, 1, 0),
   ('GRCompany', 0, 1, 0), ('GRUnit', 0, 1, 0), ('GRTax', 0, 1, 0), ('DRStore', 0, 1, 0), ('GRPriceList', 0, 1, 0);
 INSERT INTO SAFTranslation VALUES ('SDInvoice', 'Sales invoice'), ('Err_CurRateMissing', 'Currency rate is missing'),
   ('Err_DocDateMissing', 'Document date is missing'), ('Err_DocInClosedPeriod', 'Document date is in a closed period'),
@@ -68,7 +68,8 @@ CREATE TABLE GRCPriceLCompany (ID INTEGER PRIMARY KEY, IDGRCPriceList INTEGER, I
 CREATE TABLE GRPriceCatRel (ID INTEGER PRIMARY KEY, IDGRArticlePriceCat INTEGER, IDGRCompanyPriceCat INTEGER, IDGRPriceList INTEGER, PriceCut DECIMAL, MinMarkup DECIMAL);
 CREATE TABLE GRCompanyPriceCat (ID INTEGER PRIMARY KEY, Code TEXT, IDBasePriceList INTEGER);
 CREATE TABLE GRArtCompletion (ID INTEGER PRIMARY KEY, IDGRArticle INTEGER, IDDRStore INTEGER, Quantity DECIMAL, IDGRDepartment INTEGER,
-  IDGRProject INTEGER, IDWorker INTEGER);
+  IDGRProject INTEGER, IDWorker INTEGER, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER,
+  IDGARegister5 INTEGER, IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
 CREATE TABLE GRArtCompletionRow (ID INTEGER PRIMARY KEY, IDGRArtCompletion INTEGER, IDGRArticle INTEGER, Quantity DECIMAL, PriceRegulations DECIMAL,
   IDDRStore INTEGER, IDGRUnit INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER, IDWorker INTEGER, IDGARegister1 INTEGER, IDGARegister2 INTEGER,
   IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER, IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER,
@@ -91,7 +92,11 @@ INSERT INTO GRTermDelivery VALUES (1, '2W', 'Two weeks', 14);
 INSERT INTO DRStore VALUES (1, 'MAIN', 'Main warehouse', 1), (2, 'SHOP', 'Shop', 1);
 INSERT INTO GRArticle (ID, Code, Name, IDGRUnit, IDGRTax, IDDRStore, ArticleType, QuantityType, CompletionTypeIn, CompletionTypeOut, MnQuantity, ContentQuantity)
   VALUES (1, 'PEN', 'Ball pen', 1, 1, 1, 'G', '', '', '', 0, 1), (2, 'PAPER', 'Paper A4', 1, 1, 1, 'G', '', '', '', 0, 1),
-  (3, 'CHEESE', 'Cheese', 3, 1, 1, 'G', '', '', '', 0, 1);
+  (3, 'CHEESE', 'Cheese', 3, 1, 1, 'G', '', '', '', 0, 1), (4, 'KIT', 'Office kit', 1, 1, 1, 'G', '', 'C', 'C', 0, 1);
+-- The kit is a set of a pen, paper and cheese.
+INSERT INTO GRArtCompletion (ID, IDGRArticle, IDDRStore, Quantity) VALUES (1, 4, 1, 1);
+INSERT INTO GRArtCompletionRow (ID, IDGRArtCompletion, IDGRArticle, Quantity, IDGRUnit, PriceRegulations) VALUES (1, 1, 1, 1, 1, 10), (2, 1, 2, 1, 1, 10),
+  (3, 1, 3, 1, 3, 10);
 INSERT INTO GRArticleCat VALUES (1, 'OFFICE', 'Office supplies');
 INSERT INTO GRPriceList (ID, Code, Name, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, PriceCut)
   VALUES (1, 'BASE', 'Base prices', 0, 0, 0, 1, '2020-01-01', 0);
@@ -115,7 +120,7 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeri
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
   ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, IsCertified INTEGER DEFAULT 0, Memo TEXT);
-CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
+CREATE TABLE SDInvoiceRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDFirst INTEGER, IDGRArticle INTEGER, IDGRArticleCat INTEGER, AltBarCode TEXT, Name TEXT, ArticleType TEXT COLLATE NOCASE,
   CompletionType TEXT COLLATE NOCASE, IDGRUnit INTEGER, IDGRBarCode INTEGER, Quantity DECIMAL, BaseQuantity DECIMAL, AltQuantity DECIMAL,
   UnitPrice DECIMAL, BaseUnitPrice DECIMAL, Price DECIMAL, DiscountPercent DECIMAL, Discount DECIMAL, Amount DECIMAL, AmountBase DECIMAL, AmountRef DECIMAL,
   GrossAmount DECIMAL, Cost DECIMAL, CostRef DECIMAL, IDGRTax INTEGER, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, IDDRStore INTEGER,
@@ -159,7 +164,8 @@ CREATE TABLE DDStoreDRow (ID INTEGER PRIMARY KEY, IDDoc INTEGER, IDGRArticle INT
   OrderedQuantity DECIMAL, ShippedQuantity DECIMAL, IDGRCPriceList INTEGER, StatAmount DECIMAL, DeliveryDate DATETIME, Country TEXT, NetMass DECIMAL, CNQuantity DECIMAL, IDGRPriceList INTEGER,
   IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
-CREATE TABLE DRStockReserve (ID INTEGER PRIMARY KEY, IDGRArticle INTEGER, SerialNo TEXT COLLATE NOCASE, Name TEXT, IDDRStore INTEGER);
+CREATE TABLE DRStockReserve (ID INTEGER PRIMARY KEY, IDDDStoreDRow INTEGER, IDGRArticle INTEGER, SerialNo TEXT COLLATE NOCASE, Name TEXT,
+  IDDRStore INTEGER, Quantity DECIMAL, AltQuantity DECIMAL);
 CREATE TABLE DRStockReserveRel (ID INTEGER PRIMARY KEY, IDDDStoreDRow INTEGER, IDDRStockReserve INTEGER, IDDRStore INTEGER,
   Quantity DECIMAL, AltQuantity DECIMAL);
 CREATE TABLE DCurDRStockReserve (IDGRArticle INTEGER, IDDRStore INTEGER, IDDRStockReserve INTEGER, Quantity DECIMAL DEFAULT 0,
@@ -169,15 +175,40 @@ CREATE TABLE DCurDRStockReserve (IDGRArticle INTEGER, IDDRStore INTEGER, IDDRSto
 INSERT INTO SDConsignmD (ID, IDGRDocType, SourceDocNo, DocDate, DealDate, PromptDate, DeliveryDate, DocState, DealState, IDGRCompany, IDPartner,
   CompanyName, IDGRCurrency, ExchangeRate, IDGRPriceList, PriceCut, IDDRStore, IDGRTax, TotalAmount, TotalAmountBase)
   VALUES (2, 1, 'S-1', '2026-12-01', '2026-12-01', '2026-12-15', '2026-12-01', '', '', 2, 2, 'Acme Corp', 1, 0, 1, 0, 1, 1, 120, 120);
+-- Lots of pens in the main warehouse, from the receipt's rows: L1 (3 free) came in before L2 (5 free).
+INSERT INTO DRStockReserve (ID, IDDDStoreDRow, IDGRArticle, SerialNo, Name, IDDRStore) VALUES (11, 20, 1, 'L1', 'L1', 1), (12, 21, 1, 'L2', 'L2', 1);
+INSERT INTO DCurDRStockReserve (IDGRArticle, IDDRStore, IDDRStockReserve, Quantity) VALUES (1, 1, 11, 3), (1, 1, 12, 5);
 INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionType, IDGRUnit, Quantity, BaseQuantity, UnitPrice, Price,
   Amount, GrossAmount, Cost, IDGRTax, IDSenderStore)
   VALUES (1, 2, 1, 'Ball pen', 'G', '', 1, 4, 4, 25, 25, 100, 120, 48, 1, 1);
+
+-- A receipt (PDReceiptD), the other store document, with the same rows.
+CREATE TABLE PDReceiptD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSeries INTEGER, DocNo INTEGER, SourceDocNo TEXT, DocDate DATETIME,
+  DealDate DATETIME, PromptDate DATETIME, DeliveryDate DATETIME, DocState TEXT COLLATE NOCASE, DealState TEXT COLLATE NOCASE,
+  BookState TEXT COLLATE NOCASE, Record_State TEXT COLLATE NOCASE, IDGRCompany INTEGER, IDPartner INTEGER, IDOwner INTEGER,
+  CompanyName TEXT, CompanyAddr TEXT, IDGRBankAccount INTEGER, IDGRCurrency INTEGER, ExchangeRate DECIMAL, ExchangeRateRef DECIMAL,
+  IDGRPriceList INTEGER, PriceList TEXT, PriceCut DECIMAL, IDDRStore INTEGER, IDGRTax INTEGER, IDGRDepartment INTEGER, IDGRProject INTEGER,
+  IDWorker INTEGER, IDGARegister INTEGER, IDGBRegister INTEGER, IDGRTermPayment INTEGER, IDGRTermDelivery INTEGER, PenaltyPercent DECIMAL,
+  IDGRCompContPerson INTEGER, IDOwnerBAcc INTEGER, IDPartnerBAcc INTEGER, IDDebtAccount INTEGER, IDEREmployee INTEGER, PartnerName TEXT,
+  PartnerAddr TEXT, DeliveryLocation TEXT, PromptTime INTEGER, Factoring INTEGER, InRegionFlow INTEGER, IsApproximated INTEGER, BookedOrder INTEGER,
+  IDSRStatus INTEGER, IDPurchasingAgent INTEGER, IDSalesManager INTEGER, IDSettlCompany INTEGER, IDSAFUser INTEGER, IDSDInvoice INTEGER, IDSDOrder INTEGER, IDSAFFile INTEGER, FileSource TEXT,
+  RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
+  ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, IsCertified INTEGER DEFAULT 0, Memo TEXT);
+INSERT INTO PDReceiptD (ID, IDGRDocType, SourceDocNo, DocDate, DealDate, DocState, DealState, IDGRCompany, IDPartner, IDGRCurrency,
+  ExchangeRate, IDGRPriceList, IDDRStore, IDGRTax, TotalAmount, TotalAmountBase)
+  VALUES (3, 1, 'R-1', '2026-11-15', '2026-11-15', '', '', 1, 1, 1, 0, 0, 1, 1, 0, 0);
+INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, ArticleType, CompletionType, IDGRUnit, Quantity, BaseQuantity, Amount, IDGRTax, IDReceiverStore)
+  VALUES (20, 3, 1, 'Ball pen', 'G', '', 1, 3, 3, 0, 1, 1), (21, 3, 1, 'Ball pen', 'G', '', 1, 5, 5, 0, 1, 1);
 
 -- Every document, as the scripts look documents up.
 CREATE VIEW GDocument AS SELECT ID, 'SDInvoice' AS RefType, 'SDInvoice' AS DocName, SourceDocNo, DocDate, DealDate, DocState,
   IDGRCompany, IDPartner, IDGRCurrency, ExchangeRate, ExchangeRateRef, TotalAmount, TotalAmountBase FROM SDInvoice
   UNION ALL SELECT ID, 'SDConsignmD', 'SDConsignmD', SourceDocNo, DocDate, DealDate, DocState, IDGRCompany, IDPartner, IDGRCurrency,
-  ExchangeRate, ExchangeRateRef, TotalAmount, TotalAmountBase FROM SDConsignmD;
+  ExchangeRate, ExchangeRateRef, TotalAmount, TotalAmountBase FROM SDConsignmD
+  UNION ALL SELECT ID, 'PDReceiptD', 'PDReceiptD', SourceDocNo, DocDate, DealDate, DocState, IDGRCompany, IDPartner, IDGRCurrency,
+  ExchangeRate, ExchangeRateRef, TotalAmount, TotalAmountBase FROM PDReceiptD;
 -- Files: the document's own file (IDSAFFile) and its comment rows (GRCommentFiles) of a file type.
 CREATE TABLE SAFFile (ID INTEGER PRIMARY KEY, Name TEXT, FileName TEXT, FilePath TEXT, FileData BLOB);
 CREATE TABLE GRCommentType (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, SAFIndex TEXT COLLATE NOCASE, isfile INTEGER);
