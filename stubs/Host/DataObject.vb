@@ -10,6 +10,13 @@ Public Class HostRow
     Public IsNew As Boolean
     Public ReadOnly Key As Integer
 
+    ''' <summary>True when the user deleted the row in the grid (it goes when the document is saved).</summary>
+    Public ReadOnly Property IsDeleted As Boolean
+        Get
+            Return Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted) AndAlso CBool(Flags(ISAFObjectAttributeEnum.vbDeleted))
+        End Get
+    End Property
+
     Private Shared mNextKey As Integer
 
     Public Sub New()
@@ -124,15 +131,9 @@ Public Class HostObject
         If Row Is Nothing Then Row = mMemory
         If Row.Values.ContainsKey(Name) Then Return Row.Values(Name)
         If Name.StartsWith("@") OrElse Row Is mMemory Then Return Nothing
-        Dim dot As Integer = InStr(Name, ".")
-        If dot = 0 Then
-            If HasColumn(Name) Then Return Nothing
-            Throw New ArgumentException("Field '" & Name & "' not found in " & mType)
-        End If
-        Dim link As String = Left(Name, dot - 1)
-        Dim linked As HostRow = mServer.LinkedRow(link, GetField(Row, "ID" & link))
-        If linked Is Nothing Then Return Nothing
-        Return mServer.PathValue(linked, Mid(Name, dot + 1))
+        If InStr(Name, ".") > 0 Then Return mServer.PathValue(Row, Name)
+        If HasColumn(Name) Then Return Nothing
+        Throw New ArgumentException("Field '" & Name & "' not found in " & mType)
     End Function
 
     Public ReadOnly Property EOF As Boolean Implements ISAFObject.EOF
@@ -246,9 +247,9 @@ Public Class HostObject
     Public Function Execute(Command As String, Optional Params As ISAFParams = Nothing, Optional Mode As Integer = 0) As Object Implements ISAFObject.Execute
         Select Case Command
             Case "ActualRowCount"
-                Return Rows.FindAll(Function(r) Not CBool(If(r.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), r.Flags(ISAFObjectAttributeEnum.vbDeleted), False))).Count
+                Return Rows.FindAll(Function(r) Not r.IsDeleted).Count
             Case "RemoveAddedDeletedRows"
-                Rows.RemoveAll(Function(r) r.IsNew AndAlso CBool(If(r.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), r.Flags(ISAFObjectAttributeEnum.vbDeleted), False)))
+                Rows.RemoveAll(Function(r) r.IsNew AndAlso r.IsDeleted)
                 Return True
             Case "MakeReport"
                 If mType = "DPInventoryB" Then
@@ -283,7 +284,7 @@ Public Class HostObject
         Rows.RemoveAt(mPos)
         If Not row.IsNew Then
             If Immediate Then
-                mServer.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(mType) & " WHERE ID = @ID", HostServer.Params("ID", row.Values("ID")))
+                mServer.DeleteRow(mType, row)
             Else
                 DeletedRows.Add(row)
             End If

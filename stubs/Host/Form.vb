@@ -214,40 +214,29 @@ Public Class HostForm
         End If
         Server.WriteRow(SAFType, DocData.CurrentRow)
         For Each name As String In Parts()
-            Dim part As HostObject = DirectCast(Proxy(name), HostObject)
-            For Each r As HostRow In part.DeletedRows
-                Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(name) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
-            Next
-            part.DeletedRows.Clear()
-            For Each r As HostRow In part.Rows.ToArray()
-                If CBool(If(r.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), r.Flags(ISAFObjectAttributeEnum.vbDeleted), False)) Then
-                    part.Rows.Remove(r)
-                    If Not r.IsNew Then Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(name) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
-                Else
-                    r.Values("IDDoc") = DocData("ID")
-                    Server.WriteRow(name, r)
-                    SaveCaches(r)
-                End If
-            Next
+            WriteRows(name, DirectCast(Proxy(name), HostObject), DocData("ID"))
         Next
         Server.Show("saved " & SAFType & " " & CStr(DocData("ID")))
         Return True
     End Function
 
-    ''' <summary>The rows linked to a saved row, written with their link to it (deleted ones removed).</summary>
-    Private Sub SaveCaches(Owner As HostRow)
-        For Each c As CachedRows In mCaches.Values.Where(Function(x) x.OwnerRow Is Owner AndAlso x.Rows.SAFType <> "").ToList()
-            Dim hasDoc As Boolean = Server.Database.Columns(c.Table).Exists(Function(x) x.Equals("IDDoc", StringComparison.OrdinalIgnoreCase))
-            For Each r As HostRow In c.Rows.DeletedRows.Concat(c.Rows.Rows.Where(Function(x) CBool(If(x.Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted), x.Flags(ISAFObjectAttributeEnum.vbDeleted), False)))).ToList()
-                If Not r.IsNew Then Server.Database.Execute("DELETE FROM " & HostDatabase.QuoteName(c.Table) & " WHERE ID = @ID", HostServer.Params("ID", r.Values("ID")))
-                c.Rows.Rows.Remove(r)
-            Next
-            c.Rows.DeletedRows.Clear()
-            For Each r As HostRow In c.Rows.Rows
-                r.Values(c.Rows.LinkField) = Owner.Values("ID")
-                If hasDoc Then r.Values("IDDoc") = DocData("ID")
-                Server.WriteRow(c.Table, r)
-                SaveCaches(r)
+    ''' <summary>
+    ''' The rows of a part or of a cache, written with their link to their owner (and to the
+    ''' document, where their table has IDDoc), each with the rows linked to it; deleted rows go.
+    ''' </summary>
+    Private Sub WriteRows(Table As String, OB As HostObject, OwnerID As Object)
+        Dim hasDoc As Boolean = Server.Database.Columns(Table).Exists(Function(x) x.Equals("IDDoc", StringComparison.OrdinalIgnoreCase))
+        For Each r As HostRow In OB.DeletedRows.Concat(OB.Rows.Where(Function(x) x.IsDeleted)).ToList()
+            Server.DeleteRow(Table, r)
+            OB.Rows.Remove(r)
+        Next
+        OB.DeletedRows.Clear()
+        For Each r As HostRow In OB.Rows
+            r.Values(OB.LinkField) = OwnerID
+            If hasDoc Then r.Values("IDDoc") = DocData("ID")
+            Server.WriteRow(Table, r)
+            For Each c As CachedRows In mCaches.Values.Where(Function(x) x.OwnerRow Is r AndAlso x.Rows.SAFType <> "").ToList()
+                WriteRows(c.Table, c.Rows, r.Values("ID"))
             Next
         Next
     End Sub
@@ -350,7 +339,6 @@ Public Class HostForm
         Server.Show("data changed")
     End Sub
 
-    ''' <summary>The rows of the link's table that belong to the current row of a part.</summary>
     ''' <summary>Rows linked to one row of a part, as the host keeps them while the document is open.</summary>
     Private Class CachedRows
         Public OwnerRow As HostRow

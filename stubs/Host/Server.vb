@@ -144,6 +144,11 @@ Public Class HostServer
         End If
     End Sub
 
+    ''' <summary>Removes a saved row from its table; a row never written has nothing to remove.</summary>
+    Public Sub DeleteRow(Table As String, Row As HostRow)
+        If Not Row.IsNew Then Database.Execute("DELETE FROM " & HostDatabase.QuoteName(Table) & " WHERE ID = @ID", Params("ID", Row.Values("ID")))
+    End Sub
+
     ''' <summary>True for SQL text that reads (SELECT, in any case), as opposed to a table name.</summary>
     Public Shared Function IsQuery(Text As String) As Boolean
         Return Text.TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) AndAlso Text.TrimStart().Length > 6 AndAlso Char.IsWhiteSpace(Text.TrimStart()(6))
@@ -235,7 +240,6 @@ Public Class HostConnect
         mServer.Database.Execute(SQL)
     End Sub
 
-    ''' <summary>A SELECT with @parameters gives its rows; Lock and UnLock always succeed (one user).</summary>
     ''' <summary>
     ''' A SELECT with @parameters gives its rows. Lock takes the edit lock of a record (ID/1,
     ''' SAFType) unless another user holds it (SAFLock): then it answers False with that user's
