@@ -381,6 +381,7 @@ Partial Public Class DocFunc
                         aFileInfo.SourceTableField = "FileLink"
                         mstep = 117
                         aFileInfo.SourceTableID = .Field("id")
+                        aFileInfo.SourceTableLinkName = mLinkName
                         mstep = 118
                         ' "bs" marks the link entry of a row, so one comment row can hold both a
                         ' stored file ("b") and a link ("bs") under different keys.

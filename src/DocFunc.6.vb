@@ -292,7 +292,7 @@ Exit_Function:
 
     Public Function VCompletionRows() As Boolean
         Dim factor As Decimal, sum As Decimal, sumBrutto As Decimal, sumRound As Decimal, sumBruttoRound As Decimal
-        Dim sumCost As Decimal, sumCostRef As Decimal
+        Dim sumCost As Decimal, sumCostRef As Decimal, target As Decimal, targetBrutto As Decimal
 
         FuncIn("VCompletionRows")
         On Error GoTo Exit_Function
@@ -300,8 +300,8 @@ Exit_Function:
         With _rowOB
             If CStr(.Field(_compTypeName)) <> "" Then
                 ' Capture the row's current amounts as the target the components must add up to.
-                _oldAmount = .Field("Amount")
-                _oldBrutoAmount = .Field(_grossAmountField)
+                target = .Field("Amount")
+                targetBrutto = .Field(_grossAmountField)
 
                 'first make a total of the specs of completion on doclevel
                 With Doc.CachedRows(_rowName, "Next")
@@ -321,11 +321,11 @@ Exit_Function:
                 End With
 
                 If CStr(.Field(_compTypeName)) = "C" Then
-                    If _oldAmount <> sum Then
+                    If target <> sum Then
                         ' Scale every non-deleted component by the same factor so that they total
                         ' the completion row's own amount. If sum is zero this division raises and
                         ' the error jump leaves the rows as they are.
-                        factor = _oldAmount / sum
+                        factor = target / sum
                         With Doc.CachedRows(_rowName, "Next")
                             .FirstRec()
 
@@ -352,7 +352,7 @@ Exit_Function:
                             Loop
 
                             'promena donese do razlikata za da bide sumata jednkva
-                            If sumRound <> _oldAmount Then
+                            If sumRound <> target Then
                                 ' The loop above ends past the last row, so step back to the last
                                 ' non-deleted row; it absorbs the rounding gap. Example: target
                                 ' 100.00 over rows 10, 10, 10 gives 33.33 each, a sum of 99.99,
@@ -362,10 +362,10 @@ Exit_Function:
                                     If Not CBool(.Attributes(saDeleted)) Then Exit Do
                                 Loop
 
-                                .Field("Amount") = CRound(CDec(.Field("Amount")) + _oldAmount - sumRound, 2)
+                                .Field("Amount") = CRound(CDec(.Field("Amount")) + target - sumRound, 2)
                                 ' The gross gap is only absorbed when the net sum is off; a
                                 ' gross-only rounding gap stays as it is.
-                                .Field(_grossAmountField) = CRound(CDec(.Field(_grossAmountField)) + _oldBrutoAmount - sumBruttoRound, 2)
+                                .Field(_grossAmountField) = CRound(CDec(.Field(_grossAmountField)) + targetBrutto - sumBruttoRound, 2)
                                 If _useIntrastat Then .Field("StatAmount") = .Field("Amount")
                             End If
 

@@ -37,6 +37,14 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub ALinkedFile_IsDeleted_AndItsCommentRowGoesOnSave()
+        Dim host As New HostRun("INSERT INTO GRCommentFiles VALUES (2, 1, 1, 0, '/scans/plan.pdf', 'Plan')")
+        host.Run("open SDInvoice 1", "files")
+        Assert.Contains("file deleted", host.Run("delfile " & KeyOf(host, "/scans/plan.pdf"), "save"))
+        Assert.DoesNotContain("plan.pdf", host.Run("sql SELECT * FROM GRCommentFiles"))
+    End Sub
+
+    <Fact>
     Public Sub MovingToACommentRow_MakesItsFileActive()
         Dim host As New HostRun()
         host.Run("open SDInvoice 1", "files")

@@ -32,6 +32,17 @@ Public Class SetAndLotTests
     End Sub
 
     <Fact>
+    Public Sub ASetsNewQuantity_RescalesItsComponents_AndTheHeaderTotalsFollow()
+        Dim host As HostRun = Kit()
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 4", "call VArticle", "set Row.Quantity 3", "call VQuantity")
+        Assert.Equal(115D, CDec(host.Form.DocData("@NetAmount")))
+        Assert.Equal(138D, CDec(host.Form.DocData("TotalAmount")))
+        host.Run("save")
+        Assert.Contains("count=3, sum=90", Rows(host, "SELECT 'count=' || Count(*) || ', sum=' || Sum(Amount) FROM SDInvoiceRow WHERE IDFirst IS NOT NULL"))
+        Assert.Contains("TotalAmount=138", Rows(host, "SELECT TotalAmount FROM SDInvoice WHERE ID = 1"))
+    End Sub
+
+    <Fact>
     Public Sub AnEmptyCompletionType_RemovesTheComponents()
         Dim host As HostRun = Kit()
         host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 4", "call VArticle", "set Row.CompletionType """"", "call VCompletionType", "save")
