@@ -148,12 +148,14 @@ Public Class BridgeTests
         Dim callback As New SAFCBProxy
         AddHandler callback.NotifyNet, Sub(id As Integer, n As enuSAFNotifies, msg As String, p As Object, ByRef result As Boolean) result = msg = "import bank.xml"
         host.Session.Objects("CB") = callback
+        Dim data As String = IO.Path.Combine(IO.Path.GetTempPath(), "wages.txt")
+        IO.File.WriteAllText(data, "Name" & vbTab & "Hours" & vbLf & "Ann" & vbTab & "160" & vbLf & "Bob" & vbTab & "80" & vbLf)
         Dim shown As String = host.Run("call Doc.PluginImport Bank bank.xml Nothing CB", "call Doc.PluginExport Bank Nothing Nothing out.xml Nothing CB",
-                                       "call Doc.ExcelWagesImport f.xls d.xls", "call Doc.ExcelTermTableImport t.xls")
+                                       "new W Doc.ExcelWagesImport f.xls " & data, "call W.NextRec", "call W.Field Hours", "call Doc.ExcelTermTableImport " & data)
         Assert.Contains("Doc.PluginImport = True", shown)
         Assert.Contains("Doc.PluginExport = False", shown)
-        Assert.Contains("excel wages import f.xls d.xls", shown)
-        Assert.Contains("excel term table import t.xls", shown)
+        Assert.Contains("W.Field = 80", shown)
+        Assert.Contains("Doc.ExcelTermTableImport = Name" & vbTab & "Hours", shown)
     End Sub
 
     <Fact>

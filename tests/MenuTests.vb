@@ -29,7 +29,7 @@ Public Class MenuTests
                                 "INSERT INTO GDocRel VALUES (1, 'SDConsignmD', 2, 'SDInvoice', 9)")
         Dim shown As String = host.Run("open SDConsignmD 2", "input Report form=PREPAY", "call PrintAPInvoice")
         Assert.Contains("Prepayment invoice=AP-9", shown)
-        Assert.Contains("print report 2", shown)
+        Assert.Contains("print report 2 selection 9", shown)
         Assert.Contains("PrintAPInvoice = True", shown)
     End Sub
 
@@ -44,7 +44,7 @@ Public Class MenuTests
     <Fact>
     Public Sub ArchivingRecords_MarksAndLogsThemAfterYes_AndOnlyThen()
         Dim host As New HostRun()
-        host.Run("open GRArticle 1", "answer 7", "call ArchiveRecords")
+        host.Run("open GRArticle 1", "call ArchiveRecords")
         Assert.Contains("count=0", host.Run("sql SELECT 'count=' || Count(*) FROM GRArticle WHERE Record_State = 'A'"))
         host.Run("answer 6", "call ArchiveRecords")
         Assert.Contains("Record_State=A", host.Run("sql SELECT Record_State FROM GRArticle WHERE ID = 1"))
@@ -114,6 +114,18 @@ Public Class RowMenuTests
     End Sub
 
     <Fact>
+    Public Sub ProductionCosts_ComeFromTheStoresPriceList_AndAReceiptsAmountsFromItsOwn()
+        Dim host As New HostRun("INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'COST', 0, 0, 0, 1, '2020-01-01', '1899-12-30')",
+                                "INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit) VALUES (30, 3, 1, 1.5, '2020-01-01', 1)",
+                                "UPDATE DRStore SET IDGRPriceList = 3 WHERE ID = 1", "UPDATE PDReceiptD SET IDGRPriceList = 3", "UPDATE DDStoreDRow SET ArticleType = 'P'")
+        host.Run("open SDConsignmD 2", "answer 6", "call ComputeProductionCosts", "open PDReceiptD 3", "answer 6", "call ComputeProductionCosts")
+        Dim shown As String = host.Run("sql SELECT ID, Cost, Amount FROM DDStoreDRow ORDER BY ID")
+        Assert.Contains("1: ID=1, Cost=6, Amount=100", shown)
+        Assert.Contains("2: ID=20, Cost=0, Amount=4.5", shown)
+        Assert.Contains("count=0", host.Run("sql SELECT 'count=' || ((SELECT Count(*) FROM SAFLock) + (SELECT Count(*) FROM sqlite_master WHERE name LIKE 'tmp%'))"))
+    End Sub
+
+    <Fact>
     Public Sub AMissingCurrencyRate_StopsTheRun_AndUnlocks()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GDocument', 'ConvertPriceListCurrency', 1)", "INSERT INTO GRCurrency VALUES (2, 'USD', 'Dollar')",
                                 "INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'USD', 0, 0, 0, 2, '2020-01-01', '2099-12-31')",
@@ -135,7 +147,7 @@ Public Class RowMenuTests
     <Fact>
     Public Sub ArticlesChosenInTheArticleForm_BecomeRowsOfTheDocument()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'ProductAddForm', 5)")
-        Dim shown As String = host.Run("open SDInvoice 1", "call ShowAddArticles", "call AddArtToDocument", "back")
+        Dim shown As String = host.Run("open SDInvoice 1", "call ShowAddArticles", "answer 6", "call AddArtToDocument", "back")
         Assert.Contains("opened GRArticle 1 (GRArticle (INV, Acme Corp, ", shown)
         Assert.Equal(2, host.Form.Rows.Count)
         Assert.Equal("Ball pen", host.Form.Rows("Name"))

@@ -19,8 +19,21 @@ Public Class HostDatabase
         If SQLFile <> "" Then Execute(IO.File.ReadAllText(SQLFile), Nothing, False)
     End Sub
 
-    ''' <summary>T-SQL forms rewritten for SQLite: TOP n, N'…', WITH (NOLOCK), IsNull(a, b).</summary>
+    ''' <summary>
+    ''' T-SQL forms rewritten for SQLite: TOP n, N'…', WITH (NOLOCK), IsNull(a, b), IF OBJECT_ID(…)
+    ''' IS NOT NULL DROP TABLE, UPDATE alias … FROM table alias [INNER JOIN …], and a date cast to
+    ''' int (days from 1900-01-01).
+    ''' </summary>
     Public Shared Function Rewrite(SQL As String) As String
+        SQL = Regex.Replace(SQL, "^\s*IF\s+OBJECT_ID\s*\(\s*N?'[^']*'\s*,\s*N?'U'\s*\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+", "DROP TABLE IF EXISTS ", RegexOptions.IgnoreCase)
+        SQL = Regex.Replace(SQL, "\bCast\s*\(\s*([\w.]*Date)\s+as\s+int\s*\)", "Cast(julianday($1) - julianday('1900-01-01') AS int)", RegexOptions.IgnoreCase)
+        ' SQLite's UPDATE … FROM names the target table after UPDATE; its join condition goes to WHERE.
+        Dim upd As Match = Regex.Match(SQL, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(\w+)\s+\1\s+(?:INNER\s+JOIN\s+(\w+\s+\w+)\s+ON\s+(.*?)\s+)?((?:INNER\s+JOIN|LEFT\s+JOIN|WHERE)\b.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If upd.Success Then
+            Dim rest As String = upd.Groups(6).Value
+            If upd.Groups(4).Success Then rest = "FROM " & upd.Groups(4).Value & " " & Regex.Replace(rest, "\bWHERE\b(.*)$", "WHERE (" & upd.Groups(5).Value.Replace("$", "$$") & ") AND ($1)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            SQL = "UPDATE " & upd.Groups(3).Value & " AS " & upd.Groups(1).Value & " SET " & upd.Groups(2).Value & " " & rest
+        End If
         Dim top As Match = Regex.Match(SQL, "^\s*SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", RegexOptions.IgnoreCase)
         If top.Success Then SQL = "SELECT " & top.Groups(1).Value & SQL.Substring(top.Length) & " LIMIT " & top.Groups(2).Value
         SQL = Regex.Replace(SQL, "\bN'", "'")

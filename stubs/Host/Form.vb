@@ -265,8 +265,12 @@ Public Class HostForm
         End If
     End Sub
 
+    ''' <summary>The answers of each set of buttons (OK, OKCancel…, YesNo, RetryCancel); DefaultButton2 or 3 picks the default.</summary>
+    Private Shared ReadOnly ButtonSets()() As Integer = {New Integer() {1}, New Integer() {1, 2}, New Integer() {3, 4, 5}, New Integer() {6, 7, 2}, New Integer() {6, 7}, New Integer() {4, 2}}
+
     Private Sub Proxy_DoMsgBox2(Prompt As String, Buttons As SAFMsgBoxStyle, Title As String, ByRef RetVal As SAFMsgBoxResult, Params As ISAFParams) Handles Proxy.DoMsgBox2
-        Dim answer As Integer = NextAnswer(If((Buttons And 7) = MsgBoxStyle.YesNo OrElse (Buttons And 7) = MsgBoxStyle.YesNoCancel, MsgBoxResult.Yes, MsgBoxResult.Ok))
+        Dim choices() As Integer = ButtonSets(Buttons And 7)
+        Dim answer As Integer = NextAnswer(choices(Math.Min((Buttons And &H300) \ &H100, UBound(choices))))
         Server.Show("message: " & Replace(Prompt, vbCrLf, " ") & " -> " & answer)
         RetVal = CType(answer, SAFMsgBoxResult)
     End Sub
@@ -443,7 +447,7 @@ Public Class HostForm
     End Sub
 
     ' The host's services that can't be had here (reports, mail, plugins, registries, Excel, the
-    ' file panel) print the request and answer from the data or the user's queued answer.
+    ' file panel) print the request and answer from the data, the file named or the user's queued answer.
 
     Private Sub Proxy_DoReloadSheet(newID As Integer, ByRef RetVal As Boolean) Handles Proxy.DoReloadSheet
         Server.Show("reload sheet " & newID)
@@ -506,7 +510,7 @@ Public Class HostForm
     End Sub
 
     Private Sub Proxy_DoPrintReport2(ReportID As Integer, Selection As Object, ByRef RetVal As Object, ByRef Params As ISAFParams) Handles Proxy.DoPrintReport2
-        Server.Show("print report " & ReportID & " " & HostServer.Describe(Params))
+        Server.Show("print report " & ReportID & " selection " & HostSession.Show(Selection) & " " & HostServer.Describe(Params))
         RetVal = True
     End Sub
 
@@ -546,12 +550,27 @@ Public Class HostForm
         If Callback IsNot Nothing Then RetVal = Callback.Notify(0, enuSAFNotifies.safNotifyNone, "export " & Filename)
     End Sub
 
+    ''' <summary>The wages data file is a text file: the field names on its first line, then a row a line, tab-separated.</summary>
     Private Sub Proxy_DoExcelWagesImport(FormulasFileName As String, DataFileName As String, ByRef outResultOB As ISAFObject) Handles Proxy.DoExcelWagesImport
         Server.Show("excel wages import " & FormulasFileName & " " & DataFileName)
+        Dim lines() As String = IO.File.ReadAllLines(DataFileName)
+        Dim names() As String = Split(lines(0), vbTab)
+        Dim result As New HostObject(Server, "", "")
+        For Each line As String In lines.Skip(1)
+            Dim values() As String = Split(line, vbTab)
+            result.AddNew()
+            For i As Integer = 0 To Math.Min(UBound(names), UBound(values))
+                result.let_Field(names(i), HostSession.ParseValue(values(i)))
+            Next
+        Next
+        result.FirstRec()
+        outResultOB = result
     End Sub
 
+    ''' <summary>The term table import answers the data file's text.</summary>
     Private Sub Proxy_DoExcelExcelTermTableImport(DataFileName As String, ByRef outResult As String) Handles Proxy.DoExcelExcelTermTableImport
         Server.Show("excel term table import " & DataFileName)
+        outResult = IO.File.ReadAllText(DataFileName)
     End Sub
 
     ''' <summary>The tax registry's answer comes from the companies in the data.</summary>

@@ -68,8 +68,7 @@ Public Class HostSession
                 Case "set"
                     Dim a() As String = Split(rest, " ", 2)
                     Dim value As String = If(a.Length > 1, a(1), "")
-                    If value Like """*""" Then value = Tokens(value)(0)
-                    Form.SetField(a(0), ParseValue(value))
+                    Form.SetField(a(0), If(value Like """*""", Tokens(value)(0), ParseValue(value)))
                 Case "cell"
                     Dim a() As String = Split(rest, " ", 2)
                     If Form.Proxy.Cell Is Nothing Then Form.Proxy.Cell = New Mellaria.SAF.ScriptProxy.Cellinfo

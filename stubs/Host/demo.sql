@@ -47,7 +47,7 @@ CREATE TABLE GRBankAccount (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, Account
 CREATE TABLE GRTermPayment (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT);
 CREATE TABLE GRTermPaymentRow (ID INTEGER PRIMARY KEY, IDGRTermPayment INTEGER, PromptTime INTEGER, PenaltyPercent DECIMAL);
 CREATE TABLE GRTermDelivery (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, DeliveryTime INTEGER);
-CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRCompany INTEGER);
+CREATE TABLE DRStore (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, IDGRCompany INTEGER, IDGRPriceList INTEGER, IDComplPriceList INTEGER);
 CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name TEXT, Active TEXT DEFAULT '', IDGRUnit INTEGER, IDGRTax INTEGER,
   IDDRStore INTEGER, ArticleType TEXT COLLATE NOCASE, QuantityType TEXT COLLATE NOCASE, CompletionTypeIn TEXT COLLATE NOCASE,
   CompletionTypeOut TEXT COLLATE NOCASE, IDGRArticlePriceCat INTEGER, MnQuantity DECIMAL, ContentQuantity DECIMAL,
@@ -89,7 +89,7 @@ INSERT INTO GRCompany (ID, Code, Name, LocationAddr, IDGRPriceList, PriceCut, ID
 INSERT INTO GRTermPayment VALUES (1, '30D', '30 days');
 INSERT INTO GRTermPaymentRow VALUES (1, 1, 10, 0), (2, 1, 30, 0.05);
 INSERT INTO GRTermDelivery VALUES (1, '2W', 'Two weeks', 14);
-INSERT INTO DRStore VALUES (1, 'MAIN', 'Main warehouse', 1), (2, 'SHOP', 'Shop', 1);
+INSERT INTO DRStore (ID, Code, Name, IDGRCompany) VALUES (1, 'MAIN', 'Main warehouse', 1), (2, 'SHOP', 'Shop', 1);
 INSERT INTO GRArticle (ID, Code, Name, IDGRUnit, IDGRTax, IDDRStore, ArticleType, QuantityType, CompletionTypeIn, CompletionTypeOut, MnQuantity, ContentQuantity)
   VALUES (1, 'PEN', 'Ball pen', 1, 1, 1, 'G', '', '', '', 0, 1), (2, 'PAPER', 'Paper A4', 1, 1, 1, 'G', '', '', '', 0, 1),
   (3, 'CHEESE', 'Cheese', 3, 1, 1, 'G', '', '', '', 0, 1), (4, 'KIT', 'Office kit', 1, 1, 1, 'G', '', 'C', 'C', 0, 1);
