@@ -34,6 +34,7 @@ Public Class FileTests
         Assert.Contains("file deleted 1_idsaffile1", shown)
         Assert.Contains("message: This file is not deletable", shown)
         Assert.Equal(0, host.Form.DocData("IDSAFFile"))
+        Assert.DoesNotContain("idsaffile", host.Run("save", "open SDInvoice 1", "files"))
     End Sub
 
     <Fact>

@@ -50,7 +50,25 @@ Public Class NewDocumentTests
         Assert.Equal(25D, CDec(Header(host, "@NetAmount")))
         Assert.Equal(30D, CDec(Header(host, "TotalAmount")))
         host.Run("save")
-        Assert.Contains("= 2", host.Run("sql SELECT 'rows = ' || Count(*) FROM SDInvoiceRow"))
+        Dim id As Integer = CInt(Header(host, "ID"))
+        Assert.Equal(4, id)
+        host.Run("open SDInvoice " & id)
+        Assert.Equal(5D, CDec(Header(host, "@TaxAmount")))
+        Assert.Equal(1, host.Form.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ANewReceipt_GetsThePartnerItsBankAccountsAndTerms_AndAChangedPartnerReachesTheRows()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (1, 'PDReceiptD', 'GRCompany', 2), (1, 'PDReceiptD', 'DRStore', 1), (0, 'Owner', 'GRCompany', 1)",
+                                "INSERT INTO GRBankAccount VALUES (1, 1, 'OWN-1', '', 1, 1), (2, 2, 'ACME-2', '', 0, 1), (3, 2, 'ACME-1', '', 1, 1)",
+                                "UPDATE GRCompany SET IDGRTermPaymentP = 1 WHERE ID = 2")
+        Assert.Contains("WDealState = True", host.Run("open PDReceiptD", "call WDealState"))
+        Assert.Equal(2, Header(host, "IDPartner"))
+        Assert.Equal(3, Header(host, "IDPartnerBAcc"))
+        Assert.Equal(1, Header(host, "IDOwnerBAcc"))
+        Assert.Equal(1, Header(host, "IDGRTermPayment"))
+        host.Run("open PDReceiptD 3", "set IDPartner 2", "answer 6", "call VPartner", "row 2")
+        Assert.Equal(2, host.Form.Rows("IDGRCompany"))
     End Sub
 
     <Fact>

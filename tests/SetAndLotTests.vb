@@ -99,4 +99,14 @@ Public Class SetAndLotTests
         Assert.Contains("2: IDDRStockReserve=12, Quantity=1", shown)
     End Sub
 
+    <Fact>
+    Public Sub AddLots_GivesLotsToEveryRowOfAnArticle_WhateverRowsStandBetween()
+        Dim host As New HostRun("UPDATE DDStoreDRow SET OrderedQuantity = 4 WHERE ID = 1",
+                                "INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, IDGRUnit, Quantity, BaseQuantity, OrderedQuantity, IDGRTax, IDSenderStore) VALUES (2, 2, 2, 'Paper A4', 1, 2, 2, 2, 1, 1), (3, 2, 1, 'Ball pen', 1, 3, 3, 3, 1, 1)")
+        host.Run("open SDConsignmD 2", "call Save_DRStockReserve")
+        Dim shown As String = Rows(host, "SELECT IDDDStoreDRow, IDDRStockReserve, Quantity FROM DRStockReserveRel ORDER BY IDDDStoreDRow")
+        Assert.Contains("1: IDDDStoreDRow=1, IDDRStockReserve=12, Quantity=4", shown)
+        Assert.Contains("2: IDDDStoreDRow=3, IDDRStockReserve=11, Quantity=3", shown)
+    End Sub
+
 End Class

@@ -331,7 +331,40 @@ Public Class HostObject
     End Function
 
     Public Property Filter As String = "" Implements ISAFObject.Filter
-    Public Property Order As String = "" Implements ISAFObject.Order
+    Private mOrder As String = ""
+
+    ''' <summary>
+    ''' Setting the order ("Field, Field DESC…") sorts the rows by it; no order is the order the rows
+    ''' were read or added in. The current row stays current.
+    ''' </summary>
+    Public Property Order As String Implements ISAFObject.Order
+        Get
+            Return mOrder
+        End Get
+        Set(value As String)
+            mOrder = value
+            Dim current As HostRow = CurrentRow
+            Dim sorted As IOrderedEnumerable(Of HostRow) = Rows.OrderBy(Function(r) 0)
+            For Each part As String In Split(value, ",")
+                Dim words() As String = Split(Trim(part), " ")
+                Dim name As String = words(0)
+                If name = "" Then Continue For
+                Dim byField As Comparer(Of HostRow) = Comparer(Of HostRow).Create(Function(a, b) CompareValues(GetField(a, name), GetField(b, name)))
+                sorted = If(UBound(words) > 0 AndAlso words(UBound(words)).Equals("DESC", StringComparison.OrdinalIgnoreCase), sorted.ThenByDescending(Function(r) r, byField), sorted.ThenBy(Function(r) r, byField))
+            Next
+            Dim list As List(Of HostRow) = sorted.ThenBy(Function(r) r.Key).ToList()
+            Rows.Clear()
+            Rows.AddRange(list)
+            If current IsNot Nothing Then mPos = Rows.IndexOf(current)
+        End Set
+    End Property
+
+    ''' <summary>Empty values first, numbers by value, other values as text without regard to case.</summary>
+    Private Shared Function CompareValues(A As Object, B As Object) As Integer
+        If A Is Nothing OrElse B Is Nothing Then Return If(A Is Nothing, 0, 1) - If(B Is Nothing, 0, 1)
+        If IsNumeric(A) AndAlso IsNumeric(B) Then Return CDec(A).CompareTo(CDec(B))
+        Return String.Compare(CStr(A), CStr(B), StringComparison.OrdinalIgnoreCase)
+    End Function
 
     Public ReadOnly Property SAFConnect As ISAFConnect Implements ISAFObject.SAFConnect
         Get

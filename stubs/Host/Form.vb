@@ -216,6 +216,7 @@ Public Class HostForm
         For Each name As String In Parts()
             WriteRows(name, DirectCast(Proxy(name), HostObject), DocData("ID"))
         Next
+        If RowName <> "" AndAlso SAFServFunctions.isDocument(Server.SAFConnect, Server, SAFType) Then WriteTaxes()
         Server.Show("saved " & SAFType & " " & CStr(DocData("ID")))
         Return True
     End Function
@@ -239,6 +240,20 @@ Public Class HostForm
                 WriteRows(c.Table, c.Rows, r.Values("ID"))
             Next
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The document's tax records (GDTax), one a row tax, from its saved rows (not a set's
+    ''' components): a row's own TaxAmount, else its tax percent of Amount. Documents are in the
+    ''' base currency (there is no multi-currency licence), so the base amount is the same.
+    ''' </summary>
+    Private Sub WriteTaxes()
+        Dim p As ISAFParams = HostServer.Params("ID", DocData("ID"))
+        Dim components As Boolean = Server.Database.Columns(RowName).Exists(Function(c) c.Equals("IDFirst", StringComparison.OrdinalIgnoreCase))
+        Server.Database.Execute("DELETE FROM GDTax WHERE IDGDocument = @ID", p)
+        Server.Database.Execute("INSERT INTO GDTax (IDGDocument, IDGRTax, TaxAmount, TaxAmountBase, TaxAmountRef) SELECT @ID, IDGRTax, Tax, Tax, TaxRef FROM (SELECT R.IDGRTax, " &
+                                "Round(Sum(IfNull(NullIf(R.TaxAmount, 0), R.Amount * T.TaxPercent / 100)), 2) AS Tax, Sum(IfNull(R.TaxAmountRef, 0)) AS TaxRef FROM " & HostDatabase.QuoteName(RowName) &
+                                " R INNER JOIN GRTax T ON R.IDGRTax = T.ID WHERE R.IDDoc = @ID" & If(components, " AND R.IDFirst IS NULL", "") & " GROUP BY R.IDGRTax)", p)
     End Sub
 
     Private Function NextAnswer(DefaultAnswer As Integer) As Integer

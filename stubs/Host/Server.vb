@@ -103,8 +103,9 @@ Public Class HostServer
     End Function
 
     ''' <summary>
-    ''' Writes a row to its table: a new row gets the next free ID. Fields written through a link
-    ''' ("SAFFile.FileName") go to the linked record first, a new one when the link is empty.
+    ''' Writes a row to its table: a new row gets the next free ID of its table, or of all documents.
+    ''' Fields written through a link ("SAFFile.FileName") go to the linked record first, a new one
+    ''' when the link is empty; a link cleared to 0 gets no record.
     ''' </summary>
     Public Sub WriteRow(Table As String, Row As HostRow)
         For Each link As String In (From k In Row.Values.Keys Where InStr(k, ".") > 0 Select Left(k, InStr(k, ".") - 1) Distinct).ToList()
@@ -113,7 +114,9 @@ Public Class HostServer
                 linked.Values(Mid(k, Len(link) + 2)) = Row.Values(k)
                 Row.Values.Remove(k)
             Next
-            linked.Values("ID") = If(Row.Values.ContainsKey("ID" & link), Row.Values("ID" & link), 0)
+            Dim linkID As Object = If(Row.Values.ContainsKey("ID" & link), Row.Values("ID" & link), Nothing)
+            If linkID IsNot Nothing AndAlso CInt(linkID) = 0 Then Continue For
+            linked.Values("ID") = If(linkID, 0)
             linked.IsNew = CInt(If(linked.Values("ID"), 0)) = 0
             WriteRow(LinkTable(link), linked)
             Row.Values("ID" & link) = linked.Values("ID")
@@ -129,10 +132,12 @@ Public Class HostServer
         Next
         Dim q As String = HostDatabase.QuoteName(Table)
         If Row.IsNew OrElse CInt(If(Row.Values("ID"), 0)) = 0 Then
-            ' IDs are not given twice, even after the last record was deleted.
-            Dim lastID As Integer = CInt(Database.Query("SELECT IfNull(Max(ID), 0) FROM " & q).Rows(0)(0))
-            If mLastIDs.ContainsKey(Table) Then lastID = Math.Max(lastID, mLastIDs(Table))
-            mLastIDs(Table) = lastID + 1
+            ' IDs are not given twice, even after the last record was deleted; documents of all
+            ' types share one ID space (GDocument).
+            Dim idSpace As String = If(SAFServFunctions.isDocument(mConnect, Me, Table), "GDocument", Table)
+            Dim lastID As Integer = CInt(Database.Query("SELECT IfNull(Max(ID), 0) FROM " & HostDatabase.QuoteName(idSpace)).Rows(0)(0))
+            If mLastIDs.ContainsKey(idSpace) Then lastID = Math.Max(lastID, mLastIDs(idSpace))
+            mLastIDs(idSpace) = lastID + 1
             Row.Values("ID") = lastID + 1
             p.Add("ID").Value = Row.Values("ID")
             names.Add("ID")

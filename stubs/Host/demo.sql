@@ -38,7 +38,8 @@ CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT COLLATE NOCASE, Name T
   ReferenceNo TEXT, ReferenceNoS TEXT, Country TEXT, Factoring INTEGER DEFAULT 0, IDDRIntrTermDelivery INTEGER DEFAULT 0,
   IDDRIntrTransport INTEGER DEFAULT 0, IDDRIntrCustomsProc INTEGER DEFAULT 0, DeliveryLocation TEXT, IDDebtAccount INTEGER DEFAULT 0,
   IDGRTax INTEGER DEFAULT 0, IDPurchaseAccount INTEGER DEFAULT 0, IDPurchasingAgent INTEGER DEFAULT 0, IDSalesManager INTEGER DEFAULT 0,
-  IDSettlCompany INTEGER DEFAULT 0, InRegionFlow INTEGER DEFAULT 0, Message TEXT DEFAULT '', ReferenceNoReq INTEGER DEFAULT 0);
+  IDSettlCompany INTEGER DEFAULT 0, InRegionFlow INTEGER DEFAULT 0, Message TEXT DEFAULT '', ReferenceNoReq INTEGER DEFAULT 0,
+  IDGRTermDeliveryP INTEGER, IDGRPriceListP INTEGER, PriceCutP DECIMAL, IDGRTermPaymentP INTEGER);
 CREATE TABLE GRCompDeliveryAddr (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, DeliveryAddr TEXT);
 INSERT INTO GRCompDeliveryAddr VALUES (1, 2, 'Dock 7, Harbour Rd 5');
 CREATE TABLE GRCompContPerson (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, Name TEXT, CardNo TEXT COLLATE NOCASE, IsDefault INTEGER,
@@ -195,7 +196,7 @@ CREATE TABLE PDReceiptD (ID INTEGER PRIMARY KEY, IDGRDocType INTEGER, IDGRDocSer
   RefType TEXT COLLATE NOCASE, IDDRIntrCustomsProc INTEGER, IDDRIntrTermDelivery INTEGER, IDDRIntrTransport INTEGER,
   ReferenceNo TEXT, Country TEXT, IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER, TotalAmount DECIMAL, TotalAmountBase DECIMAL, TaxAmount DECIMAL, TaxAmountBase DECIMAL, TaxAmountRef DECIMAL, Gross_Net INTEGER, ApproxDifference DECIMAL,
-  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, IsCertified INTEGER DEFAULT 0, Memo TEXT);
+  ApproxDifferenceBase DECIMAL, ApproxDifferenceRef DECIMAL, TotalAmountRef DECIMAL, APInvoice INTEGER DEFAULT 0, IsCertified INTEGER DEFAULT 0, Memo TEXT, IDPDInvoice INTEGER, IDPDOrder INTEGER);
 INSERT INTO PDReceiptD (ID, IDGRDocType, SourceDocNo, DocDate, DealDate, DocState, DealState, IDGRCompany, IDPartner, IDGRCurrency,
   ExchangeRate, IDGRPriceList, IDDRStore, IDGRTax, TotalAmount, TotalAmountBase)
   VALUES (3, 1, 'R-1', '2026-11-15', '2026-11-15', '', '', 1, 1, 1, 0, 0, 1, 1, 0, 0);
