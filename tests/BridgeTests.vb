@@ -29,7 +29,7 @@ Public Class BridgeTests
     Public Sub CachedRows_AndTheSelection_ComeFromTheHost()
         Dim host As HostRun = Opened()
         Assert.Contains("Doc.CheckCachedRows = False", host.Run("row 1", "call Doc.CheckCachedRows SDInvoiceRow GRUnit"))
-        Assert.Same(host.Form.Rows, host.Form.Proxy.CachedRows("SDInvoiceRow", "GRUnit").Parent)
+        Assert.Same(host.Form.Rows, host.Form.Proxy.CachedRows("SDInvoiceRow", "GRUnit").Parent.Parent)
         Assert.Contains("Doc.CheckCachedRows = True", host.Run("call Doc.CheckCachedRows SDInvoiceRow GRUnit"))
         Assert.Contains("Doc.CheckCachedRows = False", host.Run("call Doc.FreeCachedRows SDInvoiceRow GRUnit", "call Doc.CheckCachedRows SDInvoiceRow GRUnit"))
         host.Run("newrow", "select 1 2")

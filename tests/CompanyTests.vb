@@ -58,6 +58,15 @@ Public Class CompanyTests
     End Sub
 
     <Fact>
+    Public Sub ABatchInvoice_KeepsItsCompanyAndPartner()
+        Dim host As New HostRun("INSERT INTO GDocRel VALUES (1, 'SDConsignmD', 2, 'SDInvoice', 1), (2, 'SDConsignmD', 7, 'SDInvoice', 1)")
+        Dim shown As String = host.Run("open SDInvoice 1", "set IDGRCompany 1", "call VGRCompany", "set IDPartner 1", "call VPartner")
+        Assert.Contains("message: Company cannot be changed on batch invoice", shown)
+        Assert.Equal(2, Field(host, "IDGRCompany"))
+        Assert.Equal(2, Field(host, "IDPartner"))
+    End Sub
+
+    <Fact>
     Public Sub UnpaidInvoicesOverTheCreditLimit_AreWarned()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'SDInvoice', 'CheckCreditLimit', 1)", "UPDATE GRCompany SET CreditLimit = 10 WHERE ID = 2")
         Dim shown As String = host.Run("open SDInvoice 1", "set IDGRCompany 2", "call VGRCompany")

@@ -19,4 +19,12 @@ Public Class FormTests
         Assert.Equal({"@FilterUnused", "@ArchiveRecords"}, host.Form.MenuItems.ToArray())
     End Sub
 
+    <Fact>
+    Public Sub WithoutTheModifyRight_ProductionCostsAreNotOffered_AndAddingArticlesIsNotAllowed()
+        Dim host As New HostRun("INSERT INTO SAFAccess VALUES (1, 'DOCUMENT', 'SDConsignmD', 1)", "INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'ProductAddForm', 5)")
+        Dim shown As String = host.Run("open SDConsignmD 2")
+        Assert.DoesNotContain("@ComputeProductionCosts", shown)
+        Assert.Contains("-> @ShowAddArticles (NA)", shown)
+    End Sub
+
 End Class

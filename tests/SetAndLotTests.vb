@@ -43,6 +43,16 @@ Public Class SetAndLotTests
     End Sub
 
     <Fact>
+    Public Sub ASetRowsComponentForm_ShowsItsComponents_AndRepricesANewQuantity()
+        Dim host As HostRun = Kit()
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 4", "call VArticle", "sub Next")
+        Assert.Equal("SDInvoiceRow", host.Form.SAFType)
+        Assert.Equal(3, host.Form.DocData.Count)
+        host.Run("set Quantity 2", "call VQuantity")
+        Assert.Equal(5D, CDec(host.Form.DocData("Amount")))
+    End Sub
+
+    <Fact>
     Public Sub AnEmptyCompletionType_RemovesTheComponents()
         Dim host As HostRun = Kit()
         host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 4", "call VArticle", "set Row.CompletionType """"", "call VCompletionType", "save")
@@ -82,6 +92,15 @@ Public Class SetAndLotTests
     End Sub
 
     <Fact>
+    Public Sub ARowsLotForm_IsFilledWithTheLotsThatHaveFreeQuantity()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'DRStore', 'FillDRStockReserveRows', 1)")
+        host.Run("open SDConsignmD 2", "row 1", "sub DRStockReserveRel")
+        Dim shown As String = host.Run("show")
+        Assert.Contains("1: ID=0, IDDDStoreDRow=1, IDDRStockReserve=11, @StockReserveQ=3", shown)
+        Assert.Contains("2: ID=0, IDDDStoreDRow=1, IDDRStockReserve=12, @StockReserveQ=5", shown)
+    End Sub
+
+    <Fact>
     Public Sub AQuantity_IsSplitOverTheLotsOldestFirst()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'DRStore', 'FillDRStockReserveFifo', 1)", "UPDATE GRArticle SET QuantityType = 'P' WHERE ID = 1")
         host.Run("open SDConsignmD 2", "row 1", "set Row.Quantity 6", "call VQuantity", "save")
@@ -92,8 +111,9 @@ Public Class SetAndLotTests
 
     <Fact>
     Public Sub AddLots_AssignsLotsToTheRowsOfTheShipment()
-        Dim host As New HostRun("UPDATE DDStoreDRow SET OrderedQuantity = 4 WHERE ID = 1")
+        Dim host As New HostRun("UPDATE DDStoreDRow SET OrderedQuantity = 4, Quantity = 0, BaseQuantity = 0 WHERE ID = 1")
         Assert.Contains("Save_DRStockReserve = True", host.Run("open SDConsignmD 2", "call Save_DRStockReserve"))
+        Assert.Contains("Quantity=4", Rows(host, "SELECT Quantity FROM DDStoreDRow WHERE ID = 1"))
         Dim shown As String = Rows(host, "SELECT IDDRStockReserve, Quantity FROM DRStockReserveRel WHERE IDDDStoreDRow = 1 ORDER BY IDDRStockReserve")
         Assert.Contains("1: IDDRStockReserve=11, Quantity=3", shown)
         Assert.Contains("2: IDDRStockReserve=12, Quantity=1", shown)

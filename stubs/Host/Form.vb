@@ -26,15 +26,19 @@ Public Class HostForm
     Private mTypedCell As Cellinfo
 
     ''' <summary>
-    ''' Opens record ID of a type (0 = a new record, or a copy of CopyOf's document) and runs the
-    ''' form's script on it: a new document or copy gets AddNewDocument, an existing one WhenDocument.
+    ''' Opens record ID of a type (0 = a new record, or a copy of CopyOf's document), or a sub-form
+    ''' over Data, and runs the form's script on it: a new document or copy gets AddNewDocument, an
+    ''' existing one WhenDocument. A record opened by ID is a sheet of its list: DocData's parent is
+    ''' the list of the type's records, standing on that record.
     ''' </summary>
-    Public Sub New(Server As HostServer, SAFType As String, ID As Integer, Answers As Queue(Of Integer), Inputs As Dictionary(Of String, String), Optional ParentForm As HostForm = Nothing, Optional CopyOf As HostForm = Nothing)
+    Public Sub New(Server As HostServer, SAFType As String, ID As Integer, Answers As Queue(Of Integer), Inputs As Dictionary(Of String, String), Optional ParentForm As HostForm = Nothing, Optional CopyOf As HostForm = Nothing, Optional Data As HostObject = Nothing)
         Me.Server = Server
         Me.SAFType = SAFType
         mAnswers = Answers
         mInputs = Inputs
-        If ID = 0 Then
+        If Data IsNot Nothing Then
+            DocData = Data
+        ElseIf ID = 0 Then
             DocData = DirectCast(Server.NewObject(SAFType), HostObject)
             DocData.Immediate = False
             DocData.AddNew()
@@ -42,6 +46,8 @@ Public Class HostForm
         Else
             DocData = New HostObject(Server, SAFType, "SELECT * FROM " & HostDatabase.QuoteName(SAFType) & " WHERE ID = @ID", HostServer.Params("ID", ID))
             If DocData.EOF Then Throw New ArgumentException(SAFType & " " & ID & " not found")
+            DocData.Parent = New HostObject(Server, SAFType, "SELECT * FROM " & HostDatabase.QuoteName(SAFType) & " ORDER BY ID")
+            DocData.Parent.Find("ID = " & ID)
         End If
         RowName = SAFServFunctions.GetRowName(SAFType)
         If RowName <> "" AndAlso Server.Database.Columns(RowName) Is Nothing Then RowName = ""
@@ -55,6 +61,11 @@ Public Class HostForm
         UIProperties("Caption") = SAFType
         Proxy.AddUIOB("_form_", form)
         Proxy.AddDataOB("DocData", DocData)
+        ' Some field always has the focus: on opening, the header's first field.
+        If DocData.Columns.Count > 0 Then
+            Dim focused As Object = DocData(DocData.Columns(0))
+            Focus(DocData.Columns(0), focused, focused)
+        End If
         For Each name As String In Parts()
             Dim grid As New ISAFUIObject
             Dim part As String = name
@@ -148,16 +159,31 @@ Public Class HostForm
     ''' <summary>The user types a value into a field: the field is written and Doc.Cell describes it.</summary>
     Public Sub SetField(Name As String, Value As Object)
         Dim ob As HostObject = Target(Name)
-        Dim cell As New Cellinfo With {.xExpr = Name, .Expr = Name, .OldValue = ob(Name), .Value = Value}
+        mTypedCell = Focus(Name, ob(Name), Value)
         mTyped = ob
         mTypedName = Name
-        mTypedCell = cell
         ob(Name) = Value
-        Proxy.Cell = cell
-        Proxy.ActiveCell = cell
         Proxy.Value = Value
         Proxy.Text = CStr(Value)
     End Sub
+
+    ''' <summary>A field gets the focus: Doc.Cell and ActiveCell describe it, with its value before and after.</summary>
+    Private Function Focus(Name As String, OldValue As Object, Value As Object) As Cellinfo
+        Dim cell As New Cellinfo With {.xExpr = Name, .Expr = Name, .OldValue = OldValue, .Value = Value}
+        Proxy.Cell = cell
+        Proxy.ActiveCell = cell
+        Return cell
+    End Function
+
+    ''' <summary>
+    ''' The user opens the current row's sub-form of a link (its lots, or a set's components for
+    ''' "Next"): a child form of the cached rows' type whose DocData is those cached rows, on the first.
+    ''' </summary>
+    Public Function OpenSub(Link As String) As HostForm
+        Dim cache As HostObject = DirectCast(Proxy.CachedRows(RowName, Link), HostObject)
+        cache.FirstRec()
+        Return New HostForm(Server, cache.SAFType, 0, mAnswers, mInputs, Me, Data:=cache)
+    End Function
 
     ''' <summary>
     ''' Before a field's lookup opens, the host makes that field the current cell and calls its
@@ -166,9 +192,7 @@ Public Class HostForm
     ''' </summary>
     Public Sub Lookup(Name As String, Criterion As String)
         Dim ob As HostObject = Target(Name)
-        Dim cell As New Cellinfo With {.xExpr = Name, .Expr = Name, .Value = ob(Name), .OldValue = ob(Name)}
-        Proxy.Cell = cell
-        Proxy.ActiveCell = cell
+        Dim cell As Cellinfo = Focus(Name, ob(Name), ob(Name))
         Server.Show(Criterion & " = " & HostSession.Show(CallScript(Criterion)))
         If cell.ItemArray IsNot Nothing Then Server.Show("list: " & Join(Array.ConvertAll(DirectCast(cell.ItemArray, Object()), Function(v) CStr(v)), " | "))
         Server.Show("filter: " & cell.LinkFilter)
@@ -317,12 +341,13 @@ Public Class HostForm
     Private Sub Proxy_DoAddMenuItem(sCaption As String, sFuncName As String, ByRef sCmdString As String, fForceEdit As Boolean, iShift As Short, iKeyCode As Short, sMode As String) Handles Proxy.DoAddMenuItem
         MenuItems.Add(sFuncName)
         sCmdString = sFuncName
-        Server.Show("menu: " & sCaption & " -> " & sFuncName)
+        Server.Show("menu: " & sCaption & " -> " & sFuncName & If(sMode = "", "", " (" & sMode & ")"))
     End Sub
 
     Private Sub Proxy_DoCmdExecute(Cmd As String, Posted As Boolean, Param As Object, ByRef Result As Boolean) Handles Proxy.DoCmdExecute
         Server.Show("command: " & Cmd)
-        If Cmd = "cmdViewRefreshAll" AndAlso DocData.Filter <> "" Then ShowFiltered()
+        Dim list As ISAFObject = If(DocData.Parent, DocData)
+        If Cmd = "cmdViewRefreshAll" AndAlso list.Filter <> "" Then ShowFiltered(list.Filter)
         Result = If(Cmd = "cmdDataSave", Save(), True)
     End Sub
 
@@ -343,9 +368,9 @@ Public Class HostForm
     End Sub
 
     ''' <summary>The list view of a register under its filter ("{…}" holds plain SQL): the IDs it lets through.</summary>
-    Private Sub ShowFiltered()
-        Server.Show("filter: " & DocData.Filter)
-        Dim where As String = DocData.Filter.Replace("{", "(").Replace("}", ")")
+    Private Sub ShowFiltered(Filter As String)
+        Server.Show("filter: " & Filter)
+        Dim where As String = Filter.Replace("{", "(").Replace("}", ")")
         Dim shown As HostObject = DirectCast(Server.InitObject("SELECT ID FROM " & HostDatabase.QuoteName(SAFType) & " WHERE " & where & " ORDER BY ID"), HostObject)
         Server.Show("list: " & Join(shown.Rows.ConvertAll(Function(r) CStr(r.Values("ID"))).ToArray(), ", "))
     End Sub
@@ -390,7 +415,11 @@ Public Class HostForm
             Else
                 cache = New HostObject(Server, "", "")
             End If
-            cache.Parent = owner
+            ' The cached rows' parent is their link: the row that owns them, whose parent is the part.
+            Dim link As New HostObject(Server, "", "")
+            link.Rows.Add(owner.CurrentRow)
+            link.Parent = owner
+            cache.Parent = link
             mCaches(key) = New CachedRows With {.OwnerRow = owner.CurrentRow, .Table = table, .Rows = cache}
         End If
         obCache = mCaches(key).Rows
@@ -447,7 +476,8 @@ Public Class HostForm
 
     ''' <summary>
     ''' A form the script opens: its rows are listed when it shows a data object; a form of the
-    ''' data's forms (SAFForms, by ID or type) opens on its first record as a child of this form.
+    ''' data's forms (SAFForms, by ID or type) opens on the first record its filter lets through, as a
+    ''' child of this form.
     ''' </summary>
     Private Sub Proxy_DoShowForm(FormID As Object, Filter As String, Order As String, Linked As Boolean, DataOB As ISAFObject, OpenMode As String) Handles Proxy.DoShowForm
         Server.Show("show form " & CStr(FormID) & If(Filter = "", "", " filter " & Filter) & If(OpenMode = "", "", " mode " & OpenMode))
@@ -457,7 +487,7 @@ Public Class HostForm
         End If
         Dim form As ISAFObject = Server.SAFConnect.Execute("SELECT SAFType FROM SAFForms WHERE CAST(ID AS TEXT) = @Form OR SAFType = @Form", HostServer.Params("Form", CStr(FormID)))
         If form.EOF Then Exit Sub
-        Dim first As ISAFObject = Server.InitObject("SELECT Min(ID) AS ID FROM " & HostDatabase.QuoteName(CStr(form("SAFType"))))
+        Dim first As ISAFObject = Server.InitObject("SELECT Min(ID) AS ID FROM " & HostDatabase.QuoteName(CStr(form("SAFType"))) & If(Filter = "", "", " WHERE " & Filter))
         RaiseEvent Opened(New HostForm(Server, CStr(form("SAFType")), CInt(If(first("ID"), 0)), mAnswers, mInputs, Me))
     End Sub
 

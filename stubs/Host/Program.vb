@@ -4,7 +4,7 @@
 '
 '   SAFHost.exe DATA.sql [SCRIPT]
 '
-' Commands: open TYPE [ID] | copy | back | row [PART] N | newrow | delete | files | drop FILE [SENDER] |
+' Commands: open TYPE [ID] | copy | back | sub LINK | row [PART] N | newrow | delete | files | drop FILE [SENDER] |
 ' delfile KEY | lookup FIELD CRITERION | set FIELD VALUE | call NAME [ARGS] | answer N |
 ' input KEY=VALUE | select N… | save | print FIELD… | show | sql STATEMENT | cell PROPERTY VALUE
 ' (of Doc.Cell, as the form defines the cell) | new NAME PROGID | new NAME OBJECT.MEMBER [ARGS] |
@@ -44,6 +44,8 @@ Public Class HostSession
                     Show(New HostForm(Server, Form.SAFType, 0, mAnswers, mInputs, CopyOf:=Form))
                 Case "back"
                     Show(Form.ParentForm)
+                Case "sub"
+                    Show(Form.OpenSub(rest))
                 Case "row"
                     Dim a() As String = Split(rest, " ")
                     If a.Length = 1 Then

@@ -1,7 +1,8 @@
 ' Plain stand-in for the host's server and connection objects (ISAFServer, ISAFConnect) over the
-' stand-in database. Options, translations and table information come from tables in the data
-' (SAFUserOption, SAFTranslation, SAFTableInfo); link names that are not table names map to
-' their table through SAFLink. Licence checks stay in force: there is never a licence.
+' stand-in database. Options, access rights, translations and table information come from
+' tables in the data (SAFUserOption, SAFAccess, SAFTranslation, SAFTableInfo); link names that are
+' not table names map to their table through SAFLink. Licence checks stay in force: there is never
+' a licence.
 Imports System.Data
 Imports Mellaria.SAF.ServFunctions
 
@@ -278,8 +279,14 @@ Public Class HostConnect
         mServer.Show("log " & ObjectName & " " & ObjectID & ": " & Text & " " & Info)
     End Sub
 
+    ''' <summary>
+    ''' The user's rights on an object from SAFAccess (the user's row, else the one for all users,
+    ''' user 0): its Access holds the rights granted, as bits. No row is full access.
+    ''' </summary>
     Public Function GetAccess(UserID As Integer, ObjectType As String, ObjectName As String, ObjectID As Integer, Access As SAFAccessEnum, Extra As String) As Boolean Implements ISAFConnect.GetAccess
-        Return True
+        Dim t As DataTable = mServer.Database.Query("SELECT Access FROM SAFAccess WHERE ObjectType = @Type AND ObjectName = @Name AND IDSAFUser IN (0, @User) ORDER BY IDSAFUser DESC",
+                                                     HostServer.Params("Type", ObjectType, "Name", ObjectName, "User", UserID))
+        Return t.Rows.Count = 0 OrElse (CInt(t.Rows(0)(0)) And Access) = Access
     End Function
 
     Public Function GetAudit(UserID As Integer, ObjectType As String, ObjectName As String) As Object Implements ISAFConnect.GetAudit

@@ -2,8 +2,10 @@
 -- their rows, and the articles, units, taxes, price lists, companies, stores and options they
 -- need. Text that the scripts compare without regard to case is COLLATE NOCASE.
 
--- The host's own tables: options, translations, table information, link names, users.
+-- The host's own tables: options, access rights, translations, table information, link names, users.
 CREATE TABLE SAFUserOption (IDSAFUser INTEGER, Category TEXT COLLATE NOCASE, Name TEXT COLLATE NOCASE, OptValue);
+-- Rights granted on an object (bits of Access, 2 = modify); no row is full access.
+CREATE TABLE SAFAccess (IDSAFUser INTEGER, ObjectType TEXT COLLATE NOCASE, ObjectName TEXT COLLATE NOCASE, Access INTEGER);
 CREATE TABLE SAFOptionList (Category TEXT COLLATE NOCASE, Name TEXT COLLATE NOCASE, TableName TEXT COLLATE NOCASE, Type TEXT);
 CREATE TABLE SAFTranslation (SAFKey TEXT COLLATE NOCASE PRIMARY KEY, Text TEXT);
 CREATE TABLE SAFTableInfo (TableName TEXT COLLATE NOCASE PRIMARY KEY, isDocument INTEGER, isRegister INTEGER, SystemTable INTEGER);
