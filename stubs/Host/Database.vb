@@ -79,6 +79,12 @@ Public Class HostDatabase
         Return names
     End Function
 
+    ''' <summary>True when the table exists and has that column.</summary>
+    Public Function HasColumn(TableName As String, ColumnName As String) As Boolean
+        Dim cols As List(Of String) = Columns(TableName)
+        Return cols IsNot Nothing AndAlso cols.Exists(Function(c) c.Equals(ColumnName, StringComparison.OrdinalIgnoreCase))
+    End Function
+
     Public Shared Function QuoteName(Name As String) As String
         Return """" & Replace(Name, """", """""") & """"
     End Function

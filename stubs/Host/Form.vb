@@ -250,7 +250,7 @@ Public Class HostForm
     ''' document, where their table has IDDoc), each with the rows linked to it; deleted rows go.
     ''' </summary>
     Private Sub WriteRows(Table As String, OB As HostObject, OwnerID As Object)
-        Dim hasDoc As Boolean = Server.Database.Columns(Table).Exists(Function(x) x.Equals("IDDoc", StringComparison.OrdinalIgnoreCase))
+        Dim hasDoc As Boolean = Server.Database.HasColumn(Table, "IDDoc")
         For Each r As HostRow In OB.DeletedRows.Concat(OB.Rows.Where(Function(x) x.IsDeleted)).ToList()
             Server.DeleteRow(Table, r)
             OB.Rows.Remove(r)
@@ -273,7 +273,7 @@ Public Class HostForm
     ''' </summary>
     Private Sub WriteTaxes()
         Dim p As ISAFParams = HostServer.Params("ID", DocData("ID"))
-        Dim components As Boolean = Server.Database.Columns(RowName).Exists(Function(c) c.Equals("IDFirst", StringComparison.OrdinalIgnoreCase))
+        Dim components As Boolean = Server.Database.HasColumn(RowName, "IDFirst")
         Server.Database.Execute("DELETE FROM GDTax WHERE IDGDocument = @ID", p)
         Server.Database.Execute("INSERT INTO GDTax (IDGDocument, IDGRTax, TaxAmount, TaxAmountBase, TaxAmountRef) SELECT @ID, IDGRTax, Tax, Tax, TaxRef FROM (SELECT R.IDGRTax, " &
                                 "Round(Sum(IfNull(NullIf(R.TaxAmount, 0), R.Amount * T.TaxPercent / 100)), 2) AS Tax, Sum(IfNull(R.TaxAmountRef, 0)) AS TaxRef FROM " & HostDatabase.QuoteName(RowName) &
@@ -299,7 +299,7 @@ Public Class HostForm
         If Name = "DocData" Then
             DataOB = DocData
         ElseIf Parts.Contains(Name) Then
-            Dim components As Boolean = Server.Database.Columns(Name).Exists(Function(c) c.Equals("IDFirst", StringComparison.OrdinalIgnoreCase))
+            Dim components As Boolean = Server.Database.HasColumn(Name, "IDFirst")
             DataOB = New HostObject(Server, Name, "SELECT * FROM " & HostDatabase.QuoteName(Name) & " WHERE IDDoc = @ID" & If(components, " AND IDFirst IS NULL", "") & " ORDER BY ID", HostServer.Params("ID", If(DocData("ID"), 0))) With {.LinkField = "IDDoc", .Parent = DocData}
         End If
     End Sub
@@ -408,9 +408,8 @@ Public Class HostForm
         If Not mCaches.ContainsKey(key) Then
             Dim table As String = If(sLink = "Next", owner.SAFType, Server.LinkTable(sLink))
             Dim linkField As String = If(sLink = "Next", "IDFirst", "ID" & owner.SAFType)
-            Dim cols As List(Of String) = Server.Database.Columns(table)
             Dim cache As HostObject
-            If cols IsNot Nothing AndAlso cols.Exists(Function(c) c.Equals(linkField, StringComparison.OrdinalIgnoreCase)) Then
+            If Server.Database.HasColumn(table, linkField) Then
                 cache = New HostObject(Server, table, "SELECT * FROM " & HostDatabase.QuoteName(table) & " WHERE " & HostDatabase.QuoteName(linkField) & " = @ID ORDER BY ID", HostServer.Params("ID", If(owner("ID"), 0))) With {.LinkField = linkField}
             Else
                 cache = New HostObject(Server, "", "")
