@@ -302,6 +302,11 @@ Exit_Function:
                 ' Capture the row's current amounts as the target the components must add up to.
                 target = .Field("Amount")
                 targetBrutto = .Field(_grossAmountField)
+                ' Called on its own, the header totals move by this row's change from here.
+                If _nestingLevel <= 1 Then
+                    _oldAmount = target
+                    _oldBrutoAmount = targetBrutto
+                End If
 
                 'first make a total of the specs of completion on doclevel
                 With Doc.CachedRows(_rowName, "Next")

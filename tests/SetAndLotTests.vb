@@ -43,6 +43,14 @@ Public Class SetAndLotTests
     End Sub
 
     <Fact>
+    Public Sub ASetRowsOwnCheck_LeavesTheHeaderTotals_WhenNothingChanged()
+        Dim host As HostRun = Kit()
+        host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 4", "call VArticle", "call VCompletionRows", "call VCompletionRows")
+        Assert.Equal(55D, CDec(host.Form.DocData("@NetAmount")))
+        Assert.Equal(66D, CDec(host.Form.DocData("TotalAmount")))
+    End Sub
+
+    <Fact>
     Public Sub ASetRowsComponentForm_ShowsItsComponents_AndRepricesANewQuantity()
         Dim host As HostRun = Kit()
         host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 4", "call VArticle", "sub Next")
