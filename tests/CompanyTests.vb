@@ -58,12 +58,14 @@ Public Class CompanyTests
     End Sub
 
     <Fact>
-    Public Sub ABatchInvoice_KeepsItsCompanyAndPartner()
+    Public Sub ABatchInvoice_KeepsItsCompanyAndPartner_AndWhatTheUserTyped()
         Dim host As New HostRun("INSERT INTO GDocRel VALUES (1, 'SDConsignmD', 2, 'SDInvoice', 1), (2, 'SDConsignmD', 7, 'SDInvoice', 1)")
-        Dim shown As String = host.Run("open SDInvoice 1", "set IDGRCompany 1", "call VGRCompany", "set IDPartner 1", "call VPartner")
+        Dim shown As String = host.Run("open SDInvoice 1", "set Memo ""Deliver Friday""", "set PriceCut -10", "set IDGRCompany 1", "call VGRCompany", "set IDPartner 1", "call VPartner")
         Assert.Contains("message: Company cannot be changed on batch invoice", shown)
         Assert.Equal(2, Field(host, "IDGRCompany"))
         Assert.Equal(2, Field(host, "IDPartner"))
+        Assert.Equal("Deliver Friday", Field(host, "Memo"))
+        Assert.Equal(-10D, CDec(Field(host, "PriceCut")))
     End Sub
 
     <Fact>

@@ -154,10 +154,12 @@ Public Class RowMenuTests
         Assert.Equal(2.5D, Row(host, "Amount"))
     End Sub
 
-    <Fact>
-    Public Sub ALockedDocument_GetsNoArticles()
-        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'ProductAddForm', 5)", "INSERT INTO SAFLock VALUES ('SDInvoice', 1, 2)")
-        Dim shown As String = host.Run("open SDInvoice 1", "call ShowAddArticles", "call AddArtToDocument", "back")
+    <Theory>
+    <InlineData("INSERT INTO SAFLock VALUES ('SDInvoice', 1, 2)")>
+    <InlineData("INSERT INTO SAFAccess VALUES (1, 'DOCUMENT', 'SDInvoice', 1)")>
+    Public Sub ALockedDocument_OrOneWithoutTheModifyRight_GetsNoArticles(refusal As String)
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'ProductAddForm', 5)", refusal)
+        Dim shown As String = host.Run("open SDInvoice 1", "call ShowAddArticles", "answer 6", "call AddArtToDocument", "back")
         Assert.Contains("message: Can't add articles - destination document is locked!", shown)
         Assert.Equal(1, host.Form.Rows.Count)
     End Sub

@@ -100,12 +100,14 @@ Public Class SetAndLotTests
     End Sub
 
     <Fact>
-    Public Sub ARowsLotForm_IsFilledWithTheLotsThatHaveFreeQuantity()
+    Public Sub ARowsLotForm_IsFilledWithTheLotsThatHaveFreeQuantity_AndTheUserPicksOne()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'DRStore', 'FillDRStockReserveRows', 1)")
         host.Run("open SDConsignmD 2", "row 1", "sub DRStockReserveRel")
         Dim shown As String = host.Run("show")
         Assert.Contains("1: ID=0, IDDDStoreDRow=1, IDDRStockReserve=11, @StockReserveQ=3", shown)
         Assert.Contains("2: ID=0, IDDDStoreDRow=1, IDDRStockReserve=12, @StockReserveQ=5", shown)
+        host.Run("row 2")
+        Assert.Equal(12, host.Form.DocData("IDDRStockReserve"))
     End Sub
 
     <Fact>

@@ -229,9 +229,12 @@ Public Class HostObject
         End Get
     End Property
 
-    ''' <summary>A query is read again from the database; a form's rows keep what the user entered.</summary>
+    ''' <summary>
+    ''' With Reload a query is read again from the database; without it the record keeps what the
+    ''' user entered (linked fields are read through their link anyway), as a form's rows always do.
+    ''' </summary>
     Public Sub Requery(Optional KeepPosition As Boolean = False, Optional KeepCache As Boolean = False, Optional Reload As Boolean = False) Implements ISAFObject.Requery
-        If mSQL <> "" AndAlso LinkField = "" Then
+        If Reload AndAlso mSQL <> "" AndAlso LinkField = "" Then
             Dim pos As Integer = mPos
             Load()
             If KeepPosition Then mPos = pos

@@ -449,7 +449,7 @@ Public Class HostForm
             Case "IsAddNew"
                 Value = DocData.CurrentRow IsNot Nothing AndAlso DocData.CurrentRow.IsNew
             Case "IsEditable"
-                Value = Locker() = 0
+                Value = Locker() = 0 AndAlso Server.SAFConnect.GetAccess(Server.SAFConnect.UserID, "DOCUMENT", SAFType, 0, SAFAccessEnum.SAFAccess_Modify, "")
             Case "IsLockedByNoAutoEdit"
                 Value = Locker() <> 0
             Case "IsGrid", "IsChanged"

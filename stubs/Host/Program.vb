@@ -49,8 +49,10 @@ Public Class HostSession
                 Case "row"
                     Dim a() As String = Split(rest, " ")
                     If a.Length = 1 Then
-                        Form.Rows.MoveTo(CInt(rest) - 1)
-                        Form.Script.SetRowOB(Form.Rows)
+                        ' A sub-form's rows are its DocData, which its script already works on.
+                        Dim rows As HostObject = If(Form.Rows, Form.DocData)
+                        rows.MoveTo(CInt(rest) - 1)
+                        If rows Is Form.Rows Then Form.Script.SetRowOB(rows)
                     Else
                         DirectCast(Form.Proxy(a(0)), HostObject).MoveTo(CInt(a(1)) - 1)
                     End If
@@ -65,8 +67,9 @@ Public Class HostSession
                 Case "delfile"
                     Form.DeleteFile(rest)
                 Case "newrow"
-                    Form.Rows.AddNew()
-                    Form.Script.SetRowOB(Form.Rows)
+                    Dim rows As HostObject = If(Form.Rows, Form.DocData)
+                    rows.AddNew()
+                    If rows Is Form.Rows Then Form.Script.SetRowOB(rows)
                 Case "set"
                     Dim a() As String = Split(rest, " ", 2)
                     Dim value As String = If(a.Length > 1, a(1), "")
