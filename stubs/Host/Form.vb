@@ -147,6 +147,16 @@ Public Class HostForm
         End Get
     End Property
 
+    ''' <summary>
+    ''' The user makes row Index (from 0), or a new row for Nothing, the current row: of the form's
+    ''' row part, whose script is told, or of a sub-form's rows, its DocData, which its script works on.
+    ''' </summary>
+    Public Sub GoToRow(Index As Integer?)
+        Dim ob As HostObject = If(Rows, DocData)
+        If Index Is Nothing Then ob.AddNew() Else ob.MoveTo(Index.Value)
+        If Rows IsNot Nothing Then Script.SetRowOB(Rows)
+    End Sub
+
     ''' <summary>The data object of "Row.Field" (the current row) or "Field" (the header), and the field.</summary>
     Public Function Target(ByRef Name As String) As HostObject
         If Name Like "Row.*" Then

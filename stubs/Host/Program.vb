@@ -49,10 +49,7 @@ Public Class HostSession
                 Case "row"
                     Dim a() As String = Split(rest, " ")
                     If a.Length = 1 Then
-                        ' A sub-form's rows are its DocData, which its script already works on.
-                        Dim rows As HostObject = If(Form.Rows, Form.DocData)
-                        rows.MoveTo(CInt(rest) - 1)
-                        If rows Is Form.Rows Then Form.Script.SetRowOB(rows)
+                        Form.GoToRow(CInt(rest) - 1)
                     Else
                         DirectCast(Form.Proxy(a(0)), HostObject).MoveTo(CInt(a(1)) - 1)
                     End If
@@ -67,9 +64,7 @@ Public Class HostSession
                 Case "delfile"
                     Form.DeleteFile(rest)
                 Case "newrow"
-                    Dim rows As HostObject = If(Form.Rows, Form.DocData)
-                    rows.AddNew()
-                    If rows Is Form.Rows Then Form.Script.SetRowOB(rows)
+                    Form.GoToRow(Nothing)
                 Case "set"
                     Dim a() As String = Split(rest, " ", 2)
                     Dim value As String = If(a.Length > 1, a(1), "")
