@@ -147,44 +147,44 @@ Public Class BrowInfo
         ' Writes the base caption, not Caption, so translations are emitted separately below and
         ' are not folded into the base text.
         If mCaption <> "" Then
-            sc = sc & ML(".Caption = """ & mCaption & """", Tabs)
+            sc = sc & ML(".Caption = " & CHQ(mCaption), Tabs)
         End If
         If Feature <> "" Then
-            sc = sc & ML(".Feature=""" & Feature & """", Tabs)
+            sc = sc & ML(".Feature=" & CHQ(Feature), Tabs)
         End If
         If Not mVTexts Is Nothing Then
             For Each vt In mVTexts
                 ' Mid drops the leading underscore of the key, so key "_7" is written as language
                 ' 7.
-                sc = sc & ML(".AddLangString """ & vt(0) & """, " & Mid(vt.Key, 2), Tabs)
+                sc = sc & ML(".AddLangString " & CHQ(vt(0)) & ", " & Mid(vt.Key, 2), Tabs)
             Next
         End If
         If Expr <> "" Then
-            sc = sc & ML(".Expr = """ & Expr & """", Tabs)
+            sc = sc & ML(".Expr = " & CHQ(Expr), Tabs)
         End If
         If DataFilter <> "" Then
-            sc = sc & ML(".DataFilter = """ & DataFilter & """", Tabs)
+            sc = sc & ML(".DataFilter = " & CHQ(DataFilter), Tabs)
         End If
         If DataOrder <> "" Then
-            sc = sc & ML(".DataOrder = """ & DataOrder & """", Tabs)
+            sc = sc & ML(".DataOrder = " & CHQ(DataOrder), Tabs)
         End If
         If Locked Then
             sc = sc & ML(".Locked = True", Tabs)
         End If
         If Valid <> "" Then
-            sc = sc & ML(".Valid = """ & Valid & """", Tabs)
+            sc = sc & ML(".Valid = " & CHQ(Valid), Tabs)
         End If
         If OnGetStyle <> "" Then
-            sc = sc & ML(".OnGetStyle=""" & OnGetStyle & """", Tabs)
+            sc = sc & ML(".OnGetStyle=" & CHQ(OnGetStyle), Tabs)
         End If
         If [When] <> "" Then
-            sc = sc & ML(".When = """ & [When] & """", Tabs)
+            sc = sc & ML(".When = " & CHQ([When]), Tabs)
         End If
         If Pos <> 0 Then
             sc = sc & ML(".Pos = " & Pos, Tabs)
         End If
         If ProgName <> "" Then
-            sc = sc & ML(".Progname = """ & ProgName & """", Tabs)
+            sc = sc & ML(".Progname = " & CHQ(ProgName), Tabs)
         End If
         If AltStyle Then
             sc = sc & ML(".AltStyle = True", Tabs)
@@ -197,25 +197,25 @@ Public Class BrowInfo
             sc = sc & ML(".RowHeight = " & Replace(RowHeight, ",", "."), Tabs)
         End If
         If Master <> "" Then
-            sc = sc & ML(".Master = """ & Master & """", Tabs)
+            sc = sc & ML(".Master = " & CHQ(Master), Tabs)
         End If
         If SkipMaster <> "" Then
-            sc = sc & ML(".SkipMaster = """ & SkipMaster & """", Tabs)
+            sc = sc & ML(".SkipMaster = " & CHQ(SkipMaster), Tabs)
         End If
         If OnAddNew <> "" Then
-            sc = sc & ML(".OnAddNew = """ & OnAddNew & """", Tabs)
+            sc = sc & ML(".OnAddNew = " & CHQ(OnAddNew), Tabs)
         End If
         If OnDelete <> "" Then
-            sc = sc & ML(".OnDelete = """ & OnDelete & """", Tabs)
+            sc = sc & ML(".OnDelete = " & CHQ(OnDelete), Tabs)
         End If
         If TreeSrc <> "" Then
-            sc = sc & ML(".TreeSrc = """ & TreeSrc & """", Tabs)
+            sc = sc & ML(".TreeSrc = " & CHQ(TreeSrc), Tabs)
         End If
         If TreeName <> "" Then
-            sc = sc & ML(".TreeName = """ & TreeName & """", Tabs)
+            sc = sc & ML(".TreeName = " & CHQ(TreeName), Tabs)
         End If
         If TreeFields <> "" Then
-            sc = sc & ML(".TreeFields = """ & TreeFields & """", Tabs)
+            sc = sc & ML(".TreeFields = " & CHQ(TreeFields), Tabs)
         End If
         If SplitSize1 <> 0 Then
             sc = sc & ML(".SplitSize1 = " & SplitSize1, Tabs)

@@ -60,6 +60,8 @@ Public Class CIStyle
             .RTFontSize = RTFontSize
             .RTFontUnderline = RTFontUnderline
             .RTForeColor = RTForeColor
+            .RTHeadBackColor = RTHeadBackColor
+            .RTHeadForeColor = RTHeadForeColor
         End With
         Return oNewClone
     End Function
@@ -237,6 +239,8 @@ Public Class CIStyle
     Public Overrides Function GetScript(ByRef sc As String, Optional ByVal Tabs As Integer = 0) As String
         If mBackColor Then sc = sc & ML(".BackColor=" & mBackColor, Tabs)
         If mForeColor Then sc = sc & ML(".ForeColor=" & mForeColor, Tabs)
+        If mHeadBackColor Then sc = sc & ML(".HeadBackColor=" & mHeadBackColor, Tabs)
+        If mHeadForeColor Then sc = sc & ML(".HeadForeColor=" & mHeadForeColor, Tabs)
         If [mFontBold] Then sc = sc & ML(".FontBold=True", Tabs)
         If [mFontItalic] Then sc = sc & ML(".FontItalic=True", Tabs)
         If [mFontUnderline] Then sc = sc & ML(".FontUnderline=True", Tabs)

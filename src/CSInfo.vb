@@ -28,19 +28,19 @@ Partial Public Class CSInfo
     ''' this fixed order, and returns it. A field left at its default produces no line.
     ''' </summary>
     Public Overrides Function GetScript(ByRef sc As String, Optional ByVal Tabs As Integer = 0) As String
-        If sCaption <> "" Then sc = sc & ML(".sCaption = """ & sCaption & """", Tabs)
+        If sCaption <> "" Then sc = sc & ML(".sCaption = " & CHQ(sCaption), Tabs)
         If lType Then sc = sc & ML(".lType = " & lType, Tabs)
-        If sExpr <> "" Then sc = sc & ML(".sExpr = """ & sExpr & """", Tabs)
+        If sExpr <> "" Then sc = sc & ML(".sExpr = " & CHQ(sExpr), Tabs)
         If iWidth Then sc = sc & ML(".iWidth = " & iWidth, Tabs)
         If bLocked Then sc = sc & ML(".bLocked = True", Tabs)
-        If sValid <> "" Then sc = sc & ML(".sValid = """ & sValid & """", Tabs)
-        If sWhen <> "" Then sc = sc & ML(".sWhen = """ & sWhen & """", Tabs)
+        If sValid <> "" Then sc = sc & ML(".sValid = " & CHQ(sValid), Tabs)
+        If sWhen <> "" Then sc = sc & ML(".sWhen = " & CHQ(sWhen), Tabs)
         If iPos Then sc = sc & ML(".iPos = " & iPos, Tabs)
         If bSkip Then sc = sc & ML(".bSkip = True", Tabs)
         If bRefresh Then sc = sc & ML(".bRefresh = True", Tabs)
-        If sScript <> "" Then sc = sc & ML(".sScript = """ & sScript & """", Tabs)
+        If sScript <> "" Then sc = sc & ML(".sScript = " & CHQ(sScript), Tabs)
         If lLinkFType <> 0 Then sc = sc & ML(".lLinkFType = " & lLinkFType, Tabs)
-        If LinkSAFIndex <> "" Then sc = sc & ML(".LinkSAFIndex = """ & LinkSAFIndex & """", Tabs)
+        If LinkSAFIndex <> "" Then sc = sc & ML(".LinkSAFIndex = " & CHQ(LinkSAFIndex), Tabs)
         If lIDLinkForm <> 0 Then sc = sc & ML(".lIDLinkForm = " & lIDLinkForm, Tabs)
         Return sc
     End Function

@@ -483,27 +483,27 @@ Public Class Cellinfo
     ' CType is written first because the Expr, Mask and AddLangString calls replayed from this
     ' script branch on the cell type.
     sc &= ML(".CType = " & CInt([CType]), Tabs)
-    If mExpr <> "" Then sc &= ML(".Expr=""" & mExpr & """", Tabs)
+    If mExpr <> "" Then sc &= ML(".Expr=" & CHQ(mExpr), Tabs)
     If Editable Then sc &= ML(".Editable=True", Tabs)
     If LOID <> 0 Then sc &= ML(".LOID=" & LOID, Tabs)
-    If Valid <> "" Then sc &= ML(".Valid=""" & Valid & """", Tabs)
-    If [When] <> "" Then sc &= ML(".When=""" & [When] & """", Tabs)
-    If OnGetStyle <> "" Then sc &= ML(".OnGetStyle=""" & OnGetStyle & """", Tabs)
+    If Valid <> "" Then sc &= ML(".Valid=" & CHQ(Valid), Tabs)
+    If [When] <> "" Then sc &= ML(".When=" & CHQ([When]), Tabs)
+    If OnGetStyle <> "" Then sc &= ML(".OnGetStyle=" & CHQ(OnGetStyle), Tabs)
     If Flags <> 0 Then sc &= ML(".Flags=" & Flags, Tabs)
-    If Mask <> "" Then sc &= ML(".Mask=""" & Mask & """", Tabs)
-    If Style <> "" Then sc &= ML(".Style=""" & Style & """", Tabs)
-    If ButtonScript <> "" Then sc &= ML(".ButtonScript=""" & ButtonScript & """", Tabs)
-    If FilterScript <> "" Then sc &= ML(".FilterScript=""" & FilterScript & """", Tabs)
-    If FStyle <> "" Then sc &= ML(".FStyle=""" & FStyle & """", Tabs)
+    If mMask <> "" Then sc &= ML(".Mask=" & CHQ(mMask), Tabs)
+    If Style <> "" Then sc &= ML(".Style=" & CHQ(Style), Tabs)
+    If ButtonScript <> "" Then sc &= ML(".ButtonScript=" & CHQ(ButtonScript), Tabs)
+    If FilterScript <> "" Then sc &= ML(".FilterScript=" & CHQ(FilterScript), Tabs)
+    If FStyle <> "" Then sc &= ML(".FStyle=" & CHQ(FStyle), Tabs)
     If mSkip Then sc &= ML(".Skip=True", Tabs)
     If RefreshItems Then sc &= ML(".RefreshItems=True", Tabs)
-    If Script <> "" Then sc &= ML(".Script=""" & Script & """", Tabs)
-    If OnDisplay <> "" Then sc &= ML(".OnDisplay=""" & OnDisplay & """", Tabs)
+    If Script <> "" Then sc &= ML(".Script=" & CHQ(Script), Tabs)
+    If OnDisplay <> "" Then sc &= ML(".OnDisplay=" & CHQ(OnDisplay), Tabs)
     If Width <> 0 Then sc &= ML(".Width=" & Width, Tabs)
     If DDWidth > 100 Then sc &= ML(".DDWidth=" & DDWidth, Tabs)
     If Height <> 0 Then sc &= ML(".Height=" & Height, Tabs)
-    If mCaption <> "" Then sc &= ML(".Caption=""" & mCaption & """", Tabs)
-    If Feature <> "" Then sc &= ML(".Feature=""" & Feature & """", Tabs)
+    If mCaption <> "" Then sc &= ML(".Caption=" & CHQ(mCaption), Tabs)
+    If Feature <> "" Then sc &= ML(".Feature=" & CHQ(Feature), Tabs)
     If NoUTFilter Then sc &= ML(".NoUTFilter=True", Tabs)
     If mVTexts IsNot Nothing Then
       ' Each translation is written back as an AddLangString call with the key prefix stripped, so
@@ -514,16 +514,16 @@ Public Class Cellinfo
         Else
           Suffix = Mid(AVT.Key, 2)
         End If
-        sc &= ML(".AddLangString """ & AVT(0) & """, " & Suffix, Tabs)
+        sc &= ML(".AddLangString " & CHQ(AVT(0)) & ", " & Suffix, Tabs)
       Next AVT
     End If
     If Translated <> cellTrans.ctrNone Then sc &= ML(".Translated=" & CInt(Translated), Tabs)
-    If Valuefilter <> "" Then sc &= ML(".ValueFilter=""" & Valuefilter & """", Tabs)
-    If ScriptName <> "" Then sc &= ML(".ScriptName=""" & ScriptName & """", Tabs)
+    If Valuefilter <> "" Then sc &= ML(".ValueFilter=" & CHQ(Valuefilter), Tabs)
+    If ScriptName <> "" Then sc &= ML(".ScriptName=" & CHQ(ScriptName), Tabs)
     If [CType] = cellTypes.ctList Then
-      If ListLink <> "" Then sc &= ML(".ListLink=""" & ListLink & """", Tabs)
-      If mListShow <> "" Then sc &= ML(".ListShow=""" & mListShow & """", Tabs)
-      If ListSave <> "" Then sc &= ML(".ListSave=""" & ListSave & """", Tabs)
+      If ListLink <> "" Then sc &= ML(".ListLink=" & CHQ(ListLink), Tabs)
+      If mListShow <> "" Then sc &= ML(".ListShow=" & CHQ(mListShow), Tabs)
+      If ListSave <> "" Then sc &= ML(".ListSave=" & CHQ(ListSave), Tabs)
     End If
     ' The LnkInfo getter creates the object on first read. Any earlier read of a link property
     ' therefore makes this block appear even when nothing on it was set.

@@ -203,20 +203,20 @@ Public Class DSInfo
         If Me.lId <> 0 Then sc = sc & ML(".lID = " & Me.lId, Tabs)
         ' This writes mCaption, not sCaption, so the untranslated caption is saved. Each
         ' translation follows as its own AddLangString line.
-        If mCaption <> "" Then sc = sc & ML(".sCaption = " & Chr(34) & mCaption & Chr(34), Tabs)
+        If mCaption <> "" Then sc = sc & ML(".sCaption = " & CHQ(mCaption), Tabs)
         'Headerhez is!!!
         Dim VT As ValueText
         If Not (mVTexts Is Nothing) Then
             For Each VT In mVTexts
                 ' Mid drops the leading underscore of the key, so "_1038" is written as 1038.
-                sc = sc & ML(".AddLangString " & Chr(34) & VT.Item(0) & Chr(34) & ", " & Mid(VT.Key, 2), Tabs)
+                sc = sc & ML(".AddLangString " & CHQ(VT.Item(0)) & ", " & Mid(VT.Key, 2), Tabs)
             Next
         End If
 
         If lType <> 0 Then sc = sc & ML(".lType = " & lType, Tabs)
         If bList Then sc = sc & ML(".bList = True", Tabs)
         If bLocked Then sc = sc & ML(".bLocked = True", Tabs)
-        If sExpr <> "" Then sc = sc & ML(".sExpr = " & Chr(34) & sExpr & Chr(34), Tabs)
+        If sExpr <> "" Then sc = sc & ML(".sExpr = " & CHQ(sExpr), Tabs)
         If iPos <> 0 Then sc = sc & ML(".iPos = " & iPos, Tabs)
         If iRows <> 0 Then sc = sc & ML(".iRows = " & iRows, Tabs)
         If iCols <> 0 Then sc = sc & ML(".iCols = " & iCols, Tabs)
@@ -225,20 +225,20 @@ Public Class DSInfo
         If iBSplitPos <> 0 Then sc = sc & ML(".iBSplitPos = " & iBSplitPos, Tabs)
         ' Both 0 and 50 are left out, so a script never sets 50 explicitly.
         If iBTabSplitPos <> 0 And iBTabSplitPos <> 50 Then sc = sc & ML(".iBTabSplitPos = " & iBTabSplitPos, Tabs)
-        If sProgname <> "" Then sc = sc & ML(".sProgname = " & Chr(34) & sProgname & Chr(34), Tabs)
-        If sColWidth <> "" Then sc = sc & ML(".sColWidth = " & Chr(34) & sColWidth & Chr(34), Tabs)
-        If sValid <> "" Then sc = sc & ML(".sValid = " & Chr(34) & sValid & Chr(34), Tabs)
-        If sWhen <> "" Then sc = sc & ML(".sWhen = " & Chr(34) & sWhen & Chr(34), Tabs)
-        If OnGetStyle <> "" Then sc = sc & ML(".OnGetStyle=" & Chr(34) & OnGetStyle & Chr(34), Tabs)
+        If sProgname <> "" Then sc = sc & ML(".sProgname = " & CHQ(sProgname), Tabs)
+        If sColWidth <> "" Then sc = sc & ML(".sColWidth = " & CHQ(sColWidth), Tabs)
+        If sValid <> "" Then sc = sc & ML(".sValid = " & CHQ(sValid), Tabs)
+        If sWhen <> "" Then sc = sc & ML(".sWhen = " & CHQ(sWhen), Tabs)
+        If OnGetStyle <> "" Then sc = sc & ML(".OnGetStyle=" & CHQ(OnGetStyle), Tabs)
         If iLayout <> 0 Then sc = sc & ML(".iLayout = " & iLayout, Tabs)
         If bHeader Then sc = sc & ML(".bHeader = True", Tabs)
         If bBrowser Then sc = sc & ML(".bBrowser = True", Tabs) '.bBrowser is READONLY!
         If iBrowmode <> 0 Then sc = sc & ML(".iBrowmode = " & iBrowmode, Tabs)
         If iListmode <> 0 Then sc = sc & ML(".iListmode = " & iListmode, Tabs)
-        If sListmaster <> "" Then sc = sc & ML(".sListmaster = " & Chr(34) & sListmaster & Chr(34), Tabs)
-        If sOnAddNew <> "" Then sc = sc & ML(".sOnAddNew = " & Chr(34) & sOnAddNew & Chr(34), Tabs)
-        If sOnDelete <> "" Then sc = sc & ML(".sOnDelete = " & Chr(34) & sOnDelete & Chr(34), Tabs)
-        If SkipMaster <> "" Then sc = sc & ML(".SkipMaster = " & Chr(34) & SkipMaster & Chr(34), Tabs)
+        If sListmaster <> "" Then sc = sc & ML(".sListmaster = " & CHQ(sListmaster), Tabs)
+        If sOnAddNew <> "" Then sc = sc & ML(".sOnAddNew = " & CHQ(sOnAddNew), Tabs)
+        If sOnDelete <> "" Then sc = sc & ML(".sOnDelete = " & CHQ(sOnDelete), Tabs)
+        If SkipMaster <> "" Then sc = sc & ML(".SkipMaster = " & CHQ(SkipMaster), Tabs)
         If bAltStyle = True Then sc = sc & ML(".bAltStyle = True", Tabs)
         If bMultiRow = True Then sc = sc & ML(".bMultiRow = True", Tabs)
 

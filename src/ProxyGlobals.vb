@@ -17,10 +17,11 @@ Friend Module ProxyGlobals
     End Function
 
     ''' <summary>
-    ''' a"b becomes "a""b".
+    ''' a"b becomes "a""b". A literal ends with its line, so a line break becomes " & vbCrLf & ".
     ''' </summary>
     Function CHQ(ByVal Txt As String) As String
         CHQ = Chr(34) & Replace(Txt, Chr(34), Chr(34) & Chr(34), , , vbTextCompare) & Chr(34)
+        CHQ = Replace(Replace(Replace(CHQ, vbCrLf, """ & vbCrLf & """), vbCr, """ & vbCr & """), vbLf, """ & vbLf & """)
     End Function
 
 

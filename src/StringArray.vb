@@ -40,6 +40,8 @@ Imports SAFVB6Helper
                 'READIN ALL
                 mArr = Split(value, vbCrLf)
                 mCount = UBound(mArr) + 1
+                ' A text ends with a CrLf, after which Split finds one more, empty part: no line.
+                If mArr(mCount - 1) = "" Then mCount = mCount - 1
                 ReDim Preserve mArr(mCount + 10 - mCount Mod 10)
             ElseIf Line >= 1 Then
                 If Line > mCount Then

@@ -122,27 +122,27 @@ Imports SAFVB6Helper
         If Me.mCaption <> "" Then
             ' Writes the base caption, not the language-resolved one; translations follow as
             ' AddLangString lines.
-            sc = sc & ML(".sCaption = """ & Me.mCaption & """", Tabs)
+            sc = sc & ML(".sCaption = " & CHQ(Me.mCaption), Tabs)
         End If
         If Not (Me.mVTexts Is Nothing) Then
             Dim NowV As ValueText
             For Each NowV In Me.mVTexts
                 ' Mid drops the "_" prefix, so key "_3" is written back as language 3.
-                sc = sc & ML(".AddLangString """ & NowV.Item(0) & """, " & Mid(NowV.Key, 2), Tabs)
+                sc = sc & ML(".AddLangString " & CHQ(NowV.Item(0)) & ", " & Mid(NowV.Key, 2), Tabs)
             Next
         End If
         If bLocked = True Then sc = sc & ML(".bLocked = True", Tabs)
         If Me.sExpr <> "" Then
-            sc = sc & ML(".sExpr = """ & Me.sExpr & """", Tabs)
+            sc = sc & ML(".sExpr = " & CHQ(Me.sExpr), Tabs)
         End If
         If Me.sFilter <> "" Then
-            sc = sc & ML(".sFilter = """ & Me.sFilter & """", Tabs)
+            sc = sc & ML(".sFilter = " & CHQ(Me.sFilter), Tabs)
         End If
         If Me.sOrder <> "" Then
-            sc = sc & ML(".sOrder = """ & Me.sOrder & """", Tabs)
+            sc = sc & ML(".sOrder = " & CHQ(Me.sOrder), Tabs)
         End If
         If Me.sScript <> "" Then
-            sc = sc & ML(".sScript = """ & Me.sScript & """", Tabs)
+            sc = sc & ML(".sScript = " & CHQ(Me.sScript), Tabs)
         End If
         If Not (Me.me_LinkInfo Is Nothing) Then
             sc = sc & ML("With .LnkInfo", Tabs)

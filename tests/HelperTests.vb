@@ -68,6 +68,8 @@ Public Class TextHelperTests
         Assert.True(lines.Text(4) = "")
         Assert.Equal("", lines.Text(9))
         Assert.Equal("a" & vbCrLf & "b" & vbCrLf & vbCrLf & vbCrLf & "e" & vbCrLf, lines.Text)
+        lines.Text = lines.Text
+        Assert.Equal(5, lines.Count)
     End Sub
 
     <Fact>

@@ -76,6 +76,11 @@ Public Class LayoutTests
         Assert.Equal("Read", brow.Caption)
         brow.LangID = 4
         Assert.Equal("Rows", brow.Caption)
+        Dim check As New Cellinfo With {.CellType = Cellinfo.cellTypes.ctCheck, .Mask = "Yes;No"}
+        check.AddLangString("Jah;Ei", 4)
+        check.LangID = 4
+        Dim sc As String = ""
+        Assert.Contains(".Mask=""Yes;No""", check.GetScript(sc))
         Assert.Equal("Text", New UFInfo With {.sType = UFInfo.ODTypes.sTextEditor}.Value)
     End Sub
 
@@ -127,6 +132,22 @@ Public Class LayoutTests
         Assert.Equal("Customer EN", copy.Caption)
     End Sub
 
+    <Fact>
+    Public Sub QuotesAndLineBreaksInATextValue_StayInsideItsLiteral()
+        Dim text As String = "MsgBox ""Hi""" & vbCrLf & "Exit Sub"
+        Dim literal As String = """MsgBox """"Hi""""" & """ & vbCrLf & """ & "Exit Sub"""
+        Dim sc As String = ""
+        Call New Cellinfo With {.Script = text}.GetScript(sc)
+        Call New CSInfo With {.sScript = text}.GetScript(sc)
+        Call New DSInfo With {.sExpr = text}.GetScript(sc)
+        Call New BrowInfo With {.Expr = text}.GetScript(sc)
+        Call New SheetInfo With {.sScript = text}.GetScript(sc)
+        For Each member As String In {".Script=", ".sScript = ", ".sExpr = ", ".Expr = "}
+            Assert.Contains(member & literal & vbCrLf, sc)
+        Next
+        Assert.Equal(2, Split(sc, ".sScript = " & literal).Length - 1)
+    End Sub
+
     Private Shared Function Sorted(script As String) As String()
         Dim lines() As String = Split(script, vbCrLf)
         Array.Sort(lines)
@@ -139,10 +160,12 @@ Public Class LayoutTests
         Assert.True(style.Clone().FontBold)
         Assert.False(New CIStyle With {.HeadBackColor = 5}.bIsEmpty)
         Assert.True(New CIStyle().bIsEmpty)
+        Dim sc As String = ""
+        Assert.Equal(".HeadBackColor=5" & vbCrLf & ".HeadForeColor=6" & vbCrLf, New CIStyle With {.HeadBackColor = 5, .HeadForeColor = 6}.GetScript(sc))
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Dim sc As String = ""
+            sc = ""
             Assert.Equal(".FontSize=8.5" & vbCrLf, New CIStyle With {.FontSize = 8.5}.GetScript(sc))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
