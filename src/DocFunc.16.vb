@@ -26,7 +26,7 @@ Partial Public Class DocFunc
         FuncIn("VPartner")
 
         ' Any error jumps straight to FuncOut, so the steps after the failing one are skipped and
-        ' the result keeps its value at that point.
+        ' the result is False.
         On Error GoTo ZErr
 
         VPartnerAsk = True
@@ -376,8 +376,10 @@ Partial Public Class DocFunc
             If CInt(.Field("IDGRCompany")) <> CInt(.Field("IDPartner")) Then Doc.CmdPost("ShowGRCompanyInfo", False)
 
         End With
+        Err.Clear()
 
 ZErr:
+        If Err.Number <> 0 Then VPartnerAsk = False
         FuncOut("VPartner")
 
     End Function

@@ -132,8 +132,8 @@ On Error GoTo L0
                 ' For QuantityType "S" the quantity fields are overwritten as well as the
                 ' free-quantity fields.
                 If VerticalRow Then
-                    StockRS.Field("Quantity") = CDec(sr.Field("ResQ")) - otherQ + CDec(sr.Field("@OrigQ"))
-                    StockRS.Field("AltQuantity") = CDec(sr.Field("ResAltQ")) - otherAltQ + CDec(sr.Field("@AltOrigQ"))
+                    StockRS.Field("Quantity") = CDec(sr.Field("ResQ")) - otherQ + CDec(StockRS.Field("@OrigQ"))
+                    StockRS.Field("AltQuantity") = CDec(sr.Field("ResAltQ")) - otherAltQ + CDec(StockRS.Field("@AltOrigQ"))
                 End If
             End If
             _needRefreshRow = True

@@ -78,8 +78,7 @@ Partial Public Class DocFunc
 
         FuncIn("Doc_Valid")
 
-        ' From here on a runtime error jumps to EvError, which calls FuncOut and returns bResult
-        ' with whatever value it holds at that point.
+        ' From here on a runtime error jumps to EvError, which calls FuncOut and returns False.
         On Error GoTo EvError
 
         FromEEKStartDate = True
@@ -716,7 +715,8 @@ EndStockResCheck:
                                     .FirstRec()
                                     Do While Not .EOF
 
-                                        If .Field("ArticleType") <> "S" Then
+                                        ' A deleted component is not checked.
+                                        If .Field("ArticleType") <> "S" AndAlso Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) Then
                                             If .Field("BaseQuantity") > 0 AndAlso CInt(.Field("IDSenderStore")) <> 0 AndAlso .Field("@OrigQ") IsNot Nothing Then
 
                                                 ' Component rows follow the same rule, with
@@ -780,8 +780,10 @@ EndStockResCheck:
             End If
         End If
 
+        Err.Clear()
 ' Normal flow also passes this label, so both paths end in FuncOut.
 EvError:
+        If Err.Number <> 0 Then bResult = False
 
         FuncOut("Doc_Valid")
 

@@ -60,13 +60,13 @@ Partial Public Class DocFunc
         _SAFConnect.ExecuteSQL("CREATE INDEX IDGRPriceList ON " & lTmpProductionCostTab & " (IDGRPriceList)", 0)
 
         With DocData
-            ' A date at or before 1900-01-01 counts as empty, so no validity filter is built.
+            ' A date at or before 1900-01-01 counts as empty, so every list counts as valid.
             If CDate(.Field("DocDate")) > #1/1/1900# Then
                 ' The source list must be valid on DocDate. An end date that casts to an integer
                 ' below 2 counts as having no end.
                 prFilter = " p5.BeginDate <= " & SAFServFunctions.SQLDate(.Field("DocDate")) & " AND (p5.EndDate >= " & SAFServFunctions.SQLDate(.Field("DocDate")) & " OR Cast(p5.EndDate as int) < 2)"
             Else
-                prFilter = ""
+                prFilter = " 1 = 1"
             End If
         End With
 
@@ -170,10 +170,12 @@ Partial Public Class DocFunc
         If _SAFConnect.GetAudit(_userID, "Document", _docType) <> 0 Then
             _SAFConnect.WriteLog(LogActionEnum.saChange, _docType, pID, UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsLog), CStr(DocData.Field("SourceDocNo")), CDate(DocData.Field("DocDate")).ToOADate)
         End If
+        Err.Clear()
 
-' This point is reached on success, on error and after a missing rate. Errors are ignored so the
-' unlock is always tried.
+' This point is reached on success, on error and after a missing rate. An error is shown, then
+' errors are ignored so the unlock is always tried.
 L5:
+        If Err.Number <> 0 Then Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_Error) & Err.Description, SAFMsgBoxStyle.Exclamation)
         On Error Resume Next
         If Trim(lTmpProductionCostTab) <> "" Then _SAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & lTmpProductionCostTab & "', N'U') IS NOT NULL DROP TABLE " & lTmpProductionCostTab, 4)
 

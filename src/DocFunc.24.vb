@@ -15,7 +15,8 @@ Partial Public Class DocFunc
         Dim vIDDRStore As Integer
         Dim vIDGRArticle As Integer
 
-        ' An early exit returns False. Any runtime error below jumps to L1 and still returns True.
+        ' An early exit returns False. A runtime error below jumps to L1, which puts the caller's
+        ' row set back on its row and returns False.
         If Not _findBookedQuantity OrElse Not _useBookings Then Exit Function
 
         On Error GoTo L1
@@ -29,14 +30,15 @@ Partial Public Class DocFunc
             vIDGRArticle = vRowOB.Field("IDGRArticle")
             vIDDRStore = vRowOB.Field("IDDRStore")
 
-            ' The quantity this order already has saved for the article and store is taken off.
+            ' The quantities this order already has saved for the article and store are taken off.
             ' Then the quantities of the other lines now on screen are added back, so unsaved
             ' edits count instead of the stored ones.
             vOB = SAFServer.InitObject("SELECT BaseQuantity, IDDRStore FROM SDOrderRow WHERE IDDoc = " & CInt(DocData.Field("ID")) & " AND IDGRArticle = " & CInt(vRowOB.Field("IDGRArticle")) & " AND isnull(IDDRStore, 0) = " & CInt(vRowOB.Field(_storeIDName)), "", "", "", SAFRecordSetType.SAFSnapshot)
 
-            If Not vOB.EOF Then
+            Do While Not vOB.EOF
                 vRowOB.let_Field("@BQuantity", CDec(vRowOB.Field("@BQuantity")) - CDec(vOB.Field("BaseQuantity")))
-            End If
+                vOB.NextRec()
+            Loop
 
             vBookmark = vRowOB.Bookmark
             vRowOB.FirstRec()
@@ -62,9 +64,11 @@ Partial Public Class DocFunc
         End If
 
         vRowOB = Nothing
+        Return True
 L1:
         On Error Resume Next
-        Return True
+        If vBookmark IsNot Nothing Then pRowOB.Bookmark = vBookmark
+        Return False
     End Function
 
     Private Function ConvertCurrency(ByVal pAmount As Decimal, Optional ByVal pIDTargetCurrency As Integer = 0) As Decimal

@@ -258,22 +258,23 @@ Partial Public Class DocFunc
                     idSenderStore = rsDRStockReserve.Field("IDSenderStore")
                     ' Moves the lot cursor forward to this article and sender store. Both lists
                     ' are sorted the same way, so the cursor never goes back. Moving past a lot
-                    ' drops its leftover.
+                    ' drops its leftover. The store loop stays within the article, so a store
+                    ' without lots leaves the next article's lots for its rows.
                     With rs
-                        While CInt(.Field("IDGRArticle")) < idGRArticleLast
+                        While Not .EOF AndAlso CInt(.Field("IDGRArticle")) < idGRArticleLast
                             deltaQRes = 0
                             .NextRec()
                             If .EOF Then Exit While
                         End While
-                        While CInt(.Field("IDDRStore")) < idSenderStore
+                        While Not .EOF AndAlso CInt(.Field("IDGRArticle")) = idGRArticleLast AndAlso CInt(.Field("IDDRStore")) < idSenderStore
                             deltaQRes = 0
                             .NextRec()
                             If .EOF Then Exit While
                         End While
                     End With
-                    ' The store loop above does not check the article, so the lot is used only
-                    ' when both article and store match.
-                    If CInt(rs.Field("IDGRArticle")) = idGRArticleLast AndAlso CInt(rs.Field("IDDRStore")) = idSenderStore Then
+                    ' The lot is used only when both article and store match; used-up lots
+                    ' leave the cursor at the end.
+                    If Not rs.EOF AndAlso CInt(rs.Field("IDGRArticle")) = idGRArticleLast AndAlso CInt(rs.Field("IDDRStore")) = idSenderStore Then
                         ' deltaQRes is reloaded from DQ only when it is used up; otherwise the
                         ' remainder of a lot partly taken by the previous row of the same article
                         ' and store carries over to this row.

@@ -127,15 +127,18 @@ Partial Public Class DocFunc
             End If
 
             ' Load the free quantity of the first reserve. The result set has only reserves with
-            ' DQ above zero, ordered by ID, so the oldest reserve is used first.
+            ' DQ above zero, ordered by ID, so the oldest reserve is used first. With no such
+            ' reserve the free quantity stays 0.
             lCurRowQuantity = pRowQuantity
-            If _roundingQuantity = -1 Then
-                lOpenQuantity = CDec(lDRStockReserveOB.Field("DQ"))
-            Else
-                lOpenQuantity = CDec(SAFServFunctions.Round(lDRStockReserveOB.Field("DQ"), CShort(_roundingQuantity)))
-            End If
-            If lAllocatedDRStockReserve.ContainsKey(CInt(lDRStockReserveOB.Field("IDDRStockReserve"))) Then
-                lOpenQuantity -= lAllocatedDRStockReserve(CInt(lDRStockReserveOB.Field("IDDRStockReserve")))
+            If Not lDRStockReserveOB.EOF Then
+                If _roundingQuantity = -1 Then
+                    lOpenQuantity = CDec(lDRStockReserveOB.Field("DQ"))
+                Else
+                    lOpenQuantity = CDec(SAFServFunctions.Round(lDRStockReserveOB.Field("DQ"), CShort(_roundingQuantity)))
+                End If
+                If lAllocatedDRStockReserve.ContainsKey(CInt(lDRStockReserveOB.Field("IDDRStockReserve"))) Then
+                    lOpenQuantity -= lAllocatedDRStockReserve(CInt(lDRStockReserveOB.Field("IDDRStockReserve")))
+                End If
             End If
 
 

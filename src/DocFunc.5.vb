@@ -402,8 +402,11 @@ Exit_WDocRow:
          End If
 
       End If
+      Err.Clear()
 
 Exit_VDocRow:
+      ' An error skips the remaining checks, so the row does not pass.
+      If Err.Number <> 0 Then VDocRow = False
       FuncOut("VDocRow")
 
    End Function

@@ -126,6 +126,15 @@ Public Class RowMenuTests
     End Sub
 
     <Fact>
+    Public Sub ProductionCosts_OfADocumentWithoutADate_TakeEveryList()
+        Dim host As New HostRun("INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'COST', 0, 0, 0, 1, '2020-01-01', '1899-12-30')",
+                                "INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit) VALUES (30, 3, 1, 1.5, '2020-01-01', 1)",
+                                "UPDATE DRStore SET IDGRPriceList = 3 WHERE ID = 1", "UPDATE DDStoreDRow SET ArticleType = 'P'", "UPDATE SDConsignmD SET DocDate = NULL")
+        host.Run("open SDConsignmD 2", "answer 6", "call ComputeProductionCosts")
+        Assert.Contains("ID=1, Cost=6", host.Run("sql SELECT ID, Cost FROM DDStoreDRow WHERE ID = 1"))
+    End Sub
+
+    <Fact>
     Public Sub AMissingCurrencyRate_StopsTheRun_AndUnlocks()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GDocument', 'ConvertPriceListCurrency', 1)", "INSERT INTO GRCurrency VALUES (2, 'USD', 'Dollar')",
                                 "INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'USD', 0, 0, 0, 2, '2020-01-01', '2099-12-31')",

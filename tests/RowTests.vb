@@ -101,6 +101,15 @@ Public Class RowTests
     End Sub
 
     <Fact>
+    Public Sub AnOrdersBookedStock_LeavesOutAllItsSavedLines_AndCountsTheOthersOnScreen()
+        Dim host As New HostRun("CREATE TABLE SDOrder AS SELECT * FROM SDInvoice", "CREATE TABLE SDOrderRow AS SELECT * FROM SDInvoiceRow",
+                                "INSERT INTO SDOrderRow (ID, IDDoc, IDGRArticle, Name, IDGRUnit, Quantity, BaseQuantity, IDGRTax, IDDRStore) VALUES (2, 1, 1, 'Ball pen', 1, 4, 4, 1, 1)",
+                                "UPDATE DCurBalanceStore SET BQuantity = 14 WHERE IDGRArticle = 1 AND IDDRStore = 1", "INSERT INTO SAFUserOption VALUES (0, 'SDOrder', 'UseBookedOrder', 1)")
+        host.Run("open SDOrder 1", "row 1", "set Row.Quantity 6", "call VQuantity")
+        Assert.Equal(4D, CDec(Row(host, "@BQuantity")))
+    End Sub
+
+    <Fact>
     Public Sub AQuantityBelowTheMinimumStock_IsWarned()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'GRArticle', 'MinQuantityMessage', 1)", "UPDATE GRArticle SET MnQuantity = 45 WHERE ID = 2")
         Dim shown As String = host.Run("open SDConsignmD 2", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.Quantity 8", "call VQuantity")

@@ -85,6 +85,18 @@ Public Class SaveTests
     End Sub
 
     <Fact>
+    Public Sub ADeletedComponentOfASet_IsNotCheckedForStock()
+        Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'SDConsignmD', 'CheckStockReserve', 1)", "INSERT INTO SAFUserOption VALUES (0, 'SDOrder', 'UseBookedOrder', 1)",
+                                "INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit) VALUES (40, 1, 4, 30, '2020-01-01', 1)",
+                                "INSERT INTO DCurBalanceStore (IDGRArticle, IDDRStore, Quantity) VALUES (4, 1, 10)")
+        host.Run("open SDConsignmD 2", "newrow", "set Row.IDGRArticle 4", "call VArticle", "set Row.Quantity 1", "call VQuantity", "sub Next", "row 3")
+        Assert.Contains("row deleted", host.Run("delete", "back"))
+        Dim shown As String = host.Run("save")
+        Assert.DoesNotContain("CHEESE", shown)
+        Assert.Contains("saved SDConsignmD 2", shown)
+    End Sub
+
+    <Fact>
     Public Sub ABlockingNote_RefusesTheSave()
         Dim host As New HostRun("UPDATE GRCompany SET Message = '@$$Stop deliveries' WHERE ID = 2")
         Dim shown As String = host.Run("open SDInvoice 1", "save")

@@ -111,6 +111,15 @@ Public Class SetAndLotTests
     End Sub
 
     <Fact>
+    Public Sub ASerialLotChosenAgain_KeepsTheQuantityTheRowHad()
+        Dim host As New HostRun("UPDATE GRArticle SET QuantityType = 'S' WHERE ID = 1", "UPDATE DRStockReserve SET Quantity = 1",
+                                "INSERT INTO DRStockReserveRel (ID, IDDDStoreDRow, IDDRStockReserve, Quantity) VALUES (1, 1, 12, 1)")
+        ' @OrigQ is the row's quantity before the edit, as the host keeps it.
+        host.Run("open SDConsignmD 2", "row 1", "sub DRStockReserveRel", "row 1", "set @OrigQ 1", "lookup IDDRStockReserve CrDRStockReserve", "set IDDRStockReserve 12", "call VDRStockReserve")
+        Assert.Equal(1D, CDec(host.Form.DocData("Quantity")))
+    End Sub
+
+    <Fact>
     Public Sub AQuantity_IsSplitOverTheLotsOldestFirst()
         Dim host As New HostRun("INSERT INTO SAFUserOption VALUES (0, 'DRStore', 'FillDRStockReserveFifo', 1)", "UPDATE GRArticle SET QuantityType = 'P' WHERE ID = 1")
         host.Run("open SDConsignmD 2", "row 1", "set Row.Quantity 6", "call VQuantity", "save")
@@ -137,6 +146,16 @@ Public Class SetAndLotTests
         Dim shown As String = Rows(host, "SELECT IDDDStoreDRow, IDDRStockReserve, Quantity FROM DRStockReserveRel ORDER BY IDDDStoreDRow")
         Assert.Contains("1: IDDDStoreDRow=1, IDDRStockReserve=12, Quantity=4", shown)
         Assert.Contains("2: IDDDStoreDRow=3, IDDRStockReserve=11, Quantity=3", shown)
+    End Sub
+
+    <Fact>
+    Public Sub AddLots_LeavesTheNextArticlesLotsToItsRows_WhenAStoreHasNone()
+        Dim host As New HostRun("UPDATE DDStoreDRow SET OrderedQuantity = 4, IDSenderStore = 2 WHERE ID = 1",
+                                "INSERT INTO DDStoreDRow (ID, IDDoc, IDGRArticle, Name, IDGRUnit, Quantity, BaseQuantity, OrderedQuantity, IDGRTax, IDSenderStore) VALUES (2, 2, 2, 'Paper A4', 1, 2, 2, 2, 1, 1)",
+                                "INSERT INTO DRStockReserve (ID, IDDDStoreDRow, IDGRArticle, SerialNo, Name, IDDRStore) VALUES (13, 20, 2, 'L3', 'L3', 1)",
+                                "INSERT INTO DCurDRStockReserve (IDGRArticle, IDDRStore, IDDRStockReserve, Quantity) VALUES (2, 1, 13, 6)")
+        host.Run("open SDConsignmD 2", "call Save_DRStockReserve")
+        Assert.Contains("IDDDStoreDRow=2, IDDRStockReserve=13, Quantity=2", Rows(host, "SELECT IDDDStoreDRow, IDDRStockReserve, Quantity FROM DRStockReserveRel"))
     End Sub
 
 End Class

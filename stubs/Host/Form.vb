@@ -231,11 +231,12 @@ Public Class HostForm
         Return NewLateBinding.LateGet(Script, Nothing, Name.TrimStart("@"c, "*"c), Args, Nothing, Nothing, Enumerable.Repeat(True, Args.Length).ToArray())
     End Function
 
-    ''' <summary>The user deletes the current row, or undeletes a deleted one, when the script's DelRow agrees.</summary>
+    ''' <summary>The user deletes the current row (in a sub-form, of its rows), or undeletes a deleted one, when the script's DelRow agrees.</summary>
     Public Sub DeleteRow()
-        Dim deleted As Boolean = CBool(If(Rows.Attributes(ISAFObjectAttributeEnum.vbDeleted), False))
+        Dim ob As HostObject = If(Rows, DocData)
+        Dim deleted As Boolean = CBool(If(ob.Attributes(ISAFObjectAttributeEnum.vbDeleted), False))
         If CBool(CallScript("DelRow")) Then
-            Rows.Attributes(ISAFObjectAttributeEnum.vbDeleted) = Not deleted
+            ob.Attributes(ISAFObjectAttributeEnum.vbDeleted) = Not deleted
             Server.Show(If(deleted, "row undeleted", "row deleted"))
         End If
     End Sub
@@ -306,7 +307,8 @@ Public Class HostForm
     Public Const CommentFiles As String = "GRCommentFiles"
 
     Private Sub Proxy_DoGetObject(Name As String, Mode As SAFSBEproxy.EnuObjectModes, ByRef DataOB As ISAFObject) Handles Proxy.DoGetObject
-        If Name = "DocData" Then
+        ' A row form's script (a sub-form's) has no row name and means its own rows by "".
+        If Name = "DocData" OrElse Name = "" Then
             DataOB = DocData
         ElseIf Parts.Contains(Name) Then
             Dim components As Boolean = Server.Database.HasColumn(Name, "IDFirst")
