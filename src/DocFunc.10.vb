@@ -230,6 +230,9 @@ exception:
                             ' Prefix 27 has five weight digits starting at position 8, so six
                             ' characters are zeroed up to the last digit.
                             Mid(AltBarCode, 8, 6) = "000000"
+                        Case Else
+                            ' A code without a weight stands for one piece.
+                            Quantity = 1
                     End Select
                     ' Quotes are doubled because the code is placed inside the SQL text.
                     AltBarRow = SAFServer.InitObject("SELECT ID, IDGRArticle, IDGRUnit, ContentQuantity FROM GRBarCode WHERE Code = N'" & Replace(AltBarCode, "'", "''") & "'", "", "", "", SAFRecordSetType.saftocRecordSetTypeReadOnly)

@@ -16,7 +16,7 @@ Partial Public Class DocFunc
     ''' <summary>
     ''' Fills the current row from the article's defaults once the article id field is set. With no
     ''' article id, only the requery and refresh flags below are set. Errors jump to ER, so FuncOut
-    ''' still pairs with Funcin and the function returns True on both paths.
+    ''' still pairs with Funcin; the flags are set on both paths, and an error returns False.
     ''' </summary>
     Public Function VArticle() As Boolean
         Funcin("VArticle")
@@ -413,12 +413,13 @@ KeepGoing3:
             End If
         End With
 
-        ' Set even when no article is entered.
+        Err.Clear()
+ER:
+        VArticle = (Err.Number = 0)
+        ' Set even when no article is entered, and after an error that left the row half filled.
         _needRowRequery = True
         _needRefreshRow = True
-ER:
         FuncOut("VArticle")
-        VArticle = True
     End Function
 
 #End Region

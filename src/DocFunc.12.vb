@@ -171,11 +171,12 @@ ErrorHandler:
 		End If
 		
 		_needRefreshRow = True
+		Err.Clear()
 ErrorHandler:
+		If Err.Number <> 0 Then OK = False
 		FuncOut("VQuantity")
 	
-		' Returns the result of the FIFO fill or VSerialNo. Otherwise it returns True, also when
-		' an error jumped to the handler.
+		' Returns the result of the FIFO fill or VSerialNo, False after an error, otherwise True.
 		Return OK
 	End Function
 	
@@ -348,9 +349,10 @@ ErrorHandler:
 		Call VAmount
 		_needAdjustAmounts = True
 		_needRefreshRow = True
+		Err.Clear()
 ErrorHandler:
+		VDiscount = (Err.Number = 0)
 		FuncOut("VDiscount")
-		VDiscount = True
 	End Function
 
 End Class

@@ -201,9 +201,12 @@ Resume [Finally]
                 If Not .BOF OrElse .EOF Then lBookMark = .Bookmark
                 .FirstRec()
                 While Not .EOF
-                    For lIndex = 0 To UBound(lArrTotal)
-                        DocData.Field("@Total_" & lArrTotal(lIndex)) = CDec(DocData.Field("@Total_" & lArrTotal(lIndex))) + CDec(.Field(lArrTotal(lIndex)))
-                    Next lIndex
+                    ' Deleted rows are left out, as in the amounts.
+                    If Not CBool(.Attributes(ISAFObjectAttributeEnum.vbDeleted)) Then
+                        For lIndex = 0 To UBound(lArrTotal)
+                            DocData.Field("@Total_" & lArrTotal(lIndex)) = CDec(DocData.Field("@Total_" & lArrTotal(lIndex))) + CDec(.Field(lArrTotal(lIndex)))
+                        Next lIndex
+                    End If
                     .NextRec()
                 End While
                 If Not lBookMark is Nothing Then .Bookmark = lBookMark

@@ -285,6 +285,7 @@ NoPrice:
         Dim vEndDate As DateTime
         Dim vOB As ISAFObject
         Dim vWorkDate As Date
+        Dim vSeen As New HashSet(Of Integer)
 
         vWorkDate = pDate
         ' Dates up to 1900 and list 0 skip the check and return the list unchanged.
@@ -301,7 +302,9 @@ NoPrice:
                                 Return (pIDGRPriceList)
                             End If
                         End If
-                        If CInt(.Field("IDFirst")) Then
+                        ' A list met again ends the chain, so links that come round in a circle
+                        ' are not followed forever.
+                        If CInt(.Field("IDFirst")) AndAlso vSeen.Add(pIDGRPriceList) Then
                             pIDGRPriceList = CInt(.Field("IDFirst"))
                         Else
                             Exit Do

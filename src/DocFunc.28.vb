@@ -178,6 +178,9 @@ Partial Public Class DocFunc
             ' promenne.
             If creditedFuncIn Then Exit Sub
             creditedFuncIn = True
+            ' An error clears the flag before it goes on to the caller, so later calls still save
+            ' their state.
+            On Error GoTo Failed
 
             'Pri vstupu do funkce si ulozim data funkce.
             _nestingLevel = _nestingLevel + 1
@@ -224,6 +227,10 @@ Partial Public Class DocFunc
             End With
 
             creditedFuncIn = False
+            Exit Sub
+Failed:
+            creditedFuncIn = False
+            Throw Err.GetException()
         End Sub
 
         ''' <visible>False</visible>

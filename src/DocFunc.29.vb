@@ -659,7 +659,8 @@ Partial Public Class DocFunc
       Next i
     End If
     With SAFServer.InitObject("SELECT Min(ID) AS tmpID FROM GRPriceLQuantity", "", "", "", SAFRecordSetType.Srs_Static)
-      If Not .EOF Then
+      ' Min over no rows still gives one row, holding no value.
+      If Not .EOF AndAlso .Field("tmpID") IsNot Nothing Then
         _useQPrices = True
       End If
     End With

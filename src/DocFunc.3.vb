@@ -238,8 +238,9 @@ ErrorHandler:
 
                         While Not .EOF
                             For i = 0 To UBound(nameArr)
-                                ' Blank names left by extra commas are skipped while summing.
-                                If nameArr(i) <> "" Then
+                                ' Blank names left by extra commas, and deleted rows, are skipped
+                                ' while summing.
+                                If nameArr(i) <> "" AndAlso Not CBool(.Attributes(ISAFObjectAttributeEnum.vbDeleted)) Then
                                     DocData.Field("@Total_" + nameArr(i)) = CDec(DocData.Field("@Total_" + nameArr(i))) + CDec(.Field(nameArr(i)))
                                 End If
                             Next

@@ -20,7 +20,7 @@ Partial Public Class DocFunc
 
         ' Applies the validated document warehouse to every line when the user agrees or the saved
         ' option says so. Errors jump to the exit label, so remaining rows are skipped and the
-        ' function still returns True.
+        ' function returns False.
         On Error GoTo Error_Renamed
 
         Dim cost As Decimal
@@ -327,11 +327,13 @@ Partial Public Class DocFunc
             RowsOB = Nothing
         End If
 
+        Err.Clear()
 ' Reached both on normal completion and on error.
 Error_Renamed:
+        Dim failed As Boolean = Err.Number <> 0
 
         Call FuncOut("VDRStore")
-        Return True
+        Return Not failed
     End Function
 
 End Class

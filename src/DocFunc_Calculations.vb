@@ -762,6 +762,9 @@ SkipNext:
 
                             Else
 
+                                ' Without the cuts the price is the plain unit price, as on any row.
+                                oPrice = CDec(.Field(_unitPriceField))
+
                                 If CInt(DocData.Field(_priceListField)) <> 0 Then
                                     totPriceList = CDec(.Field("BaseQuantity")) * CDec(.Field(_unitPriceField))
                                     totSalesPrice = CDec(.Field("BaseQuantity")) * CDec(.Field("@BrutoUnitPrice"))

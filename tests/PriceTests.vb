@@ -45,6 +45,14 @@ Public Class PriceTests
     End Sub
 
     <Fact>
+    Public Sub ListsThatFallBackToEachOther_WithNoneValid_GiveNoPrice()
+        Dim host As New HostRun("INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate) VALUES (2, 'SHOP', 1, 0, 0, 1, '2030-01-01')",
+                                "UPDATE GRPriceList SET IDFirst = 2, BeginDate = '2030-01-01' WHERE ID = 1", "UPDATE SDInvoice SET IDGRPriceList = 2")
+        EnterRow(host, 2, "2")
+        Assert.Equal(0D, Row(host, "UnitPrice"))
+    End Sub
+
+    <Fact>
     Public Sub NoPriceAnywhere_LeavesThePriceFieldsZero()
         Dim host As New HostRun("DELETE FROM GRPriceListRel WHERE IDGRArticle = 2")
         EnterRow(host, 2, "2")
@@ -138,6 +146,14 @@ Public Class PriceTests
         Dim host As HostRun = StoreRow()
         Dim shown As String = host.Run("open SDConsignmD 2", "row 1", "set Row.Amount 120", "set Row.Cost 100", "cell Expr @RetailPercent", "call DRowDiscount")
         Assert.Contains("DRowDiscount = 20", shown)
+    End Sub
+
+    <Fact>
+    Public Sub RowTotals_LeaveOutDeletedRows()
+        Dim host As New HostRun()
+        host.Run("open SDInvoice 1", "let Doc.Values RowTotals Quantity", "newrow", "set Row.IDGRArticle 2", "call VArticle", "set Row.Quantity 3", "call VQuantity",
+                 "row 1", "delete", "row 2", "set Row.Quantity 4", "call VQuantity")
+        Assert.Equal(4D, CDec(host.Form.DocData("@Total_Quantity")))
     End Sub
 
     <Fact>

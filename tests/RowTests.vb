@@ -70,6 +70,14 @@ Public Class RowTests
     End Sub
 
     <Fact>
+    Public Sub AnInStoreCodeWithoutAWeight_GivesItsContentQuantity()
+        Dim host As New HostRun("INSERT INTO GRBarCode VALUES (3, '2012345678905', 2, 1, 6)")
+        host.Run("open SDInvoice 1", "newrow", "set Row.AltBarCode 2012345678905", "call VAltBarCode")
+        Assert.Equal(2, Row(host, "IDGRArticle"))
+        Assert.Equal(6D, CDec(Row(host, "Quantity")))
+    End Sub
+
+    <Fact>
     Public Sub BarcodeZero_OrACodeThatIsNoWeightCode_DoesNothing()
         Dim host As New HostRun()
         host.Run("open SDInvoice 1", "newrow", "set Row.IDGRBarCode 0", "call VBarCode", "set Row.AltBarCode 4740000000017", "call VAltBarCode")

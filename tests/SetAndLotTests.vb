@@ -61,6 +61,14 @@ Public Class SetAndLotTests
     End Sub
 
     <Fact>
+    Public Sub AParticularSetsCampaignComponent_TakesItsOwnUnitPrice()
+        Dim host As HostRun = Kit("UPDATE GRArticle SET CompletionTypeOut = 'D' WHERE ID = 4", "INSERT INTO GRCPriceList VALUES (1, 1, 1, 1, 0, 0, 1, '2020-01-01', '1900-01-01')",
+                                  "INSERT INTO GRCPriceListRel VALUES (1, 1, 2, 7, 0, 1, 0, 0)")
+        host.Run("open SDConsignmD 2", "newrow", "set Row.IDGRArticle 4", "call VArticle", "set Row.Quantity 1", "call VQuantity", "sub Next", "row 2")
+        Assert.Equal(7D, CDec(host.Form.DocData("Price")))
+    End Sub
+
+    <Fact>
     Public Sub AnEmptyCompletionType_RemovesTheComponents()
         Dim host As HostRun = Kit()
         host.Run("open SDInvoice 1", "newrow", "set Row.IDGRArticle 4", "call VArticle", "set Row.CompletionType """"", "call VCompletionType", "save")
