@@ -113,11 +113,15 @@ Public Class RowMenuTests
         Assert.DoesNotContain("lock", shown)
     End Sub
 
+    ''' <summary>A cost list (pen at 1.5) on the main store, and the store rows as production rows.</summary>
+    Private Shared ReadOnly CostList() As String = {
+        "INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'COST', 0, 0, 0, 1, '2020-01-01', '1899-12-30')",
+        "INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit) VALUES (30, 3, 1, 1.5, '2020-01-01', 1)",
+        "UPDATE DRStore SET IDGRPriceList = 3 WHERE ID = 1", "UPDATE DDStoreDRow SET ArticleType = 'P'"}
+
     <Fact>
     Public Sub ProductionCosts_ComeFromTheStoresPriceList_AndAReceiptsAmountsFromItsOwn()
-        Dim host As New HostRun("INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'COST', 0, 0, 0, 1, '2020-01-01', '1899-12-30')",
-                                "INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit) VALUES (30, 3, 1, 1.5, '2020-01-01', 1)",
-                                "UPDATE DRStore SET IDGRPriceList = 3 WHERE ID = 1", "UPDATE PDReceiptD SET IDGRPriceList = 3", "UPDATE DDStoreDRow SET ArticleType = 'P'")
+        Dim host As New HostRun(CostList.Concat({"UPDATE PDReceiptD SET IDGRPriceList = 3"}).ToArray())
         host.Run("open SDConsignmD 2", "answer 6", "call ComputeProductionCosts", "open PDReceiptD 3", "answer 6", "call ComputeProductionCosts")
         Dim shown As String = host.Run("sql SELECT ID, Cost, Amount FROM DDStoreDRow ORDER BY ID")
         Assert.Contains("1: ID=1, Cost=6, Amount=100", shown)
@@ -127,9 +131,7 @@ Public Class RowMenuTests
 
     <Fact>
     Public Sub ProductionCosts_OfADocumentWithoutADate_TakeEveryList()
-        Dim host As New HostRun("INSERT INTO GRPriceList (ID, Code, IDFirst, IsBruto, WithoutPriceCut, IDGRCurrency, BeginDate, EndDate) VALUES (3, 'COST', 0, 0, 0, 1, '2020-01-01', '1899-12-30')",
-                                "INSERT INTO GRPriceListRel (ID, IDGRPriceList, IDGRArticle, Price, BeginDate, IDGRUnit) VALUES (30, 3, 1, 1.5, '2020-01-01', 1)",
-                                "UPDATE DRStore SET IDGRPriceList = 3 WHERE ID = 1", "UPDATE DDStoreDRow SET ArticleType = 'P'", "UPDATE SDConsignmD SET DocDate = NULL")
+        Dim host As New HostRun(CostList.Concat({"UPDATE SDConsignmD SET DocDate = NULL"}).ToArray())
         host.Run("open SDConsignmD 2", "answer 6", "call ComputeProductionCosts")
         Assert.Contains("ID=1, Cost=6", host.Run("sql SELECT ID, Cost FROM DDStoreDRow WHERE ID = 1"))
     End Sub
