@@ -1,7 +1,7 @@
 Option Compare Text
 Option Explicit On
 Imports System.Runtime.InteropServices
-Imports SAFParamsTypeLib
+Imports Mellaria.SAF.SAFParamsTypeLib
 
 ''' <summary>
 ''' Style for a field. Each stored value has a run-time counterpart (RT...) that the getters

@@ -1,6 +1,6 @@
 Option Compare Text
-Imports SAFParamsTypeLib
-Imports MellariaAPI.SAF
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF
 Imports System.Runtime.InteropServices
 
 ''' <summary>

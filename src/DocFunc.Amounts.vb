@@ -2,13 +2,9 @@ Option Compare Text
 #If SAF_SCRIPT_HOST Then
 Imports SAFScriptHost
 #Else
-Imports SAFScriptProxy
 #End If
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF
-Imports Mellaria.SAF.Common
-Imports Mellaria.SAF.Data
-Imports Mellaria.SAF.Globals
 Imports VB=Microsoft.VisualBasic
 Imports System.Math
 

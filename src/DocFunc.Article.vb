@@ -4,11 +4,9 @@ Imports System.Math
 Imports Mellaria.SAF
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
-Imports Mellaria.SAF.SAFServFunctions
-Imports Mellaria.SAF.SAFVB6Helper
+Imports Mellaria.SAF.ServFunctions
+Imports Mellaria.SAF.VB6Helper
 Imports Mellaria.SAF.SAFAccount
-Imports Mellaria.SAF.ScriptProxy.StringHelper
-Imports Mellaria.SAF.SAFAccount.AccountHelper
 Imports Mellaria.SAF.SAFWages
 
 Partial Public Class DocFunc

@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.SAFWages
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.SAFParserLib
+Imports Mellaria.SAF.SAFParser
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFAccount
 

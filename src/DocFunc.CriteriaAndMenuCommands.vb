@@ -3,10 +3,6 @@ Option Explicit On
 
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.ServFunctions
-Imports SAFScriptCommon
-Imports UIStrings.safStrings
-Imports Mellaria.SAF.TagObjects
-Imports Mellaria.SAF.SAFMDBTypes
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.VB6Helper

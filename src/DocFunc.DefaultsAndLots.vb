@@ -6,7 +6,7 @@ Option Explicit On
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.ServFunctions
-Imports Mellaria.SAF.UI.Strings
+Imports Mellaria.SAF.ScriptProxy.UIStrings
 
 Partial Public Class DocFunc
 

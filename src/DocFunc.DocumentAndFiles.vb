@@ -2,7 +2,7 @@ Option Compare Text
 
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
-Imports Mellaria.SAF.SAFVB6Helper
+Imports Mellaria.SAF.VB6Helper
 Imports Mellaria.SAF.ServFunctions
 
 Partial Public Class DocFunc

@@ -4,10 +4,6 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.VB6Helper
-Imports Mellaria.SAF.VB6Functions
-Imports DBAccount = Mellaria.SAF.AccountFunctions.DBAccount
-Imports OtherFunctions = Mellaria.SAF.UserFunctions.OtherFunctions
-Imports ComWages = Mellaria.SAF.WagesFunctions.ComWages
 
 Partial Public Class DocFunc
 

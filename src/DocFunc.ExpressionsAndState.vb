@@ -2,11 +2,11 @@ Option Compare Text
 
 #Region "Imports"
 
-Imports Mellaria.SAF.Parser
-Imports Mellaria.SAF.JsonParser2
+Imports Mellaria.SAF.SAFParser
+Imports Mellaria.SAF.SAFJsonParser2
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.VB6Helper
-Imports Mellaria.SAF.SAFParams
+Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFAccount
 Imports Mellaria.SAF.SAFWages
 

@@ -1,7 +1,7 @@
 Option Compare Text
 Imports System.Globalization
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.UIStrings
+Imports Mellaria.SAF.ScriptProxy.UIStrings
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.ServFunctions
 Imports Microsoft.VisualBasic.Interaction

@@ -2,7 +2,7 @@ Option Compare Text
 
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.ServFunctions
-Imports Mellaria.SAF.WagesFunctions
+Imports Mellaria.SAF.SAFWages
 
 Partial Public Class DocFunc
 

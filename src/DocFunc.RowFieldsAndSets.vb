@@ -2,7 +2,7 @@ Option Compare Text
 
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
-Imports SAFServFunctions
+Imports Mellaria.SAF.ServFunctions
 
 Partial Public Class DocFunc
 

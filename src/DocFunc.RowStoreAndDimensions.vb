@@ -4,10 +4,10 @@ Option Explicit On
 
 Imports Mellaria.SAF.SAFParser
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.SAFVB6Helper
+Imports Mellaria.SAF.VB6Helper
 Imports Mellaria.SAF.SAFWages
 Imports Mellaria.SAF.SAFAccount
-Imports Mellaria.SAF.SAFServFunctions
+Imports Mellaria.SAF.ServFunctions
 
 Partial Public Class DocFunc
 

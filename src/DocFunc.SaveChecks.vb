@@ -4,14 +4,13 @@ Option Explicit On
 #Region "Imports directives"
 Imports Microsoft.VisualBasic
 Imports System
-Imports Mellaria.SAF.Attributes
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFJsonParser2
 Imports Mellaria.SAF.SAFParser
 Imports Mellaria.SAF.SAFWages
-Imports Mellaria.SAF.Account
+Imports Mellaria.SAF.SAFAccount
 Imports Mellaria.SAF.ScriptProxy.UIStrings.safStrings
 #End Region
 

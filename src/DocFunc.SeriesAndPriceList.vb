@@ -1,11 +1,10 @@
 Option Compare Text
 
 Imports System.Windows.Forms
-Imports Mellaria.LocalizedMessages
 Imports Mellaria.SAF
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFAccount
-Imports Mellaria.SAF.SAFVB6Helper
+Imports Mellaria.SAF.VB6Helper
 Imports Mellaria.SAF.ScriptProxy.UIStrings
 
 Partial Public Class DocFunc

@@ -3,8 +3,7 @@ Option Compare Text
 Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
-Imports Mellaria.SAF.SAFParser.Expressions
-Imports Mellaria.SAF.SAFParser.JScript
+Imports Mellaria.SAF.SAFParser
 
 Partial Public Class DocFunc
 

@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
-Imports Mellaria.SAF.SAFVB6HelperNS
+Imports Mellaria.SAF.VB6Helper
 
 Partial Public Class DocFunc
 

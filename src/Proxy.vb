@@ -3,7 +3,6 @@ Option Strict Off
 Option Explicit On
 
 Imports Mellaria.SAF
-Imports MellaRia.SAF.ScriptingInterface
 Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFParser

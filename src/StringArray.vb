@@ -1,7 +1,7 @@
 Option Compare Text
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
-Imports SAFVB6Helper
+Imports Mellaria.SAF.VB6Helper
 
 ''' <summary>
 ''' Line buffer whose array grows ten slots at a time; Count, not the array length, is the number of

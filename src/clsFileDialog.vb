@@ -1,7 +1,7 @@
 Option Compare Text
 Option Explicit On
 Option Strict Off
-Imports SAFParser
+Imports Mellaria.SAF.SAFParser
 ''' <summary>
 ''' Wraps the folder, open, save, colour and font dialogs behind one object. Open and save share
 ''' the file name, filter, title and start folder. Results are read from the open dialog after

@@ -1,6 +1,6 @@
 Option Compare Text
 Imports System.Runtime.InteropServices
-Imports SAFVB6Helper
+Imports Mellaria.SAF.VB6Helper
 
 ''' <summary>
 ''' Holds one sheet's settings and writes them out as statements for a With block on the reading

@@ -1,6 +1,6 @@
 Option Compare Text
 Imports System.Runtime.InteropServices
-Imports SAFVB6Helper
+Imports Mellaria.SAF.VB6Helper
 
 ''' <summary>
 ''' Settings of one user field: size, kind and index, written out as script statements.
