@@ -79,13 +79,13 @@ Partial Public Class DocFunc
                                     ' and either the company or the partner has one for this price
                                     ' list suffix.
                                     If CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix)) <> 0 OrElse CInt(DocData.Field("Partner.IDGRCompanyPriceCat" & _priceListSuffix)) <> 0 Then
-                                        PriceListOB = SAFServer.InitObject("SELECT A.MinMarkup AS MinMarkup FROM GRPriceCatRel A WHERE A.IDGRArticlePriceCat = " & CInt(.Field("GRArticle.IDGRArticlePriceCat")) & " AND A.IDGRCompanyPriceCat = " & CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix)), "", "", "", SAFRecordSetType.SAFRCreadOnly)
+                                        PriceListOB = SAFServer.InitObject("SELECT A.MinMarkup AS MinMarkup FROM GRPriceCatRel A WHERE A.IDGRArticlePriceCat = " & CInt(.Field("GRArticle.IDGRArticlePriceCat")) & " AND A.IDGRCompanyPriceCat = " & CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix)), "", "", "", SAFRecordSetType.safSnapshot)
                                         ' If the company's category has no rule, the partner's
                                         ' category is tried, but only when the partner is a
                                         ' different company.
                                         If PriceListOB.EOF Then
                                             If CInt(DocData.Field("IDPartner")) <> CInt(DocData.Field("IDGRCompany")) AndAlso CInt(DocData.Field("Partner.IDGRCompanyPriceCat" & _priceListSuffix)) <> 0 Then
-                                                PriceListOB = SAFServer.InitObject("SELECT A.MinMarkup AS MinMarkup FROM GRPriceCatRel A WHERE A.IDGRArticlePriceCat = " & CInt(.Field("GRArticle.IDGRArticlePriceCat")) & " AND A.IDGRCompanyPriceCat = " & CInt(DocData.Field("Partner.IDGRCompanyPriceCat" & _priceListSuffix)), "", "", "", SAFRecordSetType.SAFRCreadOnly)
+                                                PriceListOB = SAFServer.InitObject("SELECT A.MinMarkup AS MinMarkup FROM GRPriceCatRel A WHERE A.IDGRArticlePriceCat = " & CInt(.Field("GRArticle.IDGRArticlePriceCat")) & " AND A.IDGRCompanyPriceCat = " & CInt(DocData.Field("Partner.IDGRCompanyPriceCat" & _priceListSuffix)), "", "", "", SAFRecordSetType.safSnapshot)
                                             End If
                                         End If
                                         If Not PriceListOB.EOF Then

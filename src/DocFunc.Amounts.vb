@@ -122,7 +122,7 @@ Resume [Finally]
             If Not lRowOB.BOF OrElse lRowOB.EOF Then lBookMark = lRowOB.Bookmark
             lRowOB.FirstRec()
             While Not lRowOB.EOF
-                If Not CBool(lRowOB.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safObAttrDeleted)) Then
+                If Not CBool(lRowOB.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted)) Then
                     'Recompute the gross amounts
                     AdjustGrossAmount()
                     'Recompute all amounts
@@ -198,7 +198,7 @@ Resume [Finally]
                 .FirstRec()
                 While Not .EOF
                     ' Deleted rows are left out, as in the amounts.
-                    If Not CBool(.Attributes(ISAFObjectAttributeEnum.vbDeleted)) Then
+                    If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                         For lIndex = 0 To UBound(lArrTotal)
                             DocData.Field("@Total_" & lArrTotal(lIndex)) = CDec(DocData.Field("@Total_" & lArrTotal(lIndex))) + CDec(.Field(lArrTotal(lIndex)))
                         Next lIndex
@@ -365,7 +365,7 @@ Select Case _docType
 End Select
         With DocData
             ' New and deleted documents are never checked and return False.
-            If Not CBool(.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safObAttrNew Or SAFTypeLibNET.ISAFObjectAttributeEnum.safObAttrDeleted)) Then
+            If Not CBool(.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrNew Or SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted)) Then
                 lID = CInt(.Field("ID"))
                 ' For a delivery document, the check starts from the first invoice made from it.
                 If Not _docType Like "*Invoice" Then
@@ -382,9 +382,9 @@ End Select
                           "' AND X.IDNextDoc = " & lID, "", "", "", SAFTypeLibNET.SAFRecordSetType.safDynaset)
                 If lOB.Count > 1 Then
                     If _docType Like "*Invoice" Then
-                        Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_BatchInvoiceCompany), SAFTypeLibNET.SAFMsgBoxStyle.safOKOnly, "", Nothing)
+                        Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_BatchInvoiceCompany), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
                     Else
-                        Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_BatchInvoiceDoc), SAFTypeLibNET.SAFMsgBoxStyle.safOKOnly, "", Nothing)
+                        Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_BatchInvoiceDoc), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
                     End If
                     ' True is returned only after the warning has been shown.
                     Return True 

@@ -45,7 +45,7 @@ Partial Public Class DocFunc
                                 If _useCampaignWarehouse Then
                                     Dim warehouseRs As ISAFObject
                                     ' Only the first DRStore row returned for the company is used.
-                                    warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDGRCompany")), "", "", "", SAFRecordSetType.SNAPSHOT)
+                                    warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDGRCompany")), "", "", "", SAFRecordSetType.safSnapshot)
                                     If Not warehouseRs.EOF Then
                                         FillStockRes(_rowOB, warehouseRs.Field("ID"), True)
                                         ' @StockRes is the value FillStockRes just wrote for the
@@ -61,7 +61,7 @@ Partial Public Class DocFunc
                                         End If
                                     Else
 KeepGoing:
-                                        warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDPartner")), "", "", "", SAFRecordSetType.SNAPSHOT)
+                                        warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDPartner")), "", "", "", SAFRecordSetType.safSnapshot)
                                         If Not warehouseRs.EOF Then
                                             FillStockRes(_rowOB, warehouseRs.Field("ID"), True)
                                             If .Field("@StockRes") > 0 Then
@@ -80,7 +80,7 @@ KeepGoing:
                                     .Field(_storeIDName) = DocData.Field("IDDRStore")
                                     If CInt(.Field(_storeIDName)) = 0 Then
                                         Dim StoreRs As ISAFObject
-                                        StoreRs = SAFServer.InitObject("SELECT IDDRStore FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", SAFRecordSetType.SNAPSHOT)
+                                        StoreRs = SAFServer.InitObject("SELECT IDDRStore FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", SAFRecordSetType.safSnapshot)
                                         If Not StoreRs.EOF Then
                                             .Field(_storeIDName) = StoreRs.Field("IDDRStore")
                                         End If
@@ -184,15 +184,15 @@ KeepGoing:
                     .Field("@IDDRStockReserve") = 0    'Αυτά είναι μόνιμα για αυτόν τον τύπο κατά την εισαγωγή του είδους
                     ' A cached reservation set is reset when it is already cached or when not in
                     ' jump mode. A set with no parent rows is requeried. Otherwise rows marked
-                    ' catExtra are kept and all others are deleted before RemoveAddedDeletedRows.
-                    If Doc.CheckCachedRows(_rowName, _DRStockResName) OrElse Not .Attributes(catJumpMode) Then
+                    ' safAttrExtra are kept and all others are deleted before RemoveAddedDeletedRows.
+                    If Doc.CheckCachedRows(_rowName, _DRStockResName) OrElse Not .Attributes(ISAFObjectAttributeEnum.safAttrJumpMode) Then
                         If Doc.CachedRows(_rowName, _DRStockResName).Parent.Count = 0 Then
                             Doc.CachedRows(_rowName, _DRStockResName).Requery(False, False, True)
                         Else
                             With Doc.CachedRows(_rowName, _DRStockResName)
                                 .FirstRec()
                                 Do While Not .EOF
-                                    If .Attributes(catExtra) Then
+                                    If .Attributes(ISAFObjectAttributeEnum.safAttrExtra) Then
                                         .NextRec()
                                     Else
                                         .Delete()
@@ -205,14 +205,14 @@ KeepGoing:
                     ' When the main reservation set has another name, DRStockReserveRel is also
                     ' reset, so relation rows of the previous article are not kept.
                     If _DRStockResName <> "DRStockReserveRel" Then
-                        If Doc.CheckCachedRows(_rowName, "DRStockReserveRel") OrElse Not .Attributes(catJumpMode) Then
+                        If Doc.CheckCachedRows(_rowName, "DRStockReserveRel") OrElse Not .Attributes(ISAFObjectAttributeEnum.safAttrJumpMode) Then
                             If Doc.CachedRows(_rowName, "DRStockReserveRel").Parent.Count = 0 Then
                                 Doc.CachedRows(_rowName, "DRStockReserveRel").Requery(False, False, True)
                             Else
                                 With Doc.CachedRows(_rowName, "DRStockReserveRel")
                                     .FirstRec()
                                     Do While Not .EOF
-                                        If .Attributes(catExtra) Then
+                                        If .Attributes(ISAFObjectAttributeEnum.safAttrExtra) Then
                                             .NextRec()
                                         Else
                                             .Delete()
@@ -282,7 +282,7 @@ KeepGoing:
                             Dim warehouseRs As ISAFObject
                             ' For completion rows, the campaign lookup uses the row's own company
                             ' first and the header partner second.
-                            warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(.Field("IDGRCompany")), "", "", "", SAFRecordSetType.SNAPSHOT)
+                            warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(.Field("IDGRCompany")), "", "", "", SAFRecordSetType.safSnapshot)
                             If Not warehouseRs.EOF Then
                                 FillStockRes(_rowOB, warehouseRs.Field("ID"), True)
                                 If .Field("@StockRes") > 0 Then
@@ -294,7 +294,7 @@ KeepGoing:
                                 End If
                             Else
 KeepGoing2:
-                                warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(_headerOB.Field("IDPartner")), "", "", "", SAFRecordSetType.SNAPSHOT)
+                                warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(_headerOB.Field("IDPartner")), "", "", "", SAFRecordSetType.safSnapshot)
                                 If Not warehouseRs.EOF Then
                                     FillStockRes(_rowOB, warehouseRs.Field("ID"), True)
                                     If .Field("@StockRes") > 0 Then
@@ -318,7 +318,7 @@ KeepGoing2:
                             If Not _isCompletionRow Then
                                 If _useCampaignWarehouse Then
                                     Dim warehouseRs As ISAFObject
-                                    warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDGRCompany")), "", "", "", SAFRecordSetType.SNAPSHOT)
+                                    warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDGRCompany")), "", "", "", SAFRecordSetType.safSnapshot)
                                     If Not warehouseRs.EOF Then
                                         FillStockRes(_rowOB, warehouseRs.Field("ID"), True)
                                         If .Field("@StockRes") > 0 Then
@@ -328,7 +328,7 @@ KeepGoing2:
                                         End If
                                     Else
 KeepGoing3:
-                                        warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDPartner")), "", "", "", SAFRecordSetType.SNAPSHOT)
+                                        warehouseRs = SAFServer.InitObject("SELECT ID FROM DRStore WHERE IDGRCompany = " & CInt(DocData.Field("IDPartner")), "", "", "", SAFRecordSetType.safSnapshot)
                                         If Not warehouseRs.EOF Then
                                             FillStockRes(_rowOB, warehouseRs.Field("ID"), True)
                                             If .Field("@StockRes") > 0 Then
@@ -344,7 +344,7 @@ KeepGoing3:
                                     .Field(_storeIDName) = DocData.Field("IDDRStore")
                                     If CInt(.Field(_storeIDName)) = 0 Then
                                         Dim StoreRs As ISAFObject
-                                        StoreRs = SAFServer.InitObject("SELECT IDDRStore FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", SAFRecordSetType.SNAPSHOT)
+                                        StoreRs = SAFServer.InitObject("SELECT IDDRStore FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", SAFRecordSetType.safSnapshot)
                                         If Not StoreRs.EOF Then
                                             .Field(_storeIDName) = StoreRs.Field("IDDRStore")
                                         End If
@@ -396,7 +396,7 @@ KeepGoing3:
                 Next n
                 Dim RCompRs As ISAFObject
                 ' Only the first GRArtCompletion row of the article is read.
-                RCompRs = SAFServer.InitObject("SELECT * FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", SAFRecordSetType.SNAPSHOT)
+                RCompRs = SAFServer.InitObject("SELECT * FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", SAFRecordSetType.safSnapshot)
                 If Not RCompRs.EOF Then
                     If .Field(_depIDName) = 0 Then .Field(_depIDName) = RCompRs.Field("IDGRDepartment")
                     If .Field(_projIDName) = 0 Then .Field(_projIDName) = RCompRs.Field("IDGRProject")

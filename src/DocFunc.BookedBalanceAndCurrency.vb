@@ -22,7 +22,7 @@ Partial Public Class DocFunc
         On Error GoTo L1
 
         vRowOB = pRowOB
-        vOB = SAFServer.InitObject("SELECT Sum(BQuantity) AS BQuantity FROM DCurBalanceStore WHERE IDGRArticle = " & CInt(vRowOB.Field("IDGRArticle")) & " AND isnull(IDDRStore, 0) = " & CInt(vRowOB.Field(_storeIDName)), "", "", "", SAFRecordSetType.SAFSnapshot)
+        vOB = SAFServer.InitObject("SELECT Sum(BQuantity) AS BQuantity FROM DCurBalanceStore WHERE IDGRArticle = " & CInt(vRowOB.Field("IDGRArticle")) & " AND isnull(IDDRStore, 0) = " & CInt(vRowOB.Field(_storeIDName)), "", "", "", SAFRecordSetType.safSnapshot)
         vRowOB.let_Field("@BQuantity", vOB.Field("BQuantity"))
 
         ' Option Compare Text makes this and the other string comparisons here case-insensitive.
@@ -33,7 +33,7 @@ Partial Public Class DocFunc
             ' The quantities this order already has saved for the article and store are taken off.
             ' Then the quantities of the other lines now on screen are added back, so unsaved
             ' edits count instead of the stored ones.
-            vOB = SAFServer.InitObject("SELECT BaseQuantity, IDDRStore FROM SDOrderRow WHERE IDDoc = " & CInt(DocData.Field("ID")) & " AND IDGRArticle = " & CInt(vRowOB.Field("IDGRArticle")) & " AND isnull(IDDRStore, 0) = " & CInt(vRowOB.Field(_storeIDName)), "", "", "", SAFRecordSetType.SAFSnapshot)
+            vOB = SAFServer.InitObject("SELECT BaseQuantity, IDDRStore FROM SDOrderRow WHERE IDDoc = " & CInt(DocData.Field("ID")) & " AND IDGRArticle = " & CInt(vRowOB.Field("IDGRArticle")) & " AND isnull(IDDRStore, 0) = " & CInt(vRowOB.Field(_storeIDName)), "", "", "", SAFRecordSetType.safSnapshot)
 
             Do While Not vOB.EOF
                 vRowOB.let_Field("@BQuantity", CDec(vRowOB.Field("@BQuantity")) - CDec(vOB.Field("BaseQuantity")))
@@ -44,7 +44,7 @@ Partial Public Class DocFunc
             vRowOB.FirstRec()
 
             While Not vRowOB.EOF
-                If Not CBool(vRowOB.Attributes(ISAFObjectAttributeEnum.safRowInternal)) Then
+                If Not CBool(vRowOB.Attributes(ISAFObjectAttributeEnum.safAttrInternal)) Then
                     ' The current row is skipped because its own quantity is not added here. Rows
                     ' flagged internal are skipped as well.
                     If CDec(vRowOB.Bookmark) <> CDec(vBookmark) Then
@@ -217,7 +217,7 @@ L6:
         On Error Resume Next
 
         If vUnitPriceAccuracyEnabled = 0 Then
-            vTestOB = SAFServer.InitObject("SELECT UnitPriceAccuracy FROM GRCompany WHERE ID = 0", "", "", "", SAFRecordSetType.SAFStaticSnapshot)
+            vTestOB = SAFServer.InitObject("SELECT UnitPriceAccuracy FROM GRCompany WHERE ID = 0", "", "", "", SAFRecordSetType.safSnapshot)
             ' On Error Resume Next leaves vTestOB Nothing when the probe fails. Then -1 is stored
             ' and the company and partner settings are never read.
             If vTestOB Is Nothing Then
@@ -268,7 +268,7 @@ L6:
         If CInt(_SAFConnect.GetUserOption(_userID, _docType, "AskDocDisabled", 0, False)) <> 0 Then
             vBaseOB = DocData
 
-            vOB = SAFServer.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin", "", "", "", SAFRecordSetType.SAFStaticSnapshot)
+            vOB = SAFServer.InitObject("SELECT AccYearBegin FROM BRAccountingYear ORDER BY AccYearBegin", "", "", "", SAFRecordSetType.safSnapshot)
             While Not vOB.EOF
                 vYearBegin = vOB.Field("AccYearBegin")
                 ' The lower bound is the start of the found year plus one day. The loop below
@@ -304,10 +304,10 @@ L6:
                 If(_docName = "", "RefType = '" & Replace(_refType, "'", "''") & "' ", "DocName = '" & Replace(_docName, "'", "''") & "' ") & _
                 "AND IDGRCompany = " & CInt(vBaseOB.Field("IDGRCompany")) & " AND SourceDocNo = N'" & Replace(Trim(vBaseOB.Field("SourceDocNo")), "'", "''") & "'" & _
                 vWhere & _
-                If(CBool(vBaseOB.Attributes(ISAFObjectAttributeEnum.safRowEmpty)), "", " AND ID <> " & CInt(vBaseOB.Field("ID")))
+                If(CBool(vBaseOB.Attributes(ISAFObjectAttributeEnum.safAttrEmpty)), "", " AND ID <> " & CInt(vBaseOB.Field("ID")))
             vBaseOB = Nothing
 
-            vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.SAFUpdateSnapshot)
+            vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.safDynaset)
             If Not vOB.EOF Then
                 Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_AnalogousDocDisabled), vbExclamation, "", Nothing)
                 Return False
@@ -320,10 +320,10 @@ L6:
                     vSQL = "SELECT ID FROM GDocument WHERE RefType = 'PDInvoice' AND IDGRCompany = " & CInt(.Field("IDGRCompany")) & _
                     " AND SourceDocNo = N'" & Replace(Trim(.Field("SourceDocNo")), "'", "''") & "'" & _
                     vWhere & _
-                    If(CBool(.Attributes(ISAFObjectAttributeEnum.safRowEmpty)), "", " AND ID <> " & CInt(.Field("ID")))
+                    If(CBool(.Attributes(ISAFObjectAttributeEnum.safAttrEmpty)), "", " AND ID <> " & CInt(.Field("ID")))
                 End With
 
-                vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.SAFUpdateSnapshot)
+                vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.safDynaset)
                 If Not vOB.EOF Then
                     Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_AnalogousDocDisabled), vbExclamation, "", Nothing)
                     Return False
@@ -334,7 +334,7 @@ L6:
                 vSQL = "SELECT ID FROM GDocument WHERE " & _
                     If(_docName = "", "RefType = '" & Replace(_refType, "'", "''") & "' ", "DocName = '" & Replace(_docName, "'", "''") & "' ") & _
                     "AND IDGRCompany = " & CInt(.Field("IDGRCompany")) & " AND DocDate = " & SQLDate(.Field("DocDate"), False, False) & _
-                    If(CBool(.Attributes(ISAFObjectAttributeEnum.safRowEmpty)), "", " AND ID <> " & CInt(.Field("ID")))
+                    If(CBool(.Attributes(ISAFObjectAttributeEnum.safAttrEmpty)), "", " AND ID <> " & CInt(.Field("ID")))
 
                 ' For outgoing documents, any document of the same type, company and date counts
                 ' as a match.
@@ -343,7 +343,7 @@ L6:
                 End If
             End With
 
-            vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.SAFUpdateSnapshot)
+            vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.safDynaset)
             If Not vOB.EOF Then
                 ' In warning-only mode a match blocks just as the disabled option does, and no
                 ' question is asked.
@@ -361,11 +361,11 @@ L6:
                 With DocData
                     vSQL = "SELECT ID FROM GDocument WHERE RefType = 'PDInvoice' AND IDGRCompany = " & CInt(.Field("IDGRCompany")) & _
                         " AND DocDate = " & SQLDate(.Field("DocDate"), False, False) & _
-                        If(CBool(.Attributes(ISAFObjectAttributeEnum.safRowEmpty)), "", " AND ID <> " & CInt(.Field("ID"))) & _
+                        If(CBool(.Attributes(ISAFObjectAttributeEnum.safAttrEmpty)), "", " AND ID <> " & CInt(.Field("ID"))) & _
                         " AND SourceDocNo = N'" & Replace(Trim(.Field("SourceDocNo")), "'", "''") & "'"
                 End With
 
-                vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.SAFUpdateSnapshot)
+                vOB = SAFServer.InitObject(vSQL, "", "", "", SAFRecordSetType.safDynaset)
                 If Not vOB.EOF Then
                     If pWarningOnly Then
                         Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_AnalogousDocDisabled), vbExclamation, "", Nothing)

@@ -315,7 +315,7 @@ EndFunc:
                             ' This reads the price category of the company stored with the saved
                             ' document, not the one now in the field. If no saved row exists, as
                             ' for a document not yet stored, the category counts as changed.
-                            Dim oPCRecSet As ISAFObject = SAFServer.InitObject("SELECT C.IDGRCompanyPriceCat" & _priceListSuffix & " AS IDPriceCat FROM GDocument D INNER JOIN GRCompany C ON D.IDGRCompany = C.ID WHERE D.ID = " & CStr(CInt(.Field("ID"))), "", "", "", SAFRecordSetType.SAFRecordSetType_SingleRec)
+                            Dim oPCRecSet As ISAFObject = SAFServer.InitObject("SELECT C.IDGRCompanyPriceCat" & _priceListSuffix & " AS IDPriceCat FROM GDocument D INNER JOIN GRCompany C ON D.IDGRCompany = C.ID WHERE D.ID = " & CStr(CInt(.Field("ID"))), "", "", "", SAFRecordSetType.safSingleRec)
 
                             If oPCRecSet.EOF Then
                                 changedPriceCat = True

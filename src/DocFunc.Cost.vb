@@ -67,7 +67,7 @@ Partial Public Class DocFunc
 			' never uses it.
 			If rc AndAlso (baseQuantity >= stockBalance) AndAlso (baseQuantity <> 0) AndAlso (dealState <> "P") AndAlso ((pIDDRStore = 0) OrElse (CStr(.Field("ArticleType")) <> "P")) Then
 				SQLSelect = "SELECT IsNull(Sum(AmountBase), 0) AS Cost, IsNull(Sum(AmountRef), 0) AS CostRef FROM DCurBalanceStore WHERE IDGRArticle = " & idArticle & If(pIDDRStore = 0, "", " AND IDDRStore = " & pIDDRStore)
-				rowOB0 = SAFServer.InitObject(SQLSelect, "", "", "", SAFRecordSetType.SAFRecordSet)
+				rowOB0 = SAFServer.InitObject(SQLSelect, "", "", "", SAFRecordSetType.safRecordSet)
 				If Not rowOB0.EOF Then
 					cost = CRound(rowOB0.Field("Cost"), 2)
 					costRef = CRound(rowOB0.Field("CostRef"), 2)
@@ -107,7 +107,7 @@ Partial Public Class DocFunc
 					' Negative quantity with no stock takes the unit cost of the latest non-zero
 					' row, e.g. 40 / 8 = 5 per unit.
 					If baseQuantity < 0 AndAlso stockBalance = 0 Then
-						rowOB0 = SAFServer.InitObject("SELECT TOP 1 Cost, BaseQuantity FROM DDStoreDRow WHERE IDGRArticle = " & idArticle & " AND IDSenderStore = " & pIDDRStore & " AND BaseQuantity <> 0 AND Cost <> 0 ORDER BY DocDate DESC", "", "", "", SAFRecordSetType.SAFForwardOnly)
+						rowOB0 = SAFServer.InitObject("SELECT TOP 1 Cost, BaseQuantity FROM DDStoreDRow WHERE IDGRArticle = " & idArticle & " AND IDSenderStore = " & pIDDRStore & " AND BaseQuantity <> 0 AND Cost <> 0 ORDER BY DocDate DESC", "", "", "", SAFRecordSetType.safForwardOnly)
 						If Not rowOB0.EOF Then
 							cost = CDec(rowOB0.Field("Cost")) / CDec(rowOB0.Field("BaseQuantity"))
 						End If
@@ -166,7 +166,7 @@ Partial Public Class DocFunc
 					complement = True
 				End If
 			End If
-			rowOB = SAFServer.InitObject("SELECT " & If(complement, "IDComplPriceList AS IDGRPriceList ", "IDGRPriceList ") & "FROM DRStore WHERE ID = " & pIDDRStore, "", "", "", SAFRecordSetType.SAFForwardOnly)
+			rowOB = SAFServer.InitObject("SELECT " & If(complement, "IDComplPriceList AS IDGRPriceList ", "IDGRPriceList ") & "FROM DRStore WHERE ID = " & pIDDRStore, "", "", "", SAFRecordSetType.safForwardOnly)
 			IDPriceList = CInt(rowOB.Field("IDGRPriceList"))
 			stopDate = SAFServFunctions.SQLDate(DocData.Field("DocDate"), False, False)
 			idArticle = CInt(pRowOB.Field(_articleIDName))
@@ -177,7 +177,7 @@ Partial Public Class DocFunc
 			' falls to the fifth.
 			SQLSelect = "SELECT A.IDGRArticle, A.IDGRPriceList, A.IDGRUnit, A.BeginDate, A.EndDate, A.Price FROM GRPriceListRel A, (SELECT WA.IDGRArticle, Min(case WA.IDGRPriceList when WB.ID_1 then 1 when WB.ID_2 then 2 when WB.ID_3 then 3 when WB.ID_4 then 4 else 5 end) AS Weight FROM GRPriceListRel WA, (SELECT case when " & stopDate & " >= WA1.BeginDate AND (" & stopDate & " <= WA1.EndDate OR Year(WA1.EndDate) < 1900) then WA1.ID else 0 end AS ID_1, case when " & stopDate & " >= WA2.BeginDate AND (" & stopDate & " <= WA2.EndDate OR Year(WA2.EndDate) < 1900) then WA2.ID else 0 end AS ID_2, case when " & stopDate & " >= WA3.BeginDate AND (" & stopDate & " <= WA3.EndDate OR Year(WA3.EndDate) < 1900) then WA3.ID else 0 end AS ID_3, case when " & stopDate & " >= WA4.BeginDate AND (" & stopDate & " <= WA4.EndDate OR Year(WA4.EndDate) < 1900) then WA4.ID else 0 end AS ID_4, case when " & stopDate & " >= WA5.BeginDate AND (" & stopDate & " <= WA5.EndDate OR Year(WA5.EndDate) < 1900) then WA5.ID else 0 end AS ID_5 FROM GRPriceList WA1 LEFT JOIN GRPriceList WA2 ON WA1.IDFirst = WA2.ID LEFT JOIN GRPriceList WA3 ON WA2.IDFirst = WA3.ID LEFT JOIN GRPriceList WA4 ON WA3.IDFirst = WA4.ID LEFT JOIN GRPriceList WA5 ON WA4.IDFirst = WA5.ID WHERE " & CStr(IDPriceList) & " In (WA1.ID, WA2.ID, WA3.ID, WA4.ID, WA5.ID)) WB WHERE WA.IDGRArticle = " & idArticle & " GROUP BY WA.IDGRArticle) B, (SELECT A1.ID AS ID_1, A2.ID AS ID_2, A3.ID AS ID_3, A4.ID AS ID_4, A5.ID AS ID_5 FROM GRPriceList A1 LEFT JOIN GRPriceList A2 ON A1.IDFirst = A2.ID LEFT JOIN GRPriceList A3 ON A2.IDFirst = A3.ID LEFT JOIN GRPriceList A4 ON A3.IDFirst = A4.ID LEFT JOIN GRPriceList A5 ON A4.IDFirst = A5.ID WHERE " & CStr(IDPriceList) & " In (A1.ID)) C WHERE A.IDGRArticle = B.IDGRArticle AND (case B.Weight when 1 then C.ID_1 when 2 then C.ID_2 when 3 then C.ID_3 when 4 then C.ID_4 else C.ID_5 end) = A.IDGRPriceList ORDER BY A.BeginDate DESC, A.EndDate"
 
-			rowOB = SAFServer.InitObject(SQLSelect, "", "", "", SAFRecordSetType.SAFForwardOnly)
+			rowOB = SAFServer.InitObject(SQLSelect, "", "", "", SAFRecordSetType.safForwardOnly)
 			If rowOB.EOF Then
 				GetProductionCost = 0
 			Else
@@ -199,7 +199,7 @@ Partial Public Class DocFunc
 						' list's currency for this one call and then restored. A missing or zero
 						' currency means the base currency.
 						IDPriceListCurrency0 = _IDPriceListCurrency
-						rowOB1 = SAFServer.InitObject("SELECT IDGRCurrency FROM GRPriceList WHERE ID = " & CInt(rowOB.Field("IDGRPriceList")), "", "", "", SAFRecordSetType.SAFForwardOnly)
+						rowOB1 = SAFServer.InitObject("SELECT IDGRCurrency FROM GRPriceList WHERE ID = " & CInt(rowOB.Field("IDGRPriceList")), "", "", "", SAFRecordSetType.safForwardOnly)
 						_IDPriceListCurrency = _baseCurrencyID
 						If Not rowOB1.EOF Then
 							If CInt(rowOB1.Field("IDGRCurrency")) <> 0 Then

@@ -594,11 +594,11 @@ Partial Public Class DocFunc
               Case "VDCASH", "VDBANK"
                 ' Cash and bank tables each appear twice, with keys such as VDCashOutgo and
                 ' VDCashIncome. VDVOUCHER is left out of the list entirely.
-                Doc.ValueLists(If(_docType = "GRDocType", "@DocName", "DocType")).Add(TI.Name & "Outgo", SAFServer.Translate(TI.Name, SAFLanguageEnum.Sla_SAFSystemLanguage, gSAFLanguage) & " " & SStr(safStrings.str_Outgo), 0)
-                Doc.ValueLists(If(_docType = "GRDocType", "@DocName", "DocType")).Add(TI.Name & "Income", SAFServer.Translate(TI.Name, SAFLanguageEnum.Sla_SAFSystemLanguage, gSAFLanguage) & " " & SStr(safStrings.str_Income), 0)
+                Doc.ValueLists(If(_docType = "GRDocType", "@DocName", "DocType")).Add(TI.Name & "Outgo", SAFServer.Translate(TI.Name, SAFLanguageEnum.saflangSystem, gSAFLanguage) & " " & SStr(safStrings.str_Outgo), 0)
+                Doc.ValueLists(If(_docType = "GRDocType", "@DocName", "DocType")).Add(TI.Name & "Income", SAFServer.Translate(TI.Name, SAFLanguageEnum.saflangSystem, gSAFLanguage) & " " & SStr(safStrings.str_Income), 0)
               Case "VDVOUCHER"
               Case Else
-                Doc.ValueLists(If(_docType = "GRDocType", "@DocName", "DocType")).Add(TI.Name, SAFServer.Translate(TI.Name, SAFLanguageEnum.Sla_SAFSystemLanguage, gSAFLanguage), 0)
+                Doc.ValueLists(If(_docType = "GRDocType", "@DocName", "DocType")).Add(TI.Name, SAFServer.Translate(TI.Name, SAFLanguageEnum.saflangSystem, gSAFLanguage), 0)
             End Select
           End If
         Next
@@ -612,13 +612,13 @@ Partial Public Class DocFunc
               ' fill "SAFType".
               Select Case _docType
                 Case "SAFForms"
-                  Doc.ValueLists("SAFID").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.Sla_SAFSystemLanguage, gSAFLanguage), 0)
+                  Doc.ValueLists("SAFID").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.saflangSystem, gSAFLanguage), 0)
                 Case "SAFOptionList"
-                  Doc.ValueLists("TableName").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.Sla_SAFSystemLanguage, gSAFLanguage), 0)
+                  Doc.ValueLists("TableName").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.saflangSystem, gSAFLanguage), 0)
                 Case "SAFMacro"
-                  Doc.ValueLists("DocType").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.Sla_SAFSystemLanguage, gSAFLanguage), 0)
+                  Doc.ValueLists("DocType").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.saflangSystem, gSAFLanguage), 0)
                 Case Else
-                  Doc.ValueLists("SAFType").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.Sla_SAFSystemLanguage, gSAFLanguage), 0)
+                  Doc.ValueLists("SAFType").Add(.Name, SAFServer.Translate(.Name, SAFLanguageEnum.saflangSystem, gSAFLanguage), 0)
               End Select
             End If
           End With
@@ -658,7 +658,7 @@ Partial Public Class DocFunc
         End If
       Next i
     End If
-    With SAFServer.InitObject("SELECT Min(ID) AS tmpID FROM GRPriceLQuantity", "", "", "", SAFRecordSetType.Srs_Static)
+    With SAFServer.InitObject("SELECT Min(ID) AS tmpID FROM GRPriceLQuantity", "", "", "", SAFRecordSetType.safSnapshot)
       ' Min over no rows still gives one row, holding no value.
       If Not .EOF AndAlso .Field("tmpID") IsNot Nothing Then
         _useQPrices = True

@@ -61,9 +61,9 @@ Partial Public Class DocFunc
 
 				Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_FindingCreditLimit))
 
-				vRS = SAFServer.InitObject("SELECT Sum(TotalAmountBase) AS Amount FROM GDocument WHERE " & vPartnerFieldName & " = " & vIDPartner & " AND RefType = 'SDInvoice' AND DocState <> 'F'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnlyRS)
+				vRS = SAFServer.InitObject("SELECT Sum(TotalAmountBase) AS Amount FROM GDocument WHERE " & vPartnerFieldName & " = " & vIDPartner & " AND RefType = 'SDInvoice' AND DocState <> 'F'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
 
-				vRSE = SAFServer.InitObject("SELECT Sum(B.AmountBase) AS Amount FROM GDocument A INNER JOIN VDVoucherRow B ON A.ID = B.IDSourceDoc WHERE A." & vPartnerFieldName & " = " & vIDPartner & " AND A.RefType = 'SDInvoice' AND A.DocState <> 'F'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnlyRS)
+				vRSE = SAFServer.InitObject("SELECT Sum(B.AmountBase) AS Amount FROM GDocument A INNER JOIN VDVoucherRow B ON A.ID = B.IDSourceDoc WHERE A." & vPartnerFieldName & " = " & vIDPartner & " AND A.RefType = 'SDInvoice' AND A.DocState <> 'F'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
 
 				Doc.StatusMsg("")
 
@@ -79,8 +79,8 @@ Partial Public Class DocFunc
 
 					' A saved document is already in the unfinished-invoice sum, so only its
 					' change counts. Unsaved documents keep vOldAmount at 0.
-					If vDocData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safSaved) Then
-						vRSDoc = SAFServer.InitObject("SELECT TotalAmountBase FROM GDocument WHERE ID = " & CInt(vDocData.Field("ID")), , , , SAFTypeLibNET.SAFRecordSetType.safForwardOnlyRS)
+					If vDocData.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrSaved) Then
+						vRSDoc = SAFServer.InitObject("SELECT TotalAmountBase FROM GDocument WHERE ID = " & CInt(vDocData.Field("ID")), , , , SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
 						vOldAmount = vRSDoc.Field("TotalAmountBase")
 					End If
 
@@ -90,7 +90,7 @@ Partial Public Class DocFunc
 
 					If vUnpostedAmount - vRSE.Field("Amount") > vCreditLimit Then
 						If pAskSave Then
-							If Doc.MsgBox(UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")) & vbCrLf & UIStrings.SStr(UIStrings.safStrings.str_SaveDocument), SAFTypeLibNET.SAFMsgBoxStyle.safYesNo, "", Nothing) = SAFTypeLibNET.SAFMsgBoxResult.safNo Then
+							If Doc.MsgBox(UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")) & vbCrLf & UIStrings.SStr(UIStrings.safStrings.str_SaveDocument), SAFTypeLibNET.SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFTypeLibNET.SAFMsgBoxResult.vbNo Then
 								Return False
 							Else
 								' Saving past the limit is allowed but logged against the
@@ -98,7 +98,7 @@ Partial Public Class DocFunc
 								_SAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.logChange, _docType, vDocData.Field("ID"), UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")) & vbCrLf, "", 0)
 							End If
 						Else
-							Doc.MsgBox(UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")), SAFTypeLibNET.SAFMsgBoxStyle.safOK, "", Nothing)
+							Doc.MsgBox(UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 							Return False
 						End If
 
@@ -121,13 +121,13 @@ Partial Public Class DocFunc
 			'NT-2498 SAF DocFunc.CheckWholeNumber() upravena 2015608 - tisk Code ze za GRUnit.Code
 			If .Field("GRUnit.WholeNumber") Then
 				If .Field("Quantity") <> Int(.Field("Quantity")) Then
-					Doc.MsgBox(UIStrings.SStr(117, .Field("GRUnit.Code")), SAFTypeLibNET.SAFMsgBoxStyle.safOK, "", Nothing)
+					Doc.MsgBox(UIStrings.SStr(117, .Field("GRUnit.Code")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 				End If
 			' The default unit field name is turned into its GRUnit path, and BaseQuantity is
 			' checked against that unit.
 			ElseIf .Field(Replace(_defaultUnit, "IDGRUnit", "GRUnit", , , CompareMethod.Text) & ".WholeNumber") Then
 				If .Field("BaseQuantity") <> Int(.Field("BaseQuantity")) Then
-					Doc.MsgBox(UIStrings.SStr(117, .Field(Replace(_defaultUnit, "IDGRUnit", "GRUnit", , , CompareMethod.Text) & ".Code")), SAFTypeLibNET.SAFMsgBoxStyle.safOK, "", Nothing)
+					Doc.MsgBox(UIStrings.SStr(117, .Field(Replace(_defaultUnit, "IDGRUnit", "GRUnit", , , CompareMethod.Text) & ".Code")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 				End If
 			End If
 		End With
@@ -182,7 +182,7 @@ ERR_VAL:
 			Return True
 		End If
 
-		vRS = SAFServer.InitObject("SELECT ID, IDFirst, Relation FROM GRUnit WHERE ID = " & pIDSource, , , , SAFTypeLibNET.SAFRecordSetType.safForwardOnlyRS)
+		vRS = SAFServer.InitObject("SELECT ID, IDFirst, Relation FROM GRUnit WHERE ID = " & pIDSource, , , , SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
 		With vRS
 			If Not (.EOF) Then
 				vIDFirst = .Field("IDFirst")
@@ -201,7 +201,7 @@ ERR_VAL:
 			End If
 		End With
 
-		vRS = SAFServer.InitObject("SELECT ID, IDFirst, Relation FROM GRUnit WHERE ID = " & pIDTarget & " AND IDFirst = " & pIDSource, , , , SAFTypeLibNET.SAFRecordSetType.safForwardOnlyRS)
+		vRS = SAFServer.InitObject("SELECT ID, IDFirst, Relation FROM GRUnit WHERE ID = " & pIDTarget & " AND IDFirst = " & pIDSource, , , , SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
 		If Not (vRS.EOF) Then
 			' Here the target points to the source, so its relation is inverted.
 			pRelation = pRelation / IIf(vRS.Field("Relation") = 0, 1, vRS.Field("Relation"))

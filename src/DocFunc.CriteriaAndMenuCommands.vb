@@ -94,7 +94,7 @@ Done_:
                             While Not .EOF
                                 ' Only rows already saved count; new unsaved link rows never
                                 ' block.
-                                If Not CBool(.Attributes(isNew)) Then
+                                If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrNew)) Then
                                     If CDec(.Field("Quantity")) <> 0 OrElse CDec(.Field("AltQuantity")) <> 0 Then
                                         CrSeries = False
                                         Exit While

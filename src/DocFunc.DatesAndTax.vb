@@ -76,7 +76,7 @@ FuncError:
             ' Dates before 1900 count as missing. This path shows a message and returns False
             ' without leaving through GoTo.
             If CDate(.Field("DocDate")) < #1/1/1900# Then
-                Doc.StatusMsg(SAFServer.Translate("Err_DocDateMissing", SAFLanguageEnum.eEnglish, gSAFLanguage))
+                Doc.StatusMsg(SAFServer.Translate("Err_DocDateMissing", SAFLanguageEnum.saflangEnglish, gSAFLanguage))
             Else
 
                 refType = .Field("RefType")
@@ -89,7 +89,7 @@ FuncError:
                 If clsDate > #1/1/1900# Then
                     If CDate(.Field("DocDate")) > #1/1/1900# Then
                         If CDate(.Field("DocDate")) < clsDate Then
-                            Doc.StatusMsg(SAFServer.Translate("Err_DocInClosedPeriod", SAFLanguageEnum.eEnglish, gSAFLanguage))
+                            Doc.StatusMsg(SAFServer.Translate("Err_DocInClosedPeriod", SAFLanguageEnum.saflangEnglish, gSAFLanguage))
                             GoTo FuncError
                         End If
                     End If
@@ -100,7 +100,7 @@ FuncError:
                 ' prompt. Outside that range the user must confirm, and answering No rejects the
                 ' date.
                 If CDate(.Field("DocDate")) > Today.AddDays(_docDateLimit - 1) OrElse CDate(.Field("DocDate")) < Today.AddDays(-_docDateLimitMin + 1) OrElse CDate(.Field("DocDate")) < #1/1/1900# Then
-                    If Doc.MsgBox(SStr(safStrings.str_DocDateOutOfRange), eYesNo, "", Nothing) = eNo Then
+                    If Doc.MsgBox(SStr(safStrings.str_DocDateOutOfRange), SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFMsgBoxResult.vbNo Then
                         GoTo FuncError
                     End If
                 End If
@@ -145,7 +145,7 @@ FuncError:
             ' Same checks as VDocDate, applied to DealDate, but no terms are touched and DocDate
             ' is left alone.
             If CDate(.Field("DealDate")) < #1/1/1900# Then
-                Doc.StatusMsg(SAFServer.Translate("Err_DealDateMissing", SAFLanguageEnum.eEnglish, gSAFLanguage))
+                Doc.StatusMsg(SAFServer.Translate("Err_DealDateMissing", SAFLanguageEnum.saflangEnglish, gSAFLanguage))
             Else
 
                 refType = .Field("RefType")
@@ -156,14 +156,14 @@ FuncError:
                 If clsDate > #1/1/1900# Then
                     If CDate(.Field("DealDate")) > #1/1/1900# Then
                         If CDate(.Field("DealDate")) < clsDate Then
-                            Doc.StatusMsg(SAFServer.Translate("Err_DealDateOutOfRange", SAFLanguageEnum.eEnglish, gSAFLanguage))
+                            Doc.StatusMsg(SAFServer.Translate("Err_DealDateOutOfRange", SAFLanguageEnum.saflangEnglish, gSAFLanguage))
                             GoTo FuncError
                         End If
                     End If
                 End If
 
                 If CDate(.Field("DealDate")) > Today.AddDays(_docDateLimit - 1) OrElse CDate(.Field("DealDate")) < Today.AddDays(-_docDateLimitMin + 1) OrElse CDate(.Field("DealDate")) < #1/1/1900# Then
-                    If Doc.MsgBox(SStr(safStrings.str_DocDateOutOfRange), eYesNo, "", Nothing) = eNo Then
+                    If Doc.MsgBox(SStr(safStrings.str_DocDateOutOfRange), SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFMsgBoxResult.vbNo Then
                         GoTo FuncError
                     End If
                 End If
@@ -190,7 +190,7 @@ FuncError:
                     ' Takes the term row with the largest PromptTime. PromptDate becomes DocDate
                     ' plus that many days, so a PromptTime of 30 gives 30 days after DocDate. If
                     ' the term has no rows, PromptDate and PenaltyPercent stay as they were.
-                    rowTermsD = SAFServer.InitObject("SELECT A.PromptTime, A.PenaltyPercent FROM GRTermPaymentRow A WHERE A.IDGRTermPayment = " & CInt(.Field("IDGRTermPayment")) & " AND A.PromptTime = (SELECT Max(X.PromptTime) FROM GRTermPaymentRow X WHERE X.IDGRTermPayment = " & CInt(.Field("IDGRTermPayment")) & ")", "", "", "", eReadOnlyActiveCursor)
+                    rowTermsD = SAFServer.InitObject("SELECT A.PromptTime, A.PenaltyPercent FROM GRTermPaymentRow A WHERE A.IDGRTermPayment = " & CInt(.Field("IDGRTermPayment")) & " AND A.PromptTime = (SELECT Max(X.PromptTime) FROM GRTermPaymentRow X WHERE X.IDGRTermPayment = " & CInt(.Field("IDGRTermPayment")) & ")", "", "", "", SAFRecordSetType.safSnapshot)
                     If Not rowTermsD.EOF Then
                         .let_Field("PromptDate", CDate(.Field("DocDate")).AddDays(CDec(rowTermsD.Field("PromptTime"))))
                         If Not _addNewByOld Then
@@ -427,7 +427,7 @@ FuncError:
                     ' Header amounts are cleared regardless. Rows lose their tax only if rows
                     ' exist, the prompt is not suppressed and the user answers Yes.
                     If Not .EOF And Not _ignoreTaxMessage Then
-                        If Doc.MsgBox(SStr(safStrings.str_DeleteRowTax), eYesNo, "", Nothing) = eYes Then
+                        If Doc.MsgBox(SStr(safStrings.str_DeleteRowTax), SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFMsgBoxResult.vbYes Then
                             While Not .EOF
                                 If Len(.Field(_compTypeName)) > 0 Then
                                     Dim sessRowOB As Mellaria.SAF.SAFTypeLibNET.ISAFObject

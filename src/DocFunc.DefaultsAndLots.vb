@@ -95,9 +95,9 @@ Partial Public Class DocFunc
             ' depends on it.
             .let_Field("IDOwner", _SAFConnect.GetOption(0, "Owner", "GRCompany", 0, False))
             ' attempt to read the default bank account, use old procedure if none
-            rsTmp = SAFServer.InitObject("SELECT TOP 1 ID FROM GRBankAccount WHERE IsDefault <> 0 AND IDGRCompany = " & CInt(.Field("IDOwner")), "", "", "", enuSAFRecordSetType.uDynaset)
+            rsTmp = SAFServer.InitObject("SELECT TOP 1 ID FROM GRBankAccount WHERE IsDefault <> 0 AND IDGRCompany = " & CInt(.Field("IDOwner")), "", "", "", SAFRecordSetType.safDynaset)
             If rsTmp.EOF Then
-                rsTmp = SAFServer.InitObject("SELECT TOP 1 ID FROM GRBankAccount WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDOwner")), "", "", "", enuSAFRecordSetType.uDynaset)
+                rsTmp = SAFServer.InitObject("SELECT TOP 1 ID FROM GRBankAccount WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDOwner")), "", "", "", SAFRecordSetType.safDynaset)
             End If
             If Not rsTmp.EOF Then
                 .let_Field("IDOwnerBAcc", rsTmp.Field("ID"))
@@ -238,7 +238,7 @@ Partial Public Class DocFunc
             ' DQ adds this document's already assigned quantity back to the current stock, so lots
             ' that are being reassigned count as available. PQuantity is included only with
             ' pre-reservations. Only lots with DQ > 0 are returned.
-            rs = SAFServer.InitObject("SELECT A.IDGRArticle, A.IDDRStore, A.IDDRStockReserve, (A.Quantity + A.RQuantity" & If(_stockResPreReservations, " + A.PQuantity", "") & " + IsNull(B.Quantity, 0)) AS DQ FROM DCurDRStockReserve A LEFT JOIN (SELECT X.IDDRStockReserve, Sum(X.Quantity) AS Quantity FROM DRStockReserveRel X INNER JOIN DDStoreDRow Y ON X.IDDDStoreDRow = Y.ID WHERE Y.IDDoc = " & CInt(DocData.Field("ID")) & " GROUP BY X.IDDRStockReserve) B ON A.IDDRStockReserve = B.IDDRStockReserve WHERE (A.Quantity + A.RQuantity" & If(_stockResPreReservations, " + A.PQuantity", "") & " + IsNull(B.Quantity, 0)) > 0 AND A.IDGRArticle IN (" & articleIDs & ") ORDER BY A.IDGRArticle, A.IDDRStore, A.IDDRStockReserve", "", "", "", enuSAFRecordSetType.uList)
+            rs = SAFServer.InitObject("SELECT A.IDGRArticle, A.IDDRStore, A.IDDRStockReserve, (A.Quantity + A.RQuantity" & If(_stockResPreReservations, " + A.PQuantity", "") & " + IsNull(B.Quantity, 0)) AS DQ FROM DCurDRStockReserve A LEFT JOIN (SELECT X.IDDRStockReserve, Sum(X.Quantity) AS Quantity FROM DRStockReserveRel X INNER JOIN DDStoreDRow Y ON X.IDDDStoreDRow = Y.ID WHERE Y.IDDoc = " & CInt(DocData.Field("ID")) & " GROUP BY X.IDDRStockReserve) B ON A.IDDRStockReserve = B.IDDRStockReserve WHERE (A.Quantity + A.RQuantity" & If(_stockResPreReservations, " + A.PQuantity", "") & " + IsNull(B.Quantity, 0)) > 0 AND A.IDGRArticle IN (" & articleIDs & ") ORDER BY A.IDGRArticle, A.IDDRStore, A.IDDRStockReserve", "", "", "", SAFRecordSetType.safSnapshot)
 
             order = rsDRStockReserve.Order
             ' This sort must match the lot query's ORDER BY for the merge below. The caller's
@@ -247,7 +247,7 @@ Partial Public Class DocFunc
             rsDRStockReserve.FirstRec()
 
             While Not rsDRStockReserve.EOF
-                If Not CBool(rsDRStockReserve.Attributes(enuSAFObjectAttr.uDeleted)) AndAlso CStr(rsDRStockReserve.Field("GRArticle.QuantityType")) <> "B" AndAlso CInt(rsDRStockReserve.Field("IDSenderStore")) AndAlso CDec(rsDRStockReserve.Field("OrderedQuantity")) > 0 Then
+                If Not CBool(rsDRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) AndAlso CStr(rsDRStockReserve.Field("GRArticle.QuantityType")) <> "B" AndAlso CInt(rsDRStockReserve.Field("IDSenderStore")) AndAlso CDec(rsDRStockReserve.Field("OrderedQuantity")) > 0 Then
                     ' A rounding value of -1 means quantities are used unrounded.
                     If _roundingQuantity = -1 Then
                         q = CDec(rsDRStockReserve.Field("OrderedQuantity"))
@@ -330,7 +330,7 @@ Partial Public Class DocFunc
 
         End If
 
-        SAFServer.SAFConnect.WriteLog(enuLogAction.uLogChangeStatus, "SDConsignmD", CInt(DocData.Field("ID")), SStr(safStrings.str_mnuAddLots) & vbCrLf, "", 0)
+        SAFServer.SAFConnect.WriteLog(LogActionEnum.logChange, "SDConsignmD", CInt(DocData.Field("ID")), SStr(safStrings.str_mnuAddLots) & vbCrLf, "", 0)
         Doc.StatusMsg("")
         Doc.CmdPost("cmdDataSave", False)
         Doc.CmdPost("cmdRefreshView", False)

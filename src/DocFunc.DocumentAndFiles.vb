@@ -158,13 +158,13 @@ L2:
                     '6
                     If _useCompletionFill Then
                         '7
-                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.saRowDeleted)) Then
+                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                             '8
                             If CStr(.Field(_compTypeName)) <> "" Then
                                 '9
                                 If Doc.CachedRows(_rowName, "Next").Count = 0 Then
                                     '10
-                                    Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_EmptySet) & " '" & Trim(CStr(.Field("GRArticle.Code"))) & "'", SAFMsgBoxStyle.saMsgOKOnly, "", Nothing)
+                                    Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_EmptySet) & " '" & Trim(CStr(.Field("GRArticle.Code"))) & "'", SAFMsgBoxStyle.vbOKOnly, "", Nothing)
                                     '11
                                 End If
                                 '12
@@ -242,7 +242,7 @@ L2:
                 '46
                 If CInt(.Field("Partner.ReferenceNoReq")) <> 0 And CStr(.Field("ReferenceNo")) = "" Then
                     '47
-                    If Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ErrReferenceNoIsEmpty), SAFMsgBoxStyle.saMsgOKCancel Or SAFMsgBoxStyle.saMsgQuestion Or SAFMsgBoxStyle.saMsgDefaultButton2, "", Nothing) = SAFMsgBoxResult.saMsgResultCancel Then
+                    If Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ErrReferenceNoIsEmpty), SAFMsgBoxStyle.vbOKCancel Or SAFMsgBoxStyle.vbQuestion Or SAFMsgBoxStyle.vbDefaultButton2, "", Nothing) = SAFMsgBoxResult.vbCancel Then
                         '48
                         VDocument = False
                         '49
@@ -264,7 +264,7 @@ L2:
                     '57
                     Do While Not .EOF
                         '58
-                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.saRowDeleted)) Then
+                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                             '59
                             If _useCompletionFill AndAlso CStr(.Field(_compTypeName)) <> "" Then
                                 '60
@@ -274,7 +274,7 @@ L2:
                                     '62
                                     Do While Not .EOF
                                         '63
-                                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.saRowDeleted)) AndAlso CDec(.Field("BaseQuantity")) <> 0 AndAlso CInt(.Field("IDDRStore")) = 0 Then
+                                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) AndAlso CDec(.Field("BaseQuantity")) <> 0 AndAlso CInt(.Field("IDDRStore")) = 0 Then
                                             '64
                                             Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_MissingStoreForBookedOrder))
                                             '65
@@ -344,7 +344,7 @@ L3:
         '2
         With _rowOB
             '3
-            If .Attributes(ISAFObjectAttributeEnum.saRowDeleted) Then
+            If .Attributes(ISAFObjectAttributeEnum.safAttrDeleted) Then
                 '4
                 _oldAmount = 0
                 '5
@@ -354,7 +354,7 @@ L3:
                 '7
                 If _useDRStockReserve OrElse _useDRStockReserveRel Then
                     '8
-                    If Doc.CheckCachedRows(_rowName, _DRStockResName) OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.saRowDeleted Or ISAFObjectAttributeEnum.saRowAdded)) Then
+                    If Doc.CheckCachedRows(_rowName, _DRStockResName) OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted Or ISAFObjectAttributeEnum.safAttrNew)) Then
                         '9
                         If Doc.CachedRows(_rowName, _DRStockResName).Parent.Count = 0 Then
                             '10
@@ -368,7 +368,7 @@ L3:
                                 '14
                                 Do While Not .EOF
                                     '15
-                                    If .Attributes(ISAFObjectAttributeEnum.saRowDeleted) Then
+                                    If .Attributes(ISAFObjectAttributeEnum.safAttrDeleted) Then
                                         '16
                                         .NextRec()
                                         '17
@@ -390,7 +390,7 @@ L3:
                     '25
                     If _DRStockResName <> "DRStockReserveRel" Then
                         '26
-                        If Doc.CheckCachedRows(_rowName, "DRStockReserveRel") OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.saRowDeleted Or ISAFObjectAttributeEnum.saRowAdded)) Then
+                        If Doc.CheckCachedRows(_rowName, "DRStockReserveRel") OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted Or ISAFObjectAttributeEnum.safAttrNew)) Then
                             '27
                             If Doc.CachedRows(_rowName, "DRStockReserveRel").Parent.Count = 0 Then
                                 '28
@@ -404,7 +404,7 @@ L3:
                                     '32
                                     Do While Not .EOF
                                         '33
-                                        If .Attributes(ISAFObjectAttributeEnum.saRowDeleted) Then
+                                        If .Attributes(ISAFObjectAttributeEnum.safAttrDeleted) Then
                                             '34
                                             .NextRec()
                                             '35

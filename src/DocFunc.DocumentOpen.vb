@@ -79,7 +79,7 @@ Partial Public Class DocFunc
             If _isOutGo = False Then
                 ' The partner's default bank account is looked up only when _isOutGo is False.
                 ' IDPartner is matched against IDGRCompany.
-                BankAccOB = SAFServer.InitObject("SELECT ID, ReferenceNo FROM GRBankAccount WHERE IsDefault <> 0 AND IDGRCompany = " & CInt(DocData.Field("IDPartner")), "", "", "", SAFTypeLibNET.SAFRecordSetType.saftypeObject)
+                BankAccOB = SAFServer.InitObject("SELECT ID, ReferenceNo FROM GRBankAccount WHERE IsDefault <> 0 AND IDGRCompany = " & CInt(DocData.Field("IDPartner")), "", "", "", SAFTypeLibNET.SAFRecordSetType.safRecordSet)
 
                 If BankAccOB.EOF = False Then
                     DocData.Field("IDPartnerBAcc") = BankAccOB.Field("ID")
@@ -149,7 +149,7 @@ ErrorHandler:
                         While Not .EOF
                             ' Rows marked deleted stay in the collection and are left out of the
                             ' totals.
-                            If CBool(.Attributes(ISAFObjectAttributeEnum.attrDeleted)) = False Then
+                            If CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) = False Then
                                 NetAmount = NetAmount + CDec(.Field("Amount"))
                                 GrossAmount = GrossAmount + CDec(.Field(_grossAmountField))
                                 If _useRowTaxID Then
@@ -209,7 +209,7 @@ ErrorHandler:
                     ' for example 120.01 - 0.01 - 20.00 = 100.00. The same is done for the Base
                     ' and Ref amounts.
                     Dim GDTaxOB As ISAFObject
-                    GDTaxOB = SAFServer.InitObject("SELECT Sum(TaxAmount) AS Tax, Sum(TaxAmountBase) AS TaxBase, Sum(TaxAmountRef) AS TaxRef FROM GDTax WHERE IDGDocument = " & CInt(.Field("ID")), "", "", "", SAFTypeLibNET.SAFRecordSetType.saftypeCollection)
+                    GDTaxOB = SAFServer.InitObject("SELECT Sum(TaxAmount) AS Tax, Sum(TaxAmountBase) AS TaxBase, Sum(TaxAmountRef) AS TaxRef FROM GDTax WHERE IDGDocument = " & CInt(.Field("ID")), "", "", "", SAFTypeLibNET.SAFRecordSetType.safDetail)
 
                     .Field("@TaxAmount") = CRound(GDTaxOB.Field("Tax"), 2)
                     .Field("@NetAmount") = CRound(CDec(.Field("TotalAmount")) - CDec(.Field("ApproxDifference")) - CDec(.Field("@TaxAmount")), 2)
@@ -236,7 +236,7 @@ ErrorHandler:
                             For i = 0 To UBound(nameArr)
                                 ' Blank names left by extra commas, and deleted rows, are skipped
                                 ' while summing.
-                                If nameArr(i) <> "" AndAlso Not CBool(.Attributes(ISAFObjectAttributeEnum.vbDeleted)) Then
+                                If nameArr(i) <> "" AndAlso Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                                     DocData.Field("@Total_" + nameArr(i)) = CDec(DocData.Field("@Total_" + nameArr(i))) + CDec(.Field(nameArr(i)))
                                 End If
                             Next
@@ -254,10 +254,10 @@ ErrorHandler:
                     ' Looks for any row with exactly one reservation link. Only then does the
                     ' second query check whether such a row also has IDFirst set, which enables
                     ' filling the cached "Next" rows.
-                    nextOB = SAFServer.InitObject("SELECT TOP 1 D.ID FROM " & _rowName & " D WHERE D.IDDoc = " & CInt(DocData.Field("ID")) & " AND 1 = (SELECT count(*) FROM DRStockReserveRel R WHERE R.IDDDStoreDRow = D.ID)", "", "", "", SAFTypeLibNET.SAFRecordSetType.saftypeRSSavedCollection)
+                    nextOB = SAFServer.InitObject("SELECT TOP 1 D.ID FROM " & _rowName & " D WHERE D.IDDoc = " & CInt(DocData.Field("ID")) & " AND 1 = (SELECT count(*) FROM DRStockReserveRel R WHERE R.IDDDStoreDRow = D.ID)", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSavedCollection)
 
                     If Not nextOB.EOF Then
-                        nextOB = SAFServer.InitObject("SELECT TOP 1 D.ID FROM " & _rowName & " D WHERE D.IDDoc = " & CInt(DocData.Field("ID")) & " AND D.IDFirst Is Not Null  AND 1 = (SELECT count(*) FROM DRStockReserveRel R WHERE R.IDDDStoreDRow = D.ID)", "", "", "", SAFTypeLibNET.SAFRecordSetType.saftypeRSSavedCollection)
+                        nextOB = SAFServer.InitObject("SELECT TOP 1 D.ID FROM " & _rowName & " D WHERE D.IDDoc = " & CInt(DocData.Field("ID")) & " AND D.IDFirst Is Not Null  AND 1 = (SELECT count(*) FROM DRStockReserveRel R WHERE R.IDDDStoreDRow = D.ID)", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSavedCollection)
 
                         If Not nextOB.EOF Then
                             notEmpty = True
@@ -372,7 +372,7 @@ Err_Handler:
         ' The file needs all of Caption, SourceTable and SourceTableField and must be deletable.
         ' Otherwise the delete is cancelled after a message.
         If Not isDeletable Or Caption = "" Or SourceTable = "" Or SourceTableField = "" Then
-            Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_FileIsNotDeletable), SAFMsgBoxStyle.safExclamation, "", Nothing)
+            Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_FileIsNotDeletable), SAFMsgBoxStyle.vbExclamation, "", Nothing)
             ParamsValue(p, "Cancel") = True
             GoTo Exit_Func
         End If
@@ -415,7 +415,7 @@ Err_Handler:
                     If Not RowOB.EOF Then
                         ' The row is only marked deleted, and removal happens when the document is
                         ' saved.
-                        RowOB.Attributes(ISAFObjectAttributeEnum.attrDeleted) = True
+                        RowOB.Attributes(ISAFObjectAttributeEnum.safAttrDeleted) = True
                         Doc.RefreshBrowser(IIf(SourceTableLinkName = "", SourceTable, SourceTableLinkName))
                     End If
                 Else

@@ -310,7 +310,7 @@ Failed:
                 If (_needAdjustAmounts) Then
                     _needAdjustAmounts = False
                     ' Rows the server marks read-only are not recalculated.
-                    If Not CBool(_rowOB.Attributes(ISAFObjectAttributeEnum.saObServerReadOnly)) Then
+                    If Not CBool(_rowOB.Attributes(ISAFObjectAttributeEnum.safAttrServerReadOnly)) Then
                         AdjustAmounts(False)
                     End If
                 End If

@@ -38,14 +38,14 @@ Partial Public Class DocFunc
 
             .FirstRec()
             While Not .EOF
-                If Not CBool(.Attributes(ISAFObjectAttributeEnum.isafAttrDeleted)) Then
+                If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                     If CDec(lBookMarkArticle) <> CDec(.Bookmark) Then
                         If CInt(.Field("IDGRArticle")) = lArtId Then
                             If CInt(.Field("IDSenderStore")) = lStoreId Then
                                 lDRStockResRelOB = Doc.CachedRows(_rowName, "DRStockReserveRel")
                                 lDRStockResRelOB.FirstRec()
                                 While Not lDRStockResRelOB.EOF
-                                    If Not CBool(lDRStockResRelOB.Attributes(ISAFObjectAttributeEnum.isafAttrDeleted)) Then
+                                    If Not CBool(lDRStockResRelOB.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                                         If Not lAllocatedDRStockReserve.ContainsKey(CInt(lDRStockResRelOB.Field("IDDRStockReserve"))) Then
                                             lAllocatedDRStockReserve.Add(CInt(lDRStockResRelOB.Field("IDDRStockReserve")), CDec(lDRStockResRelOB.Field("Quantity")))
                                         Else
@@ -76,7 +76,7 @@ Partial Public Class DocFunc
                                         "LEFT JOIN (SELECT X.IDDRStockReserve, Sum(X.Quantity) AS Quantity FROM DRStockReserveRel X INNER JOIN DDStoreDRow Y ON X.IDDDStoreDRow = Y.ID WHERE Y.IDDoc = " & CInt(DocData.Field("ID")) & " GROUP BY X.IDDRStockReserve) B ON R.ID = B.IDDRStockReserve " & _
                                         "WHERE (IsNull(A.Quantity + A.RQuantity" & If(_stockResPreReservations, " + A.PQuantity", "") & ", 0) + IsNull(B.Quantity, 0)) > 0 " & _
                                         "AND D.IDGRArticle = " & CInt(.Field("IDGRArticle")) & " " & _
-                                        "ORDER BY R.ID", "", "", "", SAFRecordSetType.safRecordSetReadOnly)
+                                        "ORDER BY R.ID", "", "", "", SAFRecordSetType.safSnapshot)
 
             ' The row names a specific reserve. If that reserve can take the whole quantity, or
             ' the quantity is negative, only the existing relation to it is updated and the FIFO
@@ -99,7 +99,7 @@ Partial Public Class DocFunc
                         lDRStockResRelOB.FirstRec()
 
                         While Not lDRStockResRelOB.EOF
-                            If Not CBool(lDRStockResRelOB.Attributes(ISAFObjectAttributeEnum.isafAttrDeleted)) _
+                            If Not CBool(lDRStockResRelOB.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) _
                                 AndAlso CInt(lDRStockResRelOB.Field("IDDRStockReserve")) = CInt(_rowOB.Field("@IDDRStockReserve")) Then
 
                                 WSeries()
@@ -145,7 +145,7 @@ Partial Public Class DocFunc
             ' Existing relations are dropped before new ones are built, so an old split never
             ' stays next to a new one. They are reloaded when the parent is empty, otherwise
             ' deleted one by one.
-            If Doc.CheckCachedRows(_rowName, "DRStockReserveRel") OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.isafAttrRecentlyAdded)) Then
+            If Doc.CheckCachedRows(_rowName, "DRStockReserveRel") OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrNew)) Then
                 If Doc.CachedRows(_rowName, "DRStockReserveRel").Parent.Count = 0 Then
                     Doc.CachedRows(_rowName, "DRStockReserveRel").Requery(False, False, True)
                 Else
@@ -234,14 +234,14 @@ Err_:
         Dim lForm As String
         ' Penalty rows tied to this document's invoice rows, or naming this document as their
         ' source.
-        Dim lInterestNote As ISAFObject = SAFServer.InitObject("SDInvoiceRowPenalty", "", "IDSDInvoiceRow IN (SELECT ID FROM SDInvoiceRow WHERE IDDoc = " & CInt(DocData.Field("ID")) & ") OR IDSourceDoc = " & CInt(DocData.Field("ID")), "", SAFRecordSetType.safRecordSetDynamic)
+        Dim lInterestNote As ISAFObject = SAFServer.InitObject("SDInvoiceRowPenalty", "", "IDSDInvoiceRow IN (SELECT ID FROM SDInvoiceRow WHERE IDDoc = " & CInt(DocData.Field("ID")) & ") OR IDSourceDoc = " & CInt(DocData.Field("ID")), "", SAFRecordSetType.safDynamic)
         lForm = CStr(_SAFConnect.GetUserOption(_SAFConnect.UserID, "SDInvoice", "PenaltyInfoForm", "SAFViivisArveRead", False))
         ' A blank user option falls back to the default form name.
         If Trim(lForm) = "" Then lForm = "SAFViivisArveRead"
         Doc.ShowForm(lForm, "", "", True, lInterestNote, "")
         Return True
 Err_:
-        Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_Error) & Err.Description, SAFMsgBoxStyle.isafMsgOKOnly, "", Nothing)
+        Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_Error) & Err.Description, SAFMsgBoxStyle.vbOKOnly, "", Nothing)
         Return False
     End Function
 
@@ -283,14 +283,14 @@ Err_:
             If CBool(.Properties("IsChanged")) OrElse CBool(.Properties("IsAddNew")) Then Exit Function
 
             If CBool(.Parent.Properties("IsLockedByNoAutoEdit")) OrElse Not CBool(.Parent.Properties("IsEditable")) Then
-                Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_msgCantAddArticles), SAFMsgBoxStyle.isafMsgExclamation, "", Nothing)
+                Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_msgCantAddArticles), SAFMsgBoxStyle.vbExclamation, "", Nothing)
                 Exit Function
             End If
 
             ' The parent is not yet in edit mode. After the user agrees, DataChanged puts it there
             ' before rows are added.
             If CBool(.Parent.Properties("IsChanged")) = False AndAlso CBool(.Parent.Properties("IsAddNew")) = False Then
-                If .MsgBox(UIStrings.SStr(UIStrings.safStrings.str_msgCantAddArticlesQ), SAFMsgBoxStyle.isafMsgYesNo Or SAFMsgBoxStyle.isafMsgQuestion Or SAFMsgBoxStyle.isafMsgDefault2, "", Nothing) = SAFMsgBoxResult.isafMsgNo Then
+                If .MsgBox(UIStrings.SStr(UIStrings.safStrings.str_msgCantAddArticlesQ), SAFMsgBoxStyle.vbYesNo Or SAFMsgBoxStyle.vbQuestion Or SAFMsgBoxStyle.vbDefaultButton2, "", Nothing) = SAFMsgBoxResult.vbNo Then
                     Exit Function
                 Else
                     Doc.Parent.DataChanged()

@@ -34,14 +34,14 @@ Partial Public Class DocFunc
         On Error GoTo FilterUnusedErr
         zParams = SAFServer.newISAFParams()
         ParamsValue(zParams, New String() {SStr(safStrings.str_Date), "DateFormat"}) = True
-        If Doc.InputBox(zParams, SAFMsgBoxStyle.MsgBoxOkCancel, SStr(safStrings.str_LastUsed)) Then
+        If Doc.InputBox(zParams, SAFMsgBoxStyle.vbOKCancel, SStr(safStrings.str_LastUsed)) Then
             Doc.StatusMsg(SStr(safStrings.str_SettingFilter))
             If IsDate(ParamsValue(zParams, New String() {SStr(safStrings.str_Date)})) Then
                 zDate = SQLDate(CDate(ParamsValue(zParams, New String() {SStr(safStrings.str_Date)})), False, False)
             End If
 
             ' Op onderliggende tabellen *UI* controleren
-            x = DocData.Attributes(ISAFObjectAttributeEnum.saDBRowsInfo)
+            x = DocData.Attributes(ISAFObjectAttributeEnum.safAttrDBRowsInfo)
             objArray = x
             ' Only a valid date fills zDate. Without one, the simple existence checks below are
             ' used, with no date limit.
@@ -182,7 +182,7 @@ FilterUnusedEnd:
         Exit Function
 
 FilterUnusedErr:
-        Doc.MsgBox(SStr(safStrings.str_Error) + Err.Description, SAFMsgBoxStyle.MsgBoxOk, "", Nothing)
+        Doc.MsgBox(SStr(safStrings.str_Error) + Err.Description, SAFMsgBoxStyle.vbOKOnly, "", Nothing)
         Doc.StatusMsg("")
         FuncOut("FilterUnused")
         Exit Function
@@ -209,7 +209,7 @@ FilterUnusedErr:
 
         zParams = SAFServer.newISAFParams()
         ParamsValue(zParams, New String() {SStr(safStrings.str_Percent)}) = 0
-        If Doc.InputBox(zParams, SAFMsgBoxStyle.MsgBoxOkCancel, SStr(safStrings.str_AmountDiscount)) Then
+        If Doc.InputBox(zParams, SAFMsgBoxStyle.vbOKCancel, SStr(safStrings.str_AmountDiscount)) Then
             strAmountDiscountP = Convert.ToString(ParamsValue(zParams, New String() {SStr(safStrings.str_Percent)}))
             ' Both "." and "," are turned into the local decimal separator, so either can be
             ' typed. Input with a thousands separator, such as "1.000,5", then fails in CDec and

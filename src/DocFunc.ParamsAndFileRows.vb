@@ -251,7 +251,7 @@ Partial Public Class DocFunc
                " from grcomment c inner join grcommenttype t on c.idgrcommenttype=t.id left join saffile f on f.id=c.idsaffile" & _
                " where (f.id is not null or isnull(c.filelink,'')<>'') and t.isfile=1 and c.idgdocument=" & CLng(DocData.Field("id"))
                mstep = 60
-               mOb = SAFServer.InitObject(mQ, "", "", "", SAFRecordSetType.srcStatic)
+               mOb = SAFServer.InitObject(mQ, "", "", "", SAFRecordSetType.safSnapshot)
                mstep = 61
                mLinkName = "GRComment"
                mstep = 62
@@ -271,7 +271,7 @@ Partial Public Class DocFunc
                Do While Not .EoF
                   mstep = 68
                   ' System rows are skipped.
-                  If Not CBool(.Attributes(ISAFObjectAttributeEnum.sattrSystem)) Then
+                  If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrSystem)) Then
                      mstep = 69
                      mFileName = ""
                      mstep = 70
@@ -430,7 +430,7 @@ Partial Public Class DocFunc
          Dim mOB As ISAFObject
          Dim mIDGRCommentType As Integer
          mQ = "select id from grcommenttype where safindex='SAFFail'"
-         mOB = SAFServer.InitObject(mQ, "", "", "", SAFRecordSetType.srcStatic)
+         mOB = SAFServer.InitObject(mQ, "", "", "", SAFRecordSetType.safSnapshot)
          If Not mOB.EoF Then
             mIDGRCommentType = CInt(mOB.Field("id"))
             Doc(LinkName).Field("idgrcommenttype") = mIDGRCommentType

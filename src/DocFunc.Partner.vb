@@ -108,12 +108,12 @@ Partial Public Class DocFunc
                 ' Bank account lookup order is the default account, then the first shown in
                 ' reports, then any account. With none, the field is set to 0. priceCatH is reused
                 ' here only as a recordset holder.
-                priceCatH = SAFServer.InitObject("SELECT ID, ReferenceNo FROM GRBankAccount WHERE IsDefault <> 0 AND IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.rsStatic)
+                priceCatH = SAFServer.InitObject("SELECT ID, ReferenceNo FROM GRBankAccount WHERE IsDefault <> 0 AND IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.safSnapshot)
                 If priceCatH.EOF Then
-                    priceCatH = SAFServer.InitObject("SELECT TOP 1 ID, ReferenceNo FROM GRBankAccount WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.rsStatic)
+                    priceCatH = SAFServer.InitObject("SELECT TOP 1 ID, ReferenceNo FROM GRBankAccount WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.safSnapshot)
                 End If
                 If priceCatH.EOF Then
-                    priceCatH = SAFServer.InitObject("SELECT TOP 1 ID, ReferenceNo FROM GRBankAccount WHERE IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.rsStatic)
+                    priceCatH = SAFServer.InitObject("SELECT TOP 1 ID, ReferenceNo FROM GRBankAccount WHERE IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.safSnapshot)
                 End If
                 If Not priceCatH.EOF Then
                     .Field("IDPartnerBAcc") = priceCatH.Field("ID")
@@ -238,7 +238,7 @@ Partial Public Class DocFunc
                             ' document. With no saved row, e.g. a new document, the category
                             ' counts as changed.
                             SQLv = "SELECT C.IDGRCompanyPriceCat" & _priceListSuffix & " AS IDPriceCat FROM GDocument D INNER JOIN GRCompany C ON D.IDPartner = C.ID WHERE D.ID = " & CInt(.Field("ID"))
-                            priceCatH = SAFServer.InitObject(SQLv, "", "", "", SAFRecordSetType.rsKeyset)
+                            priceCatH = SAFServer.InitObject(SQLv, "", "", "", SAFRecordSetType.safDynaset)
                             If priceCatH.EOF Then
                                 PriceCatChanged = True
                             Else

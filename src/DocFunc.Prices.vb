@@ -385,7 +385,7 @@ FindPrice:
             If _useQPrices Then
                 ' Picks the highest quantity step that is not above the row quantity in price
                 ' units.
-                Dim quantityOB = SAFServer.InitObject("SELECT Price, QuantityPercent FROM GRPriceLQuantity WHERE Quantity <= " & SQLDouble(CDec(.Field("BaseQuantity")) / vRelUnitQuantity) & " AND IDGRPriceListRel = " & CInt(_GRPriceListRel.Field("ID")) & " ORDER BY Quantity DESC", "", "", "", SAFRecordSetType.SAFRecordSetType_Detail)
+                Dim quantityOB = SAFServer.InitObject("SELECT Price, QuantityPercent FROM GRPriceLQuantity WHERE Quantity <= " & SQLDouble(CDec(.Field("BaseQuantity")) / vRelUnitQuantity) & " AND IDGRPriceListRel = " & CInt(_GRPriceListRel.Field("ID")) & " ORDER BY Quantity DESC", "", "", "", SAFRecordSetType.safDetail)
                 If quantityOB.EOF Then
                     vNewPrice = CDec(_GRPriceListRel.Field("Price"))
                 Else

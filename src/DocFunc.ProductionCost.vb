@@ -34,15 +34,15 @@ Partial Public Class DocFunc
         If Not CBool(_SAFConnect.Execute("Lock", lParams)) Then
             ' The failed Lock call leaves the lock holder's ID in lParams, which is used to name
             ' that user in the message.
-            xRObj = SAFServer.InitObject("SELECT Name FROM SAFUser WHERE ID = " & CStr(CInt(ParamsValue(lParams, "IDSAFUser"))), , , , SAFRecordSetType.Snapshot)
+            xRObj = SAFServer.InitObject("SELECT Name FROM SAFUser WHERE ID = " & CStr(CInt(ParamsValue(lParams, "IDSAFUser"))), , , , SAFRecordSetType.safSnapshot)
             If Not xRObj.EOF Then
                 lUserName = CStr(xRObj.Field("Name"))
             End If
-            xRObj = SAFServer.InitObject("SELECT DocDate, SourceDocNo FROM GDocument WHERE ID = " & CStr(pID), , , , SAFRecordSetType.Snapshot)
+            xRObj = SAFServer.InitObject("SELECT DocDate, SourceDocNo FROM GDocument WHERE ID = " & CStr(pID), , , , SAFRecordSetType.safSnapshot)
             If Not xRObj.EOF Then
                 lDocNo = CStr(xRObj.Field("SourceDocNo"))
             End If
-            Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_CannotStartProductionCosts, lDocNo, lUserName), SAFMsgBoxStyle.Exclamation)
+            Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_CannotStartProductionCosts, lDocNo, lUserName), SAFMsgBoxStyle.vbExclamation)
             Exit Sub
         End If
 
@@ -84,7 +84,7 @@ Partial Public Class DocFunc
         _SAFConnect.ExecuteSQL("UPDATE " & lTmpProductionCostTab & " SET Cost = Price")
 
         If _usePriceListCurrency Then
-            xRObj = SAFServer.InitObject("SELECT IDGRCurrency, DealDate, ExchangeRate, ExchangeRateRef FROM GDocument WHERE ID = " & CStr(pID), , , , SAFRecordSetType.Snapshot)
+            xRObj = SAFServer.InitObject("SELECT IDGRCurrency, DealDate, ExchangeRate, ExchangeRateRef FROM GDocument WHERE ID = " & CStr(pID), , , , SAFRecordSetType.safSnapshot)
             xCur = CInt(xRObj.Field("IDGRCurrency"))
             xDate = CDate(xRObj.Field("DealDate"))
             xRate = CDec(xRObj.Field("ExchangeRate"))
@@ -97,7 +97,7 @@ Partial Public Class DocFunc
                 Else
                     xRate = CurRate(_SAFConnect, xCur, xDate)
                     If xRate = 0 Then
-                        Doc.MsgBox(SAFServer.Translate("Err_CurRateMissing"), SAFMsgBoxStyle.OKOnly)
+                        Doc.MsgBox(SAFServer.Translate("Err_CurRateMissing"), SAFMsgBoxStyle.vbOKOnly)
                         GoTo L5
                     End If
                 End If
@@ -108,7 +108,7 @@ Partial Public Class DocFunc
                     xRateRef = CurRate(_SAFConnect, _refCurrencyID, xDate)
                     If xRateRef = 0 Then
                         If _refRate = 0 Then
-                            Doc.MsgBox(SAFServer.Translate("Err_CurRateMissing"), SAFMsgBoxStyle.OKOnly)
+                            Doc.MsgBox(SAFServer.Translate("Err_CurRateMissing"), SAFMsgBoxStyle.vbOKOnly)
                             GoTo L5
                         Else
                             xRateRef = _refRate
@@ -119,11 +119,11 @@ Partial Public Class DocFunc
 
             ' Every non-base currency found in the lists needs a rate on DealDate. If one is
             ' missing, the whole run stops.
-            xRObj = SAFServer.InitObject("SELECT DISTINCT A.IDGRCurrency, C.Code FROM " & lTmpProductionCostTab & " A INNER JOIN GRCurrency C ON A.IDGRCurrency = C.ID WHERE IDGRCurrency NOT IN (" & _baseCurrencyID & ")", , , , SAFRecordSetType.Snapshot)
+            xRObj = SAFServer.InitObject("SELECT DISTINCT A.IDGRCurrency, C.Code FROM " & lTmpProductionCostTab & " A INNER JOIN GRCurrency C ON A.IDGRCurrency = C.ID WHERE IDGRCurrency NOT IN (" & _baseCurrencyID & ")", , , , SAFRecordSetType.safSnapshot)
             While Not xRObj.EOF
                 xCases = CurRate(_SAFConnect, CInt(xRObj.Field("IDGRCurrency")), xDate)
                 If xCases = 0 Then
-                    Doc.MsgBox(SAFServer.Translate("Err_CurRateMissing") & " (" & CStr(xRObj.Field("Code")) & ")", SAFMsgBoxStyle.OKOnly)
+                    Doc.MsgBox(SAFServer.Translate("Err_CurRateMissing") & " (" & CStr(xRObj.Field("Code")) & ")", SAFMsgBoxStyle.vbOKOnly)
                     GoTo L5
                 Else
                     _SAFConnect.ExecuteSQL("UPDATE " & lTmpProductionCostTab & " SET CurRate = " & SQLDouble(xCases) & " WHERE IDGRCurrency = " & CStr(CInt(xRObj.Field("IDGRCurrency"))))
@@ -139,7 +139,7 @@ Partial Public Class DocFunc
             _SAFConnect.ExecuteSQL("UPDATE " & lTmpProductionCostTab & " SET Price = case IDGRCurrency when " & xCur & " then Price when " & _baseCurrencyID & " then Price / " & SQLDouble(If(xCur = _refCurrencyID, xRateRef, xRate)) & " when  " & _refCurrencyID & " then Price * " & SQLDouble(xRateRef) & If(xCur = _baseCurrencyID, "", " / " & SQLDouble(xRate)) & " else Price * CurRate" & If(xCur = _baseCurrencyID, "", If(xCur = _refCurrencyID, " / " & SQLDouble(xRateRef), " / " & SQLDouble(xRate))) & " end, Cost = Price * (case when CurRate = 0 then 1 else CurRate end)")
         End If
         If _docType = "PDReceiptD" Then
-            xRObj = SAFServer.InitObject("SELECT IDGRPriceList FROM PDReceiptD WHERE ID = " & CStr(pID), , , , SAFRecordSetType.Snapshot)
+            xRObj = SAFServer.InitObject("SELECT IDGRPriceList FROM PDReceiptD WHERE ID = " & CStr(pID), , , , SAFRecordSetType.safSnapshot)
             ' For receipts, Amount comes from the receipt's own price list. The price is divided
             ' by U.Relation only when the row is in the first unit of the list's unit. Example:
             ' price 24, relation 12, BaseQuantity 5 gives 2 × 5 = 10.00.
@@ -168,14 +168,14 @@ Partial Public Class DocFunc
 
         ' The log entry is written only when auditing is on for this user and document type.
         If _SAFConnect.GetAudit(_userID, "Document", _docType) <> 0 Then
-            _SAFConnect.WriteLog(LogActionEnum.saChange, _docType, pID, UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsLog), CStr(DocData.Field("SourceDocNo")), CDate(DocData.Field("DocDate")).ToOADate)
+            _SAFConnect.WriteLog(LogActionEnum.logChange, _docType, pID, UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsLog), CStr(DocData.Field("SourceDocNo")), CDate(DocData.Field("DocDate")).ToOADate)
         End If
         Err.Clear()
 
 ' This point is reached on success, on error and after a missing rate. An error is shown, then
 ' errors are ignored so the unlock is always tried.
 L5:
-        If Err.Number <> 0 Then Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_Error) & Err.Description, SAFMsgBoxStyle.Exclamation)
+        If Err.Number <> 0 Then Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_Error) & Err.Description, SAFMsgBoxStyle.vbExclamation)
         On Error Resume Next
         If Trim(lTmpProductionCostTab) <> "" Then _SAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & lTmpProductionCostTab & "', N'U') IS NOT NULL DROP TABLE " & lTmpProductionCostTab, 4)
 
@@ -234,9 +234,9 @@ ex_fil:
     ''' </summary>
     Private Function GetArtCompletionRow(ByVal pIDGRArticle As Integer) As ISAFObject
         If _usePartsExplosion Then
-            GetArtCompletionRow = SAFServer.InitObject("SELECT A.IDGRArticle, A.IDDRStore, A.IDGRDepartment, A.IDGRUnit, A.IDGRProject, A.IDWorker, A.IDGARegister1, A.IDGARegister2, A.IDGARegister3, A.IDGARegister4, A.IDGARegister5, A.IDGBRegister1, A.IDGBRegister2, A.IDGBRegister3, A.IDGBRegister4, A.IDGBRegister5, B.BaseQuantity, B.Amount, B.ArticleType FROM dbo.BillOfMaterialsArticle(" & CStr(pIDGRArticle) & ") B INNER JOIN GRArtCompletionRow A ON B.IDGRArtCompletionRow = A.ID", , , , SAFRecordSetType.SnapshotReadOnly)
+            GetArtCompletionRow = SAFServer.InitObject("SELECT A.IDGRArticle, A.IDDRStore, A.IDGRDepartment, A.IDGRUnit, A.IDGRProject, A.IDWorker, A.IDGARegister1, A.IDGARegister2, A.IDGARegister3, A.IDGARegister4, A.IDGARegister5, A.IDGBRegister1, A.IDGBRegister2, A.IDGBRegister3, A.IDGBRegister4, A.IDGBRegister5, B.BaseQuantity, B.Amount, B.ArticleType FROM dbo.BillOfMaterialsArticle(" & CStr(pIDGRArticle) & ") B INNER JOIN GRArtCompletionRow A ON B.IDGRArtCompletionRow = A.ID", , , , SAFRecordSetType.safSnapshot)
         Else
-            GetArtCompletionRow = SAFServer.InitObject("SELECT A.IDGRArticle, A.IDDRStore, A.IDGRDepartment, A.IDGRUnit, A.IDGRProject, A.IDWorker, A.IDGARegister1, A.IDGARegister2, A.IDGARegister3, A.IDGARegister4, A.IDGARegister5, A.IDGBRegister1, A.IDGBRegister2, A.IDGBRegister3, A.IDGBRegister4, A.IDGBRegister5, A.Quantity AS BaseQuantity, A.PriceRegulations AS Amount, C.ArticleType FROM GRArtCompletionRow A INNER JOIN GRArtCompletion B ON A.IDGRArtCompletion = B.ID INNER JOIN GRArticle C ON A.IDGRArticle = C.ID WHERE B.IDGRArticle = " & CStr(pIDGRArticle), , , , SAFRecordSetType.SnapshotReadOnly)
+            GetArtCompletionRow = SAFServer.InitObject("SELECT A.IDGRArticle, A.IDDRStore, A.IDGRDepartment, A.IDGRUnit, A.IDGRProject, A.IDWorker, A.IDGARegister1, A.IDGARegister2, A.IDGARegister3, A.IDGARegister4, A.IDGARegister5, A.IDGBRegister1, A.IDGBRegister2, A.IDGBRegister3, A.IDGBRegister4, A.IDGBRegister5, A.Quantity AS BaseQuantity, A.PriceRegulations AS Amount, C.ArticleType FROM GRArtCompletionRow A INNER JOIN GRArtCompletion B ON A.IDGRArtCompletion = B.ID INNER JOIN GRArticle C ON A.IDGRArticle = C.ID WHERE B.IDGRArticle = " & CStr(pIDGRArticle), , , , SAFRecordSetType.safSnapshot)
         End If
     End Function
 

@@ -36,7 +36,7 @@ Partial Public Class DocFunc
                         ' unchanged.
                         doUpdate = (Doc.MsgBox(SStr(If(CInt(DocData.Field("ID" & fieldName)) = 0, _
                              safStrings.str_DoYouWantToDeleteMemoData, safStrings.str_DoYouWantToCopyMemoData), SStr(safStrings.str_Registers)), _
-                                SAFMsgBoxStyle.saftocMsgBoxStyleYesNo, "", Nothing) = SAFMsgBoxResult.saftocMsgBoxResultYes)
+                                SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFMsgBoxResult.vbYes)
                 End Select
 
                 If doUpdate Then
@@ -235,7 +235,7 @@ exception:
                             Quantity = 1
                     End Select
                     ' Quotes are doubled because the code is placed inside the SQL text.
-                    AltBarRow = SAFServer.InitObject("SELECT ID, IDGRArticle, IDGRUnit, ContentQuantity FROM GRBarCode WHERE Code = N'" & Replace(AltBarCode, "'", "''") & "'", "", "", "", SAFRecordSetType.saftocRecordSetTypeReadOnly)
+                    AltBarRow = SAFServer.InitObject("SELECT ID, IDGRArticle, IDGRUnit, ContentQuantity FROM GRBarCode WHERE Code = N'" & Replace(AltBarCode, "'", "''") & "'", "", "", "", SAFRecordSetType.safSnapshot)
                     ' When no barcode matches, the article is left as it was, but the unscaled
                     ' weight is still written as the quantity.
                     If Not AltBarRow.EOF Then

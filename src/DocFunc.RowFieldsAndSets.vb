@@ -48,7 +48,7 @@ Partial Public Class DocFunc
                     With Doc.CachedRows(_rowName, "DRStockReserveRel")
                         .FirstRec()
                         Do While Not .EOF
-                            If Not CBool(.Attributes(saDeleted)) Then
+                            If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                                 If CDec(.Field("Quantity")) <> 0 OrElse CDec(.Field("AltQuantity")) <> 0 Then
                                     WSerialNo = False
                                     Exit Do
@@ -312,7 +312,7 @@ Exit_Function:
                 With Doc.CachedRows(_rowName, "Next")
                     .FirstRec()
                     Do While Not .EOF
-                        If Not CBool(.Attributes(saDeleted)) Then
+                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                             sum += CDec(.Field("Amount"))
                             sumBrutto += CDec(.Field(_grossAmountField))
 
@@ -335,7 +335,7 @@ Exit_Function:
                             .FirstRec()
 
                             Do While Not .EOF
-                                If Not CBool(.Attributes(saDeleted)) Then
+                                If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                                     .Field("Amount") = CRound(CDec(.Field("Amount")) * factor, 2)
                                     .Field(_grossAmountField) = CRound(CDec(.Field(_grossAmountField)) * factor, 2)
 
@@ -364,7 +364,7 @@ Exit_Function:
                                 ' and the last row becomes 33.34.
                                 Do Until .BOF
                                     .PrevRec()
-                                    If Not CBool(.Attributes(saDeleted)) Then Exit Do
+                                    If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then Exit Do
                                 Loop
 
                                 .Field("Amount") = CRound(CDec(.Field("Amount")) + target - sumRound, 2)
@@ -482,8 +482,8 @@ Exit_Function:
                 .Field(sStoreName) = DocData.Field(sDRStoreName)
 
                 If CInt(.Field(sStoreName)) = 0 Then
-                    articleRS = SAFServer.InitObject("SELECT IDDRStore FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", saQueryFirst)
-                    ' saQueryFirst gives at most one row; with no completion record the article
+                    articleRS = SAFServer.InitObject("SELECT IDDRStore FROM GRArtCompletion WHERE IDGRArticle = " & CInt(.Field(_articleIDName)), "", "", "", SAFRecordSetType.safForwardOnly)
+                    ' Only the first row counts; with no completion record the article
                     ' default is used.
                     If Not articleRS.EOF Then .Field(sStoreName) = articleRS.Field("IDDRStore")
                     If CInt(.Field(sStoreName)) = 0 Then .Field(sStoreName) = .Field("GRArticle.IDDRStore")

@@ -154,7 +154,7 @@ Partial Public Class DocFunc
                     DeltaStockReserveList = New Dictionary(Of String, Decimal)
                     O = SAFServer.InitObject(
                                     "SELECT A.IDDRStockReserve, A.Quantity, B.IDReceiverStore, B.IDSenderStore FROM DRStockReserveRel A INNER JOIN DDStoreDRow B ON A.IDDDStoreDRow = B.ID" &
-                                    " WHERE " & If(DocData.Field("DealState") = "P", "", "B.DealState <> 'P' AND ") & "B.IDDoc = " & _headerOB.Field("ID") & " AND B.ID IN (" & StockResList & ")", "", "", "", SAFRecordSetType.SAFForwardOnlyRS)
+                                    " WHERE " & If(DocData.Field("DealState") = "P", "", "B.DealState <> 'P' AND ") & "B.IDDoc = " & _headerOB.Field("ID") & " AND B.ID IN (" & StockResList & ")", "", "", "", SAFRecordSetType.safForwardOnly)
 
                     With O
                         Do While Not .EOF
@@ -202,7 +202,7 @@ Partial Public Class DocFunc
                                             ' deleted, so the loop below, which skips deleted
                                             ' rows, does not count them.
                                             Do While Not .EOF
-                                                If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) _
+                                                If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) _
                                                 AndAlso .Field("Quantity") = 0 AndAlso .Field("AltQuantity") = 0 Then
                                                     .Delete()
                                                 Else
@@ -214,8 +214,8 @@ Partial Public Class DocFunc
 
                                         .FirstRec()
                                         Do While Not .EOF
-                                            If Not _rowOB.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) AndAlso
-                                               Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) Then
+                                            If Not _rowOB.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) AndAlso
+                                               Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) Then
 
                                                 ' Inside this If neither row is deleted, so the last
                                                 ' argument always evaluates to False. With useRel
@@ -224,7 +224,7 @@ Partial Public Class DocFunc
                                                 FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field(If(useRel, "ID", "IDDRStockReserve"))),
                                                                     CInt(_rowOB.Field("IDReceiverStore")), CInt(_rowOB.Field("IDSenderStore")),
                                                                     CDec(.Field("Quantity")), SelectedArticlesIDs,
-                                                                    Not (Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) AndAlso Not _rowOB.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted)))
+                                                                    Not (Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) AndAlso Not _rowOB.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted)))
                                             End If
                                             .NextRec()
                                         Loop
@@ -260,7 +260,7 @@ Partial Public Class DocFunc
                         ' pre-reservations count. Keys are "store_lot", the same shape as in
                         ' DeltaStockReserveList.
                         O = SAFServer.InitObject(
-                            "SELECT DR.ID, DR.SerialNo, ART.Code AS ArticleCode, A.IDDRStore, S.Code AS StoreCode, (A.Quantity + A.RQuantity" & If(_stockResPreReservations, " + A.PQuantity", "") & ") AS Q FROM DCurDRStockReserve A INNER JOIN DRStockReserve DR ON A.IDDRStockReserve = DR.ID INNER JOIN GRArticle ART ON DR.IDGRArticle = ART.ID LEFT JOIN DRStore S ON S.ID = A.IDDRStore WHERE A.IDDRStockReserve IN (" & SelectedArticlesIDs & ")", "", "", "", SAFRecordSetType.SAFFastForwardCursor)
+                            "SELECT DR.ID, DR.SerialNo, ART.Code AS ArticleCode, A.IDDRStore, S.Code AS StoreCode, (A.Quantity + A.RQuantity" & If(_stockResPreReservations, " + A.PQuantity", "") & ") AS Q FROM DCurDRStockReserve A INNER JOIN DRStockReserve DR ON A.IDDRStockReserve = DR.ID INNER JOIN GRArticle ART ON DR.IDGRArticle = ART.ID LEFT JOIN DRStore S ON S.ID = A.IDDRStore WHERE A.IDDRStockReserve IN (" & SelectedArticlesIDs & ")", "", "", "", SAFRecordSetType.safForwardOnly)
 
                         With O
                             Do While Not .EOF
@@ -306,7 +306,7 @@ Partial Public Class DocFunc
                                 ' shortage; zero or negative leftovers pass.
                                 If SAFServFunctions.Round(DeltaStockReserveList(s0), 10) > 0 Then
                                     O = SAFServer.InitObject(
-                                        "SELECT DR.SerialNo, A.Code AS ArticleCode, B.Code AS StoreCode FROM DRStockReserve DR, GRArticle A, DRStore B WHERE DR.ID = " & Mid(s0, InStr(s0, "_") + 1) & " AND B.ID = " & Left(s0, InStr(s0, "_") - 1) & " AND DR.IDGRArticle = A.ID", "", "", "", SAFRecordSetType.SAFForwardOnlyRS)
+                                        "SELECT DR.SerialNo, A.Code AS ArticleCode, B.Code AS StoreCode FROM DRStockReserve DR, GRArticle A, DRStore B WHERE DR.ID = " & Mid(s0, InStr(s0, "_") + 1) & " AND B.ID = " & Left(s0, InStr(s0, "_") - 1) & " AND DR.IDGRArticle = A.ID", "", "", "", SAFRecordSetType.safForwardOnly)
 
                                     With O
                                         If doMsg1 = False Then
@@ -362,10 +362,10 @@ NoResInVirEntry:
                     ' checked, G unless stock reserves are.
                     If _createPreReservation Then
                         O = SAFServer.InitObject(
-                            "SELECT IDGRArticle, BaseQuantity, IDReceiverStore, IDSenderStore FROM DDStoreDRow WHERE ArticleType Not In ('S'" & If(_checkProductionReserve, "", ", 'P'") & If(_checkStockReserve, "", ", 'G'") & ") AND ((BaseQuantity > 0 AND IDReceiverStore Is Not Null) OR (BaseQuantity < 0 AND IDSenderStore Is Not Null)) AND IDDoc = " & _headerOB.Field("ID"), "", "", "", SAFRecordSetType.SAFForwardOnlyRS)
+                            "SELECT IDGRArticle, BaseQuantity, IDReceiverStore, IDSenderStore FROM DDStoreDRow WHERE ArticleType Not In ('S'" & If(_checkProductionReserve, "", ", 'P'") & If(_checkStockReserve, "", ", 'G'") & ") AND ((BaseQuantity > 0 AND IDReceiverStore Is Not Null) OR (BaseQuantity < 0 AND IDSenderStore Is Not Null)) AND IDDoc = " & _headerOB.Field("ID"), "", "", "", SAFRecordSetType.safForwardOnly)
                     Else
                         O = SAFServer.InitObject(
-                            "SELECT IDGRArticle, BaseQuantity, IDReceiverStore, IDSenderStore FROM DDStoreDRow WHERE ArticleType Not In ('S'" & If(_checkProductionReserve, "", ", 'P'") & If(_checkStockReserve, "", ", 'G'") & ")  AND IDDoc = " & _headerOB.Field("ID"), "", "", "", SAFRecordSetType.SAFForwardOnlyRS)
+                            "SELECT IDGRArticle, BaseQuantity, IDReceiverStore, IDSenderStore FROM DDStoreDRow WHERE ArticleType Not In ('S'" & If(_checkProductionReserve, "", ", 'P'") & If(_checkStockReserve, "", ", 'G'") & ")  AND IDDoc = " & _headerOB.Field("ID"), "", "", "", SAFRecordSetType.safForwardOnly)
                     End If
 
                     With O
@@ -378,7 +378,7 @@ NoResInVirEntry:
                     With _rowOB
                         .FirstRec()
                         Do While Not .EOF
-                            If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) Then
+                            If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) Then
 
                                 ' The empty branches let P and G rows through only when their
                                 ' check is on; any other row jumps to ContinueLoop, which still
@@ -395,12 +395,12 @@ NoResInVirEntry:
                                 ' is passed as 0.
                                 If _createPreReservation Then
                                     If .Field("BaseQuantity") > 0 AndAlso CInt(.Field("IDReceiverStore")) <> 0 Then
-                                        FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), 0, CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted))
+                                        FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), 0, CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted))
                                     ElseIf .Field("BaseQuantity") < 0 AndAlso CInt(.Field("IDSenderStore")) <> 0 Then
-                                        FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), 0, CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted))
+                                        FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), 0, CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted))
                                     End If
                                 Else
-                                    FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted))
+                                    FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted))
                                 End If
 
 ContinueLoop:
@@ -415,7 +415,7 @@ ContinueLoop:
                                         With Doc.CachedRows(_rowName, "Next")
                                             .FirstRec()
                                             Do While Not .EOF
-                                                If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) Then
+                                                If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) Then
 
                                                     If _checkProductionReserve AndAlso .Field("ArticleType") = "P" Then
 
@@ -426,12 +426,12 @@ ContinueLoop:
                                                     End If
                                                     If _createPreReservation Then
                                                         If .Field("BaseQuantity") > 0 AndAlso CInt(.Field("IDReceiverStore")) <> 0 Then
-                                                            FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), 0, CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted))
+                                                            FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), 0, CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted))
                                                         ElseIf .Field("BaseQuantity") < 0 AndAlso CInt(.Field("IDSenderStore")) <> 0 Then
-                                                            FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), 0, CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted))
+                                                            FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), 0, CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted))
                                                         End If
                                                     Else
-                                                        FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted))
+                                                        FillDeltaStockReserve(DeltaStockReserveList, CInt(.Field("IDGRArticle")), CInt(.Field("IDReceiverStore")), CInt(.Field("IDSenderStore")), CDec(.Field("BaseQuantity")), s1, .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted))
                                                     End If
 
                                                 End If
@@ -478,7 +478,7 @@ NextOf2:
                     ' quantity when the document counts pre-reservations; keys are
                     ' "store_article".
                     oRs = SAFServer.InitObject(
-                        "SELECT A.Code AS ArticleCode, D.Code AS StoreCode, R.IDGRArticle, R.IDDRStore, (R.TotalQuantity " & If(Doc.Values("CountPreReservations"), "+ R.PreReservedQuantity) AS Q, ", ") AS Q, ") & "B.BQuantity FROM DPInventoryBRow R INNER JOIN GRArticle A ON R.IDGRArticle = A.ID INNER JOIN DRStore D ON R.IDDRStore = D.ID LEFT JOIN DCurBalanceStore B ON (R.IDGRArticle = B.IDGRArticle AND R.IDDRStore = B.IDDRStore) WHERE R.IDDPInventoryB = " & IDDPInventoryB, "", "", "", SAFRecordSetType.SAFFastForwardCursor)
+                        "SELECT A.Code AS ArticleCode, D.Code AS StoreCode, R.IDGRArticle, R.IDDRStore, (R.TotalQuantity " & If(Doc.Values("CountPreReservations"), "+ R.PreReservedQuantity) AS Q, ", ") AS Q, ") & "B.BQuantity FROM DPInventoryBRow R INNER JOIN GRArticle A ON R.IDGRArticle = A.ID INNER JOIN DRStore D ON R.IDDRStore = D.ID LEFT JOIN DCurBalanceStore B ON (R.IDGRArticle = B.IDGRArticle AND R.IDDRStore = B.IDDRStore) WHERE R.IDDPInventoryB = " & IDDPInventoryB, "", "", "", SAFRecordSetType.safForwardOnly)
 
                     With oRs
                         Do While Not .EOF
@@ -549,7 +549,7 @@ NextBalance:
                             .FirstRec()
                             Do While Not .EOF
 
-                                If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) OrElse bInconsistentReserve Then
+                                If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) OrElse bInconsistentReserve Then
 
                                     If Len(.Field(_compTypeName)) > 0 Then
 
@@ -562,7 +562,7 @@ NextBalance:
                                                 Doc.FreeCachedRows(_rowName, "Next")
                                             Else
                                                 Do While Not .EOF
-                                                    If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) OrElse bInconsistentReserve Then
+                                                    If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) OrElse bInconsistentReserve Then
                                                         ResArticle = .Field("IDGRArticle")
                                                         ' The store matched is the sender for a positive
                                                         ' quantity and the receiver otherwise.
@@ -573,7 +573,7 @@ NextBalance:
 
                                                                 ' Rows with a shortage are unhidden so the user can
                                                                 ' see them.
-                                                                .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbHidden) = False
+                                                                .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrHidden) = False
 
                                                                 If Not doMsg1 AndAlso StockRes(j, 6) = "0" Then
                                                                     StockRes(j, 6) = "1"
@@ -603,7 +603,7 @@ NextBalance:
                                         For j = 0 To UBound(StockRes, 1)
                                             If StockRes(j, 0) = ResArticle AndAlso StockRes(j, 1) = StoreCode Then
 
-                                                .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbHidden) = False
+                                                .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrHidden) = False
 
                                                 If Not doMsg1 AndAlso StockRes(j, 6) = "0" Then
                                                     StockRes(j, 6) = "1"
@@ -668,7 +668,7 @@ EndStockResCheck:
                 .FirstRec()
 
                 Do While Not .EOF
-                    If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) Then
+                    If Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) Then
 
                         If .Field("ArticleType") <> "S" Then
                             ' Only positive quantities from a sender store, on rows that carry
@@ -715,7 +715,7 @@ EndStockResCheck:
                                     Do While Not .EOF
 
                                         ' A deleted component is not checked.
-                                        If .Field("ArticleType") <> "S" AndAlso Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.vbDeleted) Then
+                                        If .Field("ArticleType") <> "S" AndAlso Not .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrDeleted) Then
                                             If .Field("BaseQuantity") > 0 AndAlso CInt(.Field("IDSenderStore")) <> 0 AndAlso .Field("@OrigQ") IsNot Nothing Then
 
                                                 ' Component rows follow the same rule, with

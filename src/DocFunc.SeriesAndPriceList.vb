@@ -58,7 +58,7 @@ AFTER:
                 rrrr.FirstRec()
 
                 Do Until rrrr.EOF
-                    If Not CBool(rrrr.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) Then
+                    If Not CBool(rrrr.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                         vResult = vResult + CDec(rrrr.Field("Quantity"))
                         sResult = sResult + CDec(rrrr.Field("AltQuantity"))
                     End If
@@ -79,7 +79,7 @@ AFTER:
                         Continue Do
                     End If
 
-                    If Not CBool(rrrr.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) Then
+                    If Not CBool(rrrr.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                         Counter += 1
 
                         vResult = vResult + CDec(rrrr.Field("Quantity"))
@@ -144,7 +144,7 @@ AFTER:
                     ' NextRec is called only for kept rows. A row deleted here fails the Deleted
                     ' test on the next pass and is stepped over then.
                     Do While Not DRR.EOF
-                        If Not CBool(DRR.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) AndAlso CDec(DRR.Field("Quantity")) = 0 AndAlso CDec(DRR.Field("AltQuantity")) = 0 Then
+                        If Not CBool(DRR.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) AndAlso CDec(DRR.Field("Quantity")) = 0 AndAlso CDec(DRR.Field("AltQuantity")) = 0 Then
                             DRR.Delete()
                         Else
                             DRR.NextRec()
@@ -240,7 +240,7 @@ AFTER:
                         ' A deleted lot row is stepped over here. That includes the one just
                         ' deleted at the end of the previous pass, since this loop has no other
                         ' NextRec.
-                        If CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) Then
+                        If CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                             DRStockReserve.NextRec()
                         Else
                             serID = CInt(DRStockReserve.Field("ID"))
@@ -249,7 +249,7 @@ AFTER:
                             DRStockReserveRel.FirstRec()
 
                             Do Until DRStockReserveRel.EOF
-                                If Not CBool(DRStockReserveRel.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) AndAlso CInt(DRStockReserveRel.Field("IDDRStockReserve")) = serID Then
+                                If Not CBool(DRStockReserveRel.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) AndAlso CInt(DRStockReserveRel.Field("IDDRStockReserve")) = serID Then
                                     DRStockReserveRel.Delete()
                                 Else
                                     DRStockReserveRel.NextRec()
@@ -289,9 +289,9 @@ AFTER:
                     ' there are none.
                     If DRStockReserve.EOF Then
                         DRStockReserve.AddNew()
-                    ElseIf CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) Then
+                    ElseIf CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                         Do Until DRStockReserve.EOF
-                            If Not CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) Then
+                            If Not CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                                 Exit Do
                             Else
                                 DRStockReserve.NextRec()
@@ -300,7 +300,7 @@ AFTER:
 
                         If DRStockReserve.EOF Then
                             DRStockReserve.FirstRec()
-                            DRStockReserve.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted) = False
+                            DRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted) = False
                         End If
                     End If
 
@@ -316,7 +316,7 @@ AFTER:
                     DRStockReserveRel.FirstRec()
 
                     Do While Not DRStockReserveRel.EOF
-                        If Not CBool(DRStockReserveRel.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) AndAlso CDec(DRStockReserveRel.Field("Quantity")) = 0 AndAlso CDec(DRStockReserveRel.Field("AltQuantity")) = 0 Then
+                        If Not CBool(DRStockReserveRel.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) AndAlso CDec(DRStockReserveRel.Field("Quantity")) = 0 AndAlso CDec(DRStockReserveRel.Field("AltQuantity")) = 0 Then
                             DRStockReserveRel.Delete()
                         Else
                             DRStockReserveRel.NextRec()
@@ -348,9 +348,9 @@ AFTER:
                 Else
                     If DRStockReserve.EOF Then
                         DRStockReserve.AddNew()
-                    ElseIf CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) Then
+                    ElseIf CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                         Do Until DRStockReserve.EOF
-                            If Not CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted)) Then
+                            If Not CBool(DRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                                 Exit Do
                             Else
                                 DRStockReserve.NextRec()
@@ -359,7 +359,7 @@ AFTER:
 
                         If DRStockReserve.EOF Then
                             DRStockReserve.FirstRec()
-                            DRStockReserve.Attributes(ISAFObjectAttributeEnum.sAFOA_Deleted) = False
+                            DRStockReserve.Attributes(ISAFObjectAttributeEnum.safAttrDeleted) = False
                         End If
                     End If
 

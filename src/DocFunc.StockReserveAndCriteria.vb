@@ -27,7 +27,7 @@ On Error GoTo L0
                 ElseIf sCred = "AlwaysNo" Then
                     vbRet = False
                 Else
-                    vbRet = (Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ComputeRowAmounts), SAFMsgBoxStyle.MSG_YESNO) = SAFMsgBoxResult.IDYES)
+                    vbRet = (Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ComputeRowAmounts), SAFMsgBoxStyle.vbYesNo) = SAFMsgBoxResult.vbYes)
                 End If
             Else
                 ' Without asking, the answer from the last prompt is reused.
@@ -191,7 +191,7 @@ On Error GoTo L3
                         If Not _resOB Is Nothing Then
                             ' The cached filter is reused only while the delivery row count equals
                             ' the reservation count from the last query.
-                            If sIDDStore <> 0 And CInt(DocData.Attributes(ISAFObjectAttributeEnum.OBJ_ATTR_EOF)) = _resOB.Count Then   '  nothing is changed in delivery register rows
+                            If sIDDStore <> 0 And CInt(DocData.Attributes(ISAFObjectAttributeEnum.safAttrEOF)) = _resOB.Count Then   '  nothing is changed in delivery register rows
                                 GoTo L1
                             End If
                         End If
@@ -343,7 +343,7 @@ On Error GoTo L0
                         Dim vRows As ISAFObject
                         ' ShowInReport narrows the list only when the company has at least one
                         ' such contact person, so the list is never emptied by it.
-                        vRows = SAFServer.InitObject("SELECT TOP 1 ID FROM GRCompContPerson WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDGRCompany")), "", "", "", SAFRecordSetType.REC_CONNECTION_RO)
+                        vRows = SAFServer.InitObject("SELECT TOP 1 ID FROM GRCompContPerson WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDGRCompany")), "", "", "", SAFRecordSetType.safSnapshot)
                         If Not vRows.EOF Then sAddWhere = " AND ShowInReport <> 0"
                     End If
                     doc.Cell.linkFilter = "IDGRCompany = " & .Field("IDGRCompany") & sAddWhere
@@ -388,7 +388,7 @@ On Error GoTo L0
                         Dim vRows As ISAFObject
                         ' Bank accounts are stored against the partner through IDGRCompany;
                         ' ShowInReport is added only when at least one such account exists.
-                        vRows = SAFServer.InitObject("SELECT TOP 1 ID FROM GRBankAccount WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.REC_CONNECTION_RO)
+                        vRows = SAFServer.InitObject("SELECT TOP 1 ID FROM GRBankAccount WHERE ShowInReport <> 0 AND IDGRCompany = " & CInt(.Field("IDPartner")), "", "", "", SAFRecordSetType.safSnapshot)
                         If Not vRows.EOF Then sAddWhere = " AND ShowInReport <> 0"
                     End If
                     doc.Cell.linkFilter = "IDGRCompany = " & .Field("IDPartner") & sAddWhere
@@ -454,7 +454,7 @@ On Error GoTo L0
                         " UNION SELECT RTrim(DeliveryAddr) FROM GRCompany WHERE RTrim(DeliveryAddr) <> '' AND ID = " & CInt(.Field("ID" & sCheck)) & _
                         " UNION SELECT RTrim(LegalAddr) FROM GRCompany WHERE RTrim(LegalAddr) <> '' AND ID = " & CInt(.Field("ID" & sCheck)) & _
                         " UNION SELECT RTrim(DeliveryAddr) FROM GRCompDeliveryAddr WHERE RTrim(DeliveryAddr) <> '' AND IDGRCompany = " & CInt(.Field("ID" & sCheck)) & _
-                        " ORDER BY 1", "", "", "", SAFRecordSetType.REC_JUST_KEYSET)
+                        " ORDER BY 1", "", "", "", SAFRecordSetType.safDynaset)
                 If Not rw.EOF Then
                     ReDim sa(rw.Count - 1)
                     Do While Not rw.EOF

@@ -158,7 +158,7 @@ Imports System.Runtime.InteropServices
       ' The suffix is built from the translated document type, the partner, the date and the
       ' source document number, in that order. Empty parts are skipped, so a type "X" plus a date
       ' gives "Caption (X, date)".
-      If sRefType <> "" Then sAddText = SAFServer.Translate(sRefType, SAFLanguageEnum.SAFLanguage_Local, gSAFLanguage)
+      If sRefType <> "" Then sAddText = SAFServer.Translate(sRefType, SAFLanguageEnum.saflangLocal, gSAFLanguage)
 
       If sPartnerName <> "" Then
         If sAddText <> "" Then

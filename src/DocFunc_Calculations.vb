@@ -49,7 +49,7 @@ Partial Public Class DocFunc
 
                 If Len(costName) = 0 OrElse _deleteCompletionRows Then
 
-                    If Doc.CheckCachedRows(_rowName, "Next") OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.saObjEmpty)) Then
+                    If Doc.CheckCachedRows(_rowName, "Next") OrElse Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrEmpty)) Then
 
                         If Doc.CachedRows(_rowName, "Next").Parent.Count = 0 Then
                             Doc.CachedRows(_rowName, "Next").Requery(False, False, True)
@@ -254,7 +254,7 @@ Partial Public Class DocFunc
 
                 While Not .EOF
 
-                    If Not CBool(.Attributes(ISAFObjectAttributeEnum.saObjNull)) Then
+                    If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrNull)) Then
                         ' A blank Amount is written back as 0, so later CDec reads on this record
                         ' succeed.
                         If CStr(.Field("Amount")) = "" Then .Field("Amount") = 0
@@ -288,7 +288,7 @@ Partial Public Class DocFunc
 
                             While Not .EOF
 
-                                If Not CBool(.Attributes(ISAFObjectAttributeEnum.saObjNull)) Then
+                                If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrNull)) Then
                                     costPrice = costPrice + CDec(.Field(_costFieldName))
                                     refCostCount = refCostCount + CDec(.Field(_costFieldName & "Ref"))
                                 End If
@@ -326,7 +326,7 @@ Partial Public Class DocFunc
 
                             While Not .EOF
 
-                                If Not CBool(.Attributes(ISAFObjectAttributeEnum.saObjNull)) Then
+                                If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrNull)) Then
 
                                     .Field("Amount") = .Field("@PriceRegulations")
 
@@ -732,7 +732,7 @@ SkipNext:
 
                                                         If (CDec(.Field("Amount")) / CDec(.Field("Quantity"))) < (costCount + CDec(pSalesPriceCat.Field("MinMarkup")) / 100 * costCount) Then
 
-                                                            Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ComplRowsLowAdaos, .Field("GRArticle.Code"), Format((costCount + CDec(pSalesPriceCat.Field("MinMarkup")) / 100 * costCount) * CDec(.Field("Quantity")), ".00")), SAFMsgBoxStyle.saMsgSevere)
+                                                            Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ComplRowsLowAdaos, .Field("GRArticle.Code"), Format((costCount + CDec(pSalesPriceCat.Field("MinMarkup")) / 100 * costCount) * CDec(.Field("Quantity")), ".00")), SAFMsgBoxStyle.vbCritical)
 
                                                         End If
 
@@ -897,7 +897,7 @@ SkipNext:
 
                     While Not .EOF
 
-                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.saObjNull)) Then
+                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrNull)) Then
 
                             If costName <> "D" Then
 
@@ -992,7 +992,7 @@ SkipNext:
 
                         .PrevRec()
 
-                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.saObjNull)) Then Exit While
+                        If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrNull)) Then Exit While
 
                     End While
 

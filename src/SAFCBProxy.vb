@@ -67,14 +67,14 @@ Public Class SAFCBProxy
     ''' Params is ByRef, so a handler may swap in another object and the host sees it. With no
     ''' handlers the result is False.
     ''' </summary>
-    Private Function ISAFCallback_InputBox(ByVal callerID As Integer, ByRef Params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.SAFOKOnly, Optional ByVal Title As String = "") As Boolean Implements SAFTypeLibNET.ISAFCallback.InputBox
+    Private Function ISAFCallback_InputBox(ByVal callerID As Integer, ByRef Params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, Optional ByVal Title As String = "") As Boolean Implements SAFTypeLibNET.ISAFCallback.InputBox
         RaiseEvent InputBox(callerID, Params, Buttons, Title, ISAFCallback_InputBox)
         RaiseEvent InputBoxNet(callerID, Params, Buttons, Title, ISAFCallback_InputBox)
     End Function
     ''' <summary>
     ''' Context defaults to 0. With no handlers the result is the enum's zero value.
     ''' </summary>
-    Private Function ISAFCallback_MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.SAFDefaultButton1, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = Nothing) As SAFTypeLibNET.SAFMsgBoxResult Implements SAFTypeLibNET.ISAFCallback.MsgBox
+    Private Function ISAFCallback_MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.vbDefaultButton1, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = Nothing) As SAFTypeLibNET.SAFMsgBoxResult Implements SAFTypeLibNET.ISAFCallback.MsgBox
         RaiseEvent MsgBox(callerID, Prompt, Buttons, Title, Helpfile, Context, ISAFCallback_MsgBox)
         RaiseEvent MsgBoxNet(callerID, Prompt, Buttons, Title, Helpfile, Context, ISAFCallback_MsgBox)
     End Function

@@ -61,14 +61,14 @@ Public Class SAFCBProxy2
     ''' Params stays ByRef through the forward, so a replacement made by a handler reaches the
     ''' caller.
     ''' </summary>
-    Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.SAFOKOnly, Optional ByVal Title As String = "") As Boolean
+    Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.vbOKOnly, Optional ByVal Title As String = "") As Boolean
         InputBox = ISAFCallback_InputBox(callerID, Params, Buttons, Title)
     End Function
 
     ''' <summary>
     ''' Context defaults to 0. With no MsgBoxNet handler the result is the enum's zero value.
     ''' </summary>
-    Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.SAFDefaultButton1, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = Nothing) As SAFMsgBoxResult
+    Public Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.vbDefaultButton1, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = Nothing) As SAFMsgBoxResult
         MsgBox = ISAFCallback_MsgBox(callerID, Prompt, Buttons, Title, Helpfile, Context)
     End Function
 
@@ -84,10 +84,10 @@ Public Class SAFCBProxy2
         ISAFCallback_CallBack = Nothing
         RaiseEvent CallBackNet(callerID, sCommand, sMessage, vParam, ISAFCallback_CallBack)
     End Function
-    Private Function ISAFCallback_InputBox(ByVal callerID As Integer, ByRef Params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.SAFOKOnly, Optional ByVal Title As String = "") As Boolean Implements SAFTypeLibNET.ISAFCallback.InputBox
+    Private Function ISAFCallback_InputBox(ByVal callerID As Integer, ByRef Params As Mellaria.SAF.SAFParamsTypeLib.ISAFParams, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, Optional ByVal Title As String = "") As Boolean Implements SAFTypeLibNET.ISAFCallback.InputBox
         RaiseEvent InputBoxNet(callerID, Params, Buttons, Title, ISAFCallback_InputBox)
     End Function
-    Private Function ISAFCallback_MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.SAFDefaultButton1, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = Nothing) As SAFTypeLibNET.SAFMsgBoxResult Implements SAFTypeLibNET.ISAFCallback.MsgBox
+    Private Function ISAFCallback_MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle = Mellaria.SAF.SAFTypeLibNET.SAFMsgBoxStyle.vbDefaultButton1, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = Nothing) As SAFTypeLibNET.SAFMsgBoxResult Implements SAFTypeLibNET.ISAFCallback.MsgBox
         RaiseEvent MsgBoxNet(callerID, Prompt, Buttons, Title, Helpfile, Context, ISAFCallback_MsgBox)
     End Function
     Private Function ISAFCallback_Notify(ByVal callerID As Integer, ByVal eNotify As SAFTypeLibNET.enuSAFNotifies, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Boolean Implements SAFTypeLibNET.ISAFCallback.Notify

@@ -48,9 +48,9 @@ Namespace SAFTypeLibNET
     End Interface
 
     Public Interface ISAFServer
-        Function InitObject(Source As Object, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.SNAPSHOT) As ISAFObject
+        Function InitObject(Source As Object, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.safSnapshot) As ISAFObject
         Function NewObject(Name As String) As ISAFObject
-        Function Translate(Key As Object, Optional FromLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage, Optional ToLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage) As String
+        Function Translate(Key As Object, Optional FromLanguage As SAFLanguageEnum = SAFLanguageEnum.saflangSystem, Optional ToLanguage As SAFLanguageEnum = SAFLanguageEnum.saflangSystem) As String
         Function newISAFParams() As ISAFParams
         ReadOnly Property SAFConnect As ISAFConnect
         ReadOnly Property Attributes(Attr As SAFServerAttributeEnum) As Object
@@ -84,50 +84,29 @@ Namespace SAFTypeLibNET
 
     Public Interface ISAFCallback
         Function CallBack(callerID As Integer, sCommand As String, Optional sMessage As String = "", Optional vParam As Object = Nothing) As Object
-        Function InputBox(callerID As Integer, ByRef Params As ISAFParams, Optional Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.SAFOKOnly, Optional Title As String = "") As Boolean
-        Function MsgBox(callerID As Integer, Prompt As String, Optional Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.SAFDefaultButton1, Optional Title As String = "", Optional Helpfile As String = "", Optional Context As Integer = 0) As SAFMsgBoxResult
+        Function InputBox(callerID As Integer, ByRef Params As ISAFParams, Optional Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.vbOKOnly, Optional Title As String = "") As Boolean
+        Function MsgBox(callerID As Integer, Prompt As String, Optional Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.vbDefaultButton1, Optional Title As String = "", Optional Helpfile As String = "", Optional Context As Integer = 0) As SAFMsgBoxResult
         Function Notify(callerID As Integer, eNotify As enuSAFNotifies, Optional sMessage As String = "", Optional vParam As Object = Nothing) As Boolean
     End Interface
 
-    ''' <summary>The numbers of Visual Basic's MsgBoxStyle, under every name the scripts use.</summary>
+    ''' <summary>The numbers of Visual Basic's MsgBoxStyle.</summary>
     Public Enum SAFMsgBoxStyle
-        SAFOKOnly = 0
-        OKOnly = 0
-        safOK = 0
-        MsgBoxOk = 0
-        saMsgOKOnly = 0
-        isafMsgOKOnly = 0
-        SAFDefaultButton1 = 0
+        vbOKOnly = 0
+        vbDefaultButton1 = 0
         vbOKCancel = 1
-        MsgBoxOkCancel = 1
-        saMsgOKCancel = 1
         vbYesNo = 4
-        safYesNo = 4
-        MSG_YESNO = 4
-        isafMsgYesNo = 4
-        saftocMsgBoxStyleYesNo = 4
-        saMsgSevere = 16
+        vbCritical = 16
         vbQuestion = 32
-        saMsgQuestion = 32
-        isafMsgQuestion = 32
         vbExclamation = 48
-        Exclamation = 48
-        safExclamation = 48
-        isafMsgExclamation = 48
         vbInformation = 64
         vbDefaultButton2 = 256
-        saMsgDefaultButton2 = 256
-        isafMsgDefault2 = 256
     End Enum
 
     ''' <summary>The numbers of Visual Basic's MsgBoxResult.</summary>
     Public Enum SAFMsgBoxResult
-        saMsgResultCancel = 2
+        vbCancel = 2
         vbYes = 6
-        IDYES = 6
-        saftocMsgBoxResultYes = 6
-        safNo = 7
-        isafMsgNo = 7
+        vbNo = 7
     End Enum
 
     Public Enum enuSAFNotifies
@@ -135,65 +114,38 @@ Namespace SAFTypeLibNET
     End Enum
 
     Public Enum SAFLanguageEnum
-        Sla_SAFSystemLanguage = 0
-        SAFLanguage_Local = 1
+        saflangSystem = 0
+        saflangLocal = 1
         saflangEnglish = 2
-        eEnglish = 2
         saflangEstonian = 3
         saflangRussian = 4
     End Enum
 
     Public Enum SAFRecordSetType
-        SAFForwardOnly = 0
-        SAFForwardOnlyRS = 0
-        SAFFastForwardCursor = 0
+        safForwardOnly = 0
         safDynaset = 1
-        rsKeyset = 1
-        REC_JUST_KEYSET = 1
-        SAFUpdateSnapshot = 1
         safDynamic = 2
-        safRecordSetDynamic = 2
-        SNAPSHOT = 3
-        SAFSnapshot = 3
-        SAFStaticSnapshot = 3
-        SnapshotReadOnly = 3
-        rsStatic = 3
-        srcStatic = 3
-        Srs_Static = 3
-        SAFRCreadOnly = 3
-        safRecordSetReadOnly = 3
-        saftocRecordSetTypeReadOnly = 3
-        REC_CONNECTION_RO = 3
-        SAFRecordSet = 4
-        saftypeObject = 4
-        SAFRecordSetType_SingleRec = 5
-        SAFRecordSetType_Detail = 6
-        saftypeCollection = 6
-        saftypeRSSavedCollection = 7
+        safSnapshot = 3
+        safRecordSet = 4
+        safSingleRec = 5
+        safDetail = 6
+        safSavedCollection = 7
     End Enum
 
     Public Enum ISAFObjectAttributeEnum
-        vbDeleted = 1
-        sAFOA_Deleted = 1
-        saRowDeleted = 1
-        isafAttrDeleted = 1
-        attrDeleted = 1
-        safObAttrDeleted = 1
-        saRowAdded = 2
-        isafAttrRecentlyAdded = 2
-        safObAttrNew = 2
-        safRowEmpty = 3
-        saObjEmpty = 3
-        saObjNull = 4
-        OBJ_ATTR_EOF = 5
-        saDBRowsInfo = 6
-        safRowInternal = 7
-        saObServerReadOnly = 8
-        sattrSystem = 9
-        safSaved = 10
-        vbHidden = 11
-        catJumpMode = 12
-        catExtra = 13
+        safAttrDeleted = 1
+        safAttrNew = 2
+        safAttrEmpty = 3
+        safAttrNull = 4
+        safAttrEOF = 5
+        safAttrDBRowsInfo = 6
+        safAttrInternal = 7
+        safAttrServerReadOnly = 8
+        safAttrSystem = 9
+        safAttrSaved = 10
+        safAttrHidden = 11
+        safAttrJumpMode = 12
+        safAttrExtra = 13
     End Enum
 
     Public Enum SAFServerAttributeEnum
@@ -207,7 +159,6 @@ Namespace SAFTypeLibNET
 
     Public Enum LogActionEnum
         logChange = 2
-        saChange = 2
     End Enum
 
     Public Enum SAFFindDirectionEnum
@@ -221,32 +172,5 @@ Namespace SAFTypeLibNET
     Public Enum SAFDataType
         safNumeric = 3
     End Enum
-
-    ' Other names of the same enums, as older scripts spell them.
-    Public Enum enuSAFRecordSetType
-        uDynaset = SAFRecordSetType.safDynaset
-        uList = SAFRecordSetType.SNAPSHOT
-    End Enum
-
-    Public Enum enuSAFObjectAttr
-        uDeleted = ISAFObjectAttributeEnum.vbDeleted
-    End Enum
-
-    Public Enum enuLogAction
-        uLogChangeStatus = LogActionEnum.logChange
-    End Enum
-
-    ''' <summary>The type library's global constants, which scripts name bare.</summary>
-    Public Module SAFGlobals
-        Public Const eYesNo As SAFMsgBoxStyle = SAFMsgBoxStyle.vbYesNo
-        Public Const eYes As SAFMsgBoxResult = SAFMsgBoxResult.vbYes
-        Public Const eNo As SAFMsgBoxResult = SAFMsgBoxResult.safNo
-        Public Const eReadOnlyActiveCursor As SAFRecordSetType = SAFRecordSetType.SNAPSHOT
-        Public Const saQueryFirst As SAFRecordSetType = SAFRecordSetType.SAFForwardOnly
-        Public Const isNew As ISAFObjectAttributeEnum = ISAFObjectAttributeEnum.saRowAdded
-        Public Const saDeleted As ISAFObjectAttributeEnum = ISAFObjectAttributeEnum.vbDeleted
-        Public Const catJumpMode As ISAFObjectAttributeEnum = ISAFObjectAttributeEnum.catJumpMode
-        Public Const catExtra As ISAFObjectAttributeEnum = ISAFObjectAttributeEnum.catExtra
-    End Module
 
 End Namespace

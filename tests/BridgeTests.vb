@@ -247,9 +247,9 @@ Public Class BridgeTests
     Public Sub ACallbackObjectCalledDirectly_AnswersThroughItsHandlers()
         Dim proxy As New SAFCBProxy2
         AddHandler proxy.NotifyNet, Sub(id As Integer, n As enuSAFNotifies, msg As String, p As Object, ByRef r As Boolean) r = True
-        AddHandler proxy.MsgBoxNet, Sub(id As Integer, prompt As String, b As SAFMsgBoxStyle, t As String, h As String, c As Integer, ByRef r As SAFMsgBoxResult) r = SAFMsgBoxResult.safNo
+        AddHandler proxy.MsgBoxNet, Sub(id As Integer, prompt As String, b As SAFMsgBoxStyle, t As String, h As String, c As Integer, ByRef r As SAFMsgBoxResult) r = SAFMsgBoxResult.vbNo
         Assert.True(proxy.Notify(2, enuSAFNotifies.safNotifyNone, "done"))
-        Assert.Equal(SAFMsgBoxResult.safNo, proxy.MsgBox(2, "Sure?"))
+        Assert.Equal(SAFMsgBoxResult.vbNo, proxy.MsgBox(2, "Sure?"))
         Assert.Null(proxy.CallBack(2, "Progress"))
     End Sub
 

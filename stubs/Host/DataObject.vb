@@ -13,7 +13,7 @@ Public Class HostRow
     ''' <summary>True when the user deleted the row in the grid (it goes when the document is saved).</summary>
     Public ReadOnly Property IsDeleted As Boolean
         Get
-            Return Flags.ContainsKey(ISAFObjectAttributeEnum.vbDeleted) AndAlso CBool(Flags(ISAFObjectAttributeEnum.vbDeleted))
+            Return Flags.ContainsKey(ISAFObjectAttributeEnum.safAttrDeleted) AndAlso CBool(Flags(ISAFObjectAttributeEnum.safAttrDeleted))
         End Get
     End Property
 
@@ -169,17 +169,17 @@ Public Class HostObject
         Get
             Dim row As HostRow = CurrentRow
             Select Case Attr
-                Case ISAFObjectAttributeEnum.saRowAdded
+                Case ISAFObjectAttributeEnum.safAttrNew
                     Return row IsNot Nothing AndAlso row.IsNew
-                Case ISAFObjectAttributeEnum.saObjEmpty
+                Case ISAFObjectAttributeEnum.safAttrEmpty
                     Return Rows.Count = 0
-                Case ISAFObjectAttributeEnum.saObjNull
+                Case ISAFObjectAttributeEnum.safAttrNull
                     Return False
-                Case ISAFObjectAttributeEnum.OBJ_ATTR_EOF
+                Case ISAFObjectAttributeEnum.safAttrEOF
                     Return Rows.Count
-                Case ISAFObjectAttributeEnum.safSaved
+                Case ISAFObjectAttributeEnum.safAttrSaved
                     Return row IsNot Nothing AndAlso Not row.IsNew
-                Case ISAFObjectAttributeEnum.saDBRowsInfo
+                Case ISAFObjectAttributeEnum.safAttrDBRowsInfo
                     Return mServer.RowsInfo(mType)
             End Select
             If row IsNot Nothing AndAlso row.Flags.ContainsKey(Attr) Then Return row.Flags(Attr)

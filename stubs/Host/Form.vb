@@ -234,9 +234,9 @@ Public Class HostForm
     ''' <summary>The user deletes the current row (in a sub-form, of its rows), or undeletes a deleted one, when the script's DelRow agrees.</summary>
     Public Sub DeleteRow()
         Dim ob As HostObject = If(Rows, DocData)
-        Dim deleted As Boolean = CBool(If(ob.Attributes(ISAFObjectAttributeEnum.vbDeleted), False))
+        Dim deleted As Boolean = CBool(If(ob.Attributes(ISAFObjectAttributeEnum.safAttrDeleted), False))
         If CBool(CallScript("DelRow")) Then
-            ob.Attributes(ISAFObjectAttributeEnum.vbDeleted) = Not deleted
+            ob.Attributes(ISAFObjectAttributeEnum.safAttrDeleted) = Not deleted
             Server.Show(If(deleted, "row undeleted", "row deleted"))
         End If
     End Sub

@@ -161,7 +161,7 @@ Public Class HostServer
     End Function
 
     ''' <summary>A SELECT, or a table name with an optional filter and order.</summary>
-    Public Function InitObject(Source As Object, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.SNAPSHOT) As ISAFObject Implements ISAFServer.InitObject
+    Public Function InitObject(Source As Object, Optional Fields As String = "", Optional Filter As String = "", Optional Order As String = "", Optional RecordSetType As SAFRecordSetType = SAFRecordSetType.safSnapshot) As ISAFObject Implements ISAFServer.InitObject
         Dim src As String = Trim(CStr(Source))
         If Not IsQuery(src) Then
             Dim sql As String = "SELECT " & If(Fields = "", "*", Fields) & " FROM " & HostDatabase.QuoteName(src) & If(Filter = "", "", " WHERE " & Filter) & If(Order = "", "", " ORDER BY " & Order)
@@ -177,7 +177,7 @@ Public Class HostServer
     End Function
 
     ''' <summary>The key's text from SAFTranslation, or the key itself.</summary>
-    Public Function Translate(Key As Object, Optional FromLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage, Optional ToLanguage As SAFLanguageEnum = SAFLanguageEnum.Sla_SAFSystemLanguage) As String Implements ISAFServer.Translate
+    Public Function Translate(Key As Object, Optional FromLanguage As SAFLanguageEnum = SAFLanguageEnum.saflangSystem, Optional ToLanguage As SAFLanguageEnum = SAFLanguageEnum.saflangSystem) As String Implements ISAFServer.Translate
         Dim t As DataTable = Database.Query("SELECT Text FROM SAFTranslation WHERE SAFKey = @Key", Params("Key", CStr(Key)))
         If t.Rows.Count > 0 Then Return CStr(t.Rows(0)(0))
         Return CStr(Key)
