@@ -99,7 +99,7 @@ Partial Public Class DocFunc
                                                     ' message shows 12 times Quantity, so 60.00 for 5
                                                     ' units.
                                                     If CDec(.Field("@UnitPrice")) < (cost + (CDec(PriceListOB.Field("MinMarkup")) / 100 * cost)) Then
-                                                        Doc.MsgBox(UIStrings.SStr(91, Format((cost + (CDec(PriceListOB.Field("MinMarkup")) / 100 * cost)) * CDec(.Field("Quantity")), ".00")))
+                                                        Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_MinMarkup, Format((cost + (CDec(PriceListOB.Field("MinMarkup")) / 100 * cost)) * CDec(.Field("Quantity")), ".00")))
                                                     End If
                                                 End If
                                             End If

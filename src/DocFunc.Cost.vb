@@ -247,7 +247,7 @@ Partial Public Class DocFunc
 				If CInt(.Field("IDSenderStore")) <> 0 Then
 					FillStockRes(pRowOB, CInt(.Field("IDSenderStore")), False)
 					If baseQuantity > CDec(.Field("@StockRes")) + CDec(.Field("@OrigQ")) Then
-						Doc.StatusMsg(UIStrings.SStr(75, CStr(.Field("SenderStore.Code")), CStr(.Field("GRArticle.Code")), CDec(.Field("@StockRes")) + CDec(.Field("@OrigQ")), CStr(.Field("GRUnit.Code"))))
+						Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_InsufficientStore, CStr(.Field("SenderStore.Code")), CStr(.Field("GRArticle.Code")), CDec(.Field("@StockRes")) + CDec(.Field("@OrigQ")), CStr(.Field("GRUnit.Code"))))
 						doShowMsg = False
 					End If
 				End If
@@ -257,7 +257,7 @@ Partial Public Class DocFunc
 					' Incoming rows are checked against the receiver store balance less the row's
 					' @OrigQ.
 					If System.Math.Abs(baseQuantity) > allowedQuantity - CDec(.Field("@OrigQ")) Then
-						Doc.StatusMsg(UIStrings.SStr(76, CStr(.Field("ReceiverStore.Code")), CStr(.Field("GRArticle.Code")), allowedQuantity - CDec(.Field("@OrigQ")), CStr(.Field("GRUnit.Code"))))
+						Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_InsufficientReceiverStore, CStr(.Field("ReceiverStore.Code")), CStr(.Field("GRArticle.Code")), allowedQuantity - CDec(.Field("@OrigQ")), CStr(.Field("GRUnit.Code"))))
 						doShowMsg = False
 					End If
 				End If
@@ -272,7 +272,7 @@ Partial Public Class DocFunc
 					' conditions. Example: 10 in stock, 2 original and 5 booked leave 7, so a
 					' quantity of 8 shows the message.
 					If baseQuantity > CDec(.Field("@StockRes")) + CDec(.Field("@OrigQ")) - CDec(.Field("@BQuantity")) Then
-						Doc.StatusMsg(UIStrings.SStr(120, CStr(.Field("SenderStore.Code")), CStr(.Field("GRArticle.Code")), CDec(.Field("@StockRes")) + CDec(.Field("@OrigQ")) - CDec(.Field("@BQuantity")), CStr(.Field("GRUnit.Code"))))
+						Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_QuantityIsBooked, CStr(.Field("SenderStore.Code")), CStr(.Field("GRArticle.Code")), CDec(.Field("@StockRes")) + CDec(.Field("@OrigQ")) - CDec(.Field("@BQuantity")), CStr(.Field("GRUnit.Code"))))
 						doShowMsg = False
 					End If
 				End If

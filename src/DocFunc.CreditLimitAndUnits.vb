@@ -90,15 +90,15 @@ Partial Public Class DocFunc
 
 					If vUnpostedAmount - vRSE.Field("Amount") > vCreditLimit Then
 						If pAskSave Then
-							If Doc.MsgBox(UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")) & vbCrLf & UIStrings.SStr(UIStrings.safStrings.str_SaveDocument), SAFTypeLibNET.SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFTypeLibNET.SAFMsgBoxResult.vbNo Then
+							If Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_CreditLimitExceeded, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")) & vbCrLf & UIStrings.SStr(UIStrings.safStrings.str_SaveDocument), SAFTypeLibNET.SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFTypeLibNET.SAFMsgBoxResult.vbNo Then
 								Return False
 							Else
 								' Saving past the limit is allowed but logged against the
 								' document.
-								_SAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.logChange, _docType, vDocData.Field("ID"), UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")) & vbCrLf, "", 0)
+								_SAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.logChange, _docType, vDocData.Field("ID"), UIStrings.SStr(UIStrings.safStrings.str_CreditLimitExceeded, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")) & vbCrLf, "", 0)
 							End If
 						Else
-							Doc.MsgBox(UIStrings.SStr(102, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
+							Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_CreditLimitExceeded, vPartnerCode, Format(vUnpostedAmount - vRSE.Field("Amount"), ".00"), Format(vCreditLimit, ".00")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 							Return False
 						End If
 
@@ -121,13 +121,13 @@ Partial Public Class DocFunc
 			'NT-2498 SAF DocFunc.CheckWholeNumber() upravena 2015608 - tisk Code ze za GRUnit.Code
 			If .Field("GRUnit.WholeNumber") Then
 				If .Field("Quantity") <> Int(.Field("Quantity")) Then
-					Doc.MsgBox(UIStrings.SStr(117, .Field("GRUnit.Code")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
+					Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_WholeNumberRequired, .Field("GRUnit.Code")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 				End If
 			' The default unit field name is turned into its GRUnit path, and BaseQuantity is
 			' checked against that unit.
 			ElseIf .Field(Replace(_defaultUnit, "IDGRUnit", "GRUnit", , , CompareMethod.Text) & ".WholeNumber") Then
 				If .Field("BaseQuantity") <> Int(.Field("BaseQuantity")) Then
-					Doc.MsgBox(UIStrings.SStr(117, .Field(Replace(_defaultUnit, "IDGRUnit", "GRUnit", , , CompareMethod.Text) & ".Code")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
+					Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_WholeNumberRequired, .Field(Replace(_defaultUnit, "IDGRUnit", "GRUnit", , , CompareMethod.Text) & ".Code")), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 				End If
 			End If
 		End With

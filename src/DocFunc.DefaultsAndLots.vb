@@ -183,7 +183,7 @@ Partial Public Class DocFunc
             ' quantity.
             rs = SAFServer.InitObject("SELECT TOP 1 A.ID FROM DRStockReserveRel A INNER JOIN DDStoreDRow B ON A.IDDDStoreDRow = B.ID WHERE A.Quantity < 0 AND B.IDDoc = " & CInt(DocData.Field("ID")), "", "", "", 1)
             If Not rs.EOF Then
-                Doc.MsgBox(SStr(safStrings.str_NegativeLotsExist), 0, "", Nothing)
+                Doc.MsgBox(SStr(safStrings.str_NegativeLotsExist), SAFMsgBoxStyle.vbOKOnly, "", Nothing)
                 Return False
             End If
 
@@ -195,7 +195,7 @@ Partial Public Class DocFunc
             ' current user does not stop the run.
             If Not CBool(_SAFConnect.Execute("Lock", params)) Then
                 If CInt(ParamsValue(params, "IDSAFUser")) <> _SAFConnect.UserID Then
-                    Doc.MsgBox(SStr(safStrings.str_LotsAreCurrentlyAdded), 0, "", Nothing)
+                    Doc.MsgBox(SStr(safStrings.str_LotsAreCurrentlyAdded), SAFMsgBoxStyle.vbOKOnly, "", Nothing)
                     Return False
                 End If
             End If
@@ -337,7 +337,7 @@ Partial Public Class DocFunc
 
         Return True
 errh:
-        Doc.MsgBox(SStr(safStrings.str_Error) & Err.Description, 0, "", Nothing)
+        Doc.MsgBox(SStr(safStrings.str_Error) & Err.Description, SAFMsgBoxStyle.vbOKOnly, "", Nothing)
         ' Errors while unlocking are ignored. The function then returns its default, False.
         On Error Resume Next
 

@@ -23,7 +23,7 @@ Partial Public Class DocFunc
 		With PercentParams
 			ServFunctions.SAFServFunctions.ParamsValue(PercentParams, UIStrings.SStr(UIStrings.safStrings.str_Percent)) = 0
 		End With
-		If Doc.InputBox(PercentParams, CType(1, SAFTypeLibNET.SAFMsgBoxStyle), UIStrings.SStr(UIStrings.safStrings.str_PricelistDiscount)) Then
+		If Doc.InputBox(PercentParams, SAFTypeLibNET.SAFMsgBoxStyle.vbOKCancel, UIStrings.SStr(UIStrings.safStrings.str_PricelistDiscount)) Then
 			percentLocaleStr = Convert.ToString(ServFunctions.SAFServFunctions.ParamsValue(PercentParams, UIStrings.SStr(UIStrings.safStrings.str_Percent)))
 			' Both "." and "," are mapped to the current culture's decimal separator, so "5.5" and
 			' "5,5" both parse as 5.5.
@@ -59,7 +59,7 @@ Partial Public Class DocFunc
 										If CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix)) Then
 											ncCurs = SAFServer.InitObject("SELECT PriceCut FROM GRPriceCatRel" & _
 											 " WHERE IDGRArticlePriceCat = " & CStr(CInt(.Field("GRArticle.IDGRArticlePriceCat"))) & _
-											 " AND IDGRCompanyPriceCat = " & CStr(CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix))), "", "", "", CType(3, SAFTypeLibNET.SAFRecordSetType))
+											 " AND IDGRCompanyPriceCat = " & CStr(CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix))), "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
 											' With no matching category pair, articlePriceCut
 											' stays 0 and the prices carry only the entered
 											' percentage.
@@ -101,7 +101,7 @@ Partial Public Class DocFunc
 								If CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix)) Then
 									ncCurs = SAFServer.InitObject("SELECT PriceCut FROM GRPriceCatRel" & _
 									 " WHERE IDGRArticlePriceCat = " & CStr(CInt(.Field("GRArticle.IDGRArticlePriceCat"))) & _
-									 " AND IDGRCompanyPriceCat = " & CStr(CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix))), "", "", "", CType(3, SAFTypeLibNET.SAFRecordSetType))
+									 " AND IDGRCompanyPriceCat = " & CStr(CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix))), "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
 									If Not ncCurs.EOF Then
 										prodTemp2 *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
 										prodTemp *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
@@ -155,11 +155,11 @@ Err:
 		If DDStoreInBrowse OrElse Doc.SelBookmarks.Count <= 1 Then
 			' only check 1 row on copy-pasted value change in non-DDStore rows
 			If CBool(DocData.Field("ISCertified")) Then
-				Doc.MsgBox(SAFServer.Translate("Err_ChangeCertifiedDoc", CType(2, SAFTypeLibNET.SAFLanguageEnum), UIStrings.gSAFLanguage), CType(0, SAFTypeLibNET.SAFMsgBoxStyle), "", Nothing)
+				Doc.MsgBox(SAFServer.Translate("Err_ChangeCertifiedDoc", SAFTypeLibNET.SAFLanguageEnum.saflangEnglish, UIStrings.gSAFLanguage), SAFTypeLibNET.SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 				GoTo Err
 			End If
 		End If
-		If Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsMsg), CType(4, SAFTypeLibNET.SAFMsgBoxStyle), "", Nothing) = CType(6, SAFTypeLibNET.SAFMsgBoxResult) Then
+		If Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsMsg), SAFTypeLibNET.SAFMsgBoxStyle.vbYesNo, "", Nothing) = SAFTypeLibNET.SAFMsgBoxResult.vbYes Then
 			Doc.StatusMsg(UIStrings.SStr(UIStrings.safStrings.str_ProductionCostsStatus))
 			If Not DDStoreInBrowse AndAlso Doc.SelBookmarks.Count > 1 Then
 				For Each r As Object In Doc.SelBookmarks

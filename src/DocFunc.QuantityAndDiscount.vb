@@ -65,7 +65,7 @@ ErrorHandler:
 					' Warns only and does not block the edit. For example, stock 10, base quantity
 					' 8 and minimum 5 give 2, which is below 5, so the warning shows.
 					If (CDec(.Field("@StockRes")) - CDec(.Field("BaseQuantity"))) < CDec(.Field("GRArticle.MnQuantity")) Then
-						Call Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.safMsgBeforeMovement, CStr(CDec(.Field("@StockRes")) - CDec(.Field("BaseQuantity"))), .Field("GRArticle.MnQuantity")), 0, "", Nothing)
+						Call Doc.MsgBox(UIStrings.SStr(UIStrings.safStrings.safMsgBeforeMovement, CStr(CDec(.Field("@StockRes")) - CDec(.Field("BaseQuantity"))), .Field("GRArticle.MnQuantity")), SAFMsgBoxStyle.vbOKOnly, "", Nothing)
 					End If
 				End If
 			End If

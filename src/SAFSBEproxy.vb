@@ -416,7 +416,7 @@ exi:
         RaiseEvent DoMsgBox2(Prompt, Buttons, Title, MsgBox, Params)
     End Function
     <ComVisible(True)>
-    Public Function InputBox(ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = 1, Optional Title As String = "") As Boolean
+    Public Function InputBox(ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.vbOKCancel, Optional Title As String = "") As Boolean
         ' The result stays False unless a handler sets it. Params is passed by reference so the
         ' handler can fill in the entered values.
         RaiseEvent DoInputBox(Params, Buttons, Title, InputBox)
