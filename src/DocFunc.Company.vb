@@ -150,28 +150,28 @@ EndFunc:
 
         With DocData
             If Not CInt(.Field("IDGRCompany")) = 0 Then
-                Dim komMessage As String = Trim(CStr(.Field("GRCompany.Message")))
-                If Not komMessage = "" Then
+                Dim companyMessage As String = Trim(CStr(.Field("GRCompany.Message")))
+                If Not companyMessage = "" Then
                     If _checkCompanyMessage Then
                         ' "@$$" blocks every document type, while "@$" blocks all but SDOrder. The
                         ' check runs only when _checkCompanyMessage is set, but the prefix is
                         ' stripped regardless.
-                        If (_docType <> "SDOrder" AndAlso Left(komMessage, 2) = "@$") _
-                           OrElse Left(komMessage, 3) = "@$$" Then
+                        If (_docType <> "SDOrder" AndAlso Left(companyMessage, 2) = "@$") _
+                           OrElse Left(companyMessage, 3) = "@$$" Then
                             ret = False
                         End If
                     End If
 
                     ' "@$$" must be tested before "@$" because it also starts with "@$". A message
                     ' that is only the prefix, with no text after it, is shown unchanged.
-                    If Left(komMessage, 3) = "@$$" AndAlso Len(komMessage) > 3 Then
-                        komMessage = Mid(komMessage, 4)
-                    ElseIf Left(komMessage, 2) = "@$" AndAlso Len(komMessage) > 2 Then
-                        komMessage = Mid(komMessage, 3)
+                    If Left(companyMessage, 3) = "@$$" AndAlso Len(companyMessage) > 3 Then
+                        companyMessage = Mid(companyMessage, 4)
+                    ElseIf Left(companyMessage, 2) = "@$" AndAlso Len(companyMessage) > 2 Then
+                        companyMessage = Mid(companyMessage, 3)
                     End If
 
                     If _showCompanyMessage Then
-                        Doc.MsgBox(komMessage, MsgBoxStyle.Information)
+                        Doc.MsgBox(companyMessage, MsgBoxStyle.Information)
                     End If
                 End If
 
@@ -223,12 +223,12 @@ EndFunc:
                 End If
 
                 'jako kontaktni osobu nastavime defaultni osobu, pokd ni neexistuje, tak tu ktera je k uptvzujiá taxi
-                Dim oCoTaxC As ISAFObject = SAFServer.InitObject("SELECT ID FROM GRCompContPerson WHERE IsDefault <> 0 AND IDGRCompany = " & CStr(CInt(.Field("IDGRCompany"))), "", "", "")
-                If oCoTaxC.EOF Then
-                    oCoTaxC = SAFServer.InitObject("SELECT ID FROM GRCompContPerson WHERE ShowInReport <> 0 AND IDGRCompany = " & CStr(CInt(.Field("IDGRCompany"))), "", "", "")
+                Dim contactPersonRS As ISAFObject = SAFServer.InitObject("SELECT ID FROM GRCompContPerson WHERE IsDefault <> 0 AND IDGRCompany = " & CStr(CInt(.Field("IDGRCompany"))), "", "", "")
+                If contactPersonRS.EOF Then
+                    contactPersonRS = SAFServer.InitObject("SELECT ID FROM GRCompContPerson WHERE ShowInReport <> 0 AND IDGRCompany = " & CStr(CInt(.Field("IDGRCompany"))), "", "", "")
                 End If
-                If Not oCoTaxC.EOF Then
-                    .Field("IDGRCompContPerson") = oCoTaxC.Field("ID")
+                If Not contactPersonRS.EOF Then
+                    .Field("IDGRCompContPerson") = contactPersonRS.Field("ID")
                 Else
                     .Field("IDGRCompContPerson") = 0
                 End If

@@ -21,7 +21,7 @@ Partial Public Class DocFunc
 		Dim stockBalance As Decimal
 		Dim dealState As String
 		Dim amount As Decimal
-		Dim rowOB0 As ISAFObject
+		Dim costRS As ISAFObject
 		Dim cost As Decimal
 		Dim costRef As Decimal
 		Dim costCount As Integer
@@ -67,17 +67,17 @@ Partial Public Class DocFunc
 			' never uses it.
 			If rc AndAlso (baseQuantity >= stockBalance) AndAlso (baseQuantity <> 0) AndAlso (dealState <> "P") AndAlso ((pIDDRStore = 0) OrElse (CStr(.Field("ArticleType")) <> "P")) Then
 				SQLSelect = "SELECT IsNull(Sum(AmountBase), 0) AS Cost, IsNull(Sum(AmountRef), 0) AS CostRef FROM DCurBalanceStore WHERE IDGRArticle = " & idArticle & If(pIDDRStore = 0, "", " AND IDDRStore = " & pIDDRStore)
-				rowOB0 = SAFServer.InitObject(SQLSelect, "", "", "", SAFRecordSetType.safRecordSet)
-				If Not rowOB0.EOF Then
-					cost = CRound(rowOB0.Field("Cost"), 2)
-					costRef = CRound(rowOB0.Field("CostRef"), 2)
+				costRS = SAFServer.InitObject(SQLSelect, "", "", "", SAFRecordSetType.safRecordSet)
+				If Not costRS.EOF Then
+					cost = CRound(costRS.Field("Cost"), 2)
+					costRef = CRound(costRS.Field("CostRef"), 2)
 				End If
 				' Adds the cost already stored on this row. A zero article or store drops that
 				' filter.
-				rowOB0 = SAFServer.InitObject("SELECT " & _costFieldName & ", " & _costFieldName & "Ref FROM " & _rowOB.SafType & " WHERE ID = " & CInt(.Field("ID")) & If(idArticle = 0, "", " AND IDGRArticle = " & idArticle) & If(pIDDRStore = 0, "", " AND IDSenderStore = " & pIDDRStore), "", "", "", CType(3, SAFRecordSetType))
-				If Not rowOB0.EOF Then
-					cost = cost + CDec(rowOB0.Field(_costFieldName))
-					costRef = costRef + CDec(rowOB0.Field(_costFieldName & "Ref"))
+				costRS = SAFServer.InitObject("SELECT " & _costFieldName & ", " & _costFieldName & "Ref FROM " & _rowOB.SafType & " WHERE ID = " & CInt(.Field("ID")) & If(idArticle = 0, "", " AND IDGRArticle = " & idArticle) & If(pIDDRStore = 0, "", " AND IDSenderStore = " & pIDDRStore), "", "", "", CType(3, SAFRecordSetType))
+				If Not costRS.EOF Then
+					cost = cost + CDec(costRS.Field(_costFieldName))
+					costRef = costRef + CDec(costRS.Field(_costFieldName & "Ref"))
 				End If
 			Else
 				articleType = CStr(.Field("ArticleType"))
@@ -107,9 +107,9 @@ Partial Public Class DocFunc
 					' Negative quantity with no stock takes the unit cost of the latest non-zero
 					' row, e.g. 40 / 8 = 5 per unit.
 					If baseQuantity < 0 AndAlso stockBalance = 0 Then
-						rowOB0 = SAFServer.InitObject("SELECT TOP 1 Cost, BaseQuantity FROM DDStoreDRow WHERE IDGRArticle = " & idArticle & " AND IDSenderStore = " & pIDDRStore & " AND BaseQuantity <> 0 AND Cost <> 0 ORDER BY DocDate DESC", "", "", "", SAFRecordSetType.safForwardOnly)
-						If Not rowOB0.EOF Then
-							cost = CDec(rowOB0.Field("Cost")) / CDec(rowOB0.Field("BaseQuantity"))
+						costRS = SAFServer.InitObject("SELECT TOP 1 Cost, BaseQuantity FROM DDStoreDRow WHERE IDGRArticle = " & idArticle & " AND IDSenderStore = " & pIDDRStore & " AND BaseQuantity <> 0 AND Cost <> 0 ORDER BY DocDate DESC", "", "", "", SAFRecordSetType.safForwardOnly)
+						If Not costRS.EOF Then
+							cost = CDec(costRS.Field("Cost")) / CDec(costRS.Field("BaseQuantity"))
 						End If
 					Else
 						cost = CDec(SAFServFunctions.CountCost(_SAFConnect, idArticle, pIDDRStore, CInt(.Field("ID")), False, articleType, costCount))
@@ -140,7 +140,7 @@ Partial Public Class DocFunc
 		Dim IDPriceList As Integer
 		Dim IDPriceListCurrency0 As Integer
 		Dim rowOB As ISAFObject
-		Dim rowOB1 As ISAFObject
+		Dim priceListRS As ISAFObject
 		Dim unitRelation As Decimal
 		Dim complement As Boolean
 
@@ -199,11 +199,11 @@ Partial Public Class DocFunc
 						' list's currency for this one call and then restored. A missing or zero
 						' currency means the base currency.
 						IDPriceListCurrency0 = _IDPriceListCurrency
-						rowOB1 = SAFServer.InitObject("SELECT IDGRCurrency FROM GRPriceList WHERE ID = " & CInt(rowOB.Field("IDGRPriceList")), "", "", "", SAFRecordSetType.safForwardOnly)
+						priceListRS = SAFServer.InitObject("SELECT IDGRCurrency FROM GRPriceList WHERE ID = " & CInt(rowOB.Field("IDGRPriceList")), "", "", "", SAFRecordSetType.safForwardOnly)
 						_IDPriceListCurrency = _baseCurrencyID
-						If Not rowOB1.EOF Then
-							If CInt(rowOB1.Field("IDGRCurrency")) <> 0 Then
-								_IDPriceListCurrency = CInt(rowOB1.Field("IDGRCurrency"))
+						If Not priceListRS.EOF Then
+							If CInt(priceListRS.Field("IDGRCurrency")) <> 0 Then
+								_IDPriceListCurrency = CInt(priceListRS.Field("IDGRCurrency"))
 							End If
 						End If
 						' Example: price 10 in units where the relation is 3, and BaseQuantity 6,

@@ -342,7 +342,7 @@ NoCare_:
     End Function
 
     Public Function FillCost() As Boolean
-        Dim lDraOb As ISAFObject
+        Dim lCompRowsOB As ISAFObject
         Dim lCurPrice, lPriceMinus, lPriceMinusRef As Decimal
 
         FuncIn("FillCost")
@@ -359,8 +359,8 @@ NoCare_:
                             Case "C", "D", "A", "P"
                                 lCurPrice = 0
                                 lPriceMinus = 0
-                                lDraOb = Doc.CachedRows(_rowName, "Next")
-                                With lDraOb
+                                lCompRowsOB = Doc.CachedRows(_rowName, "Next")
+                                With lCompRowsOB
                                     .FirstRec()
                                     ' An empty child cache is freed rather than kept.
                                     If .EOF Then

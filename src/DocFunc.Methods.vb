@@ -11,12 +11,12 @@ Partial Public Class DocFunc
 		If _rowOB.EOF Then Exit Function
 
 
-		Dim prodTemp, prodTemp2, priceCut, articlePriceCut As Decimal
+		Dim newGrossUnitPrice, newUnitPrice, priceCut, articlePriceCut As Decimal
 		Dim ncCurs As ISAFObject
 		Dim PercentList As Decimal
 		Dim percentLocaleStr As String
 		Dim j As Integer
-		Dim priceBup As Object
+		Dim rowBookmark As Object
 
 		Dim PercentParams As SAFParamsTypeLib.ISAFParams
 		PercentParams = SAFServer.newISAFParams()
@@ -31,7 +31,7 @@ Partial Public Class DocFunc
 			percentLocaleStr = Replace(percentLocaleStr, ",", NumberFormatInfo.CurrentInfo.NumberDecimalSeparator)
 			PercentList = CDec(percentLocaleStr)
 			' The row position is restored at the end, because the loop moves the bookmark.
-			priceBup = _rowOB.Bookmark
+			rowBookmark = _rowOB.Bookmark
 			' With no selection, j starts at -1, so the loop runs once on the current row without
 			' moving the bookmark. Otherwise it visits each selected bookmark.
 			If Doc.SelBookmarks.Count = 0 Then j = -1
@@ -46,8 +46,8 @@ Partial Public Class DocFunc
 						With Doc.CachedRows(_rowName, "Next")
 							.FirstRec()
 							Do Until .EOF
-								prodTemp2 = CDec(.Field(_unitPriceField)) * (1 + PercentList / 100)
-								prodTemp = CDec(.Field("@BrutoUnitPrice")) * (1 + PercentList / 100)
+								newUnitPrice = CDec(.Field(_unitPriceField)) * (1 + PercentList / 100)
+								newGrossUnitPrice = CDec(.Field("@BrutoUnitPrice")) * (1 + PercentList / 100)
 								priceCut = PercentList
 								articlePriceCut = 0
 								' The category price cut is skipped only when both
@@ -64,8 +64,8 @@ Partial Public Class DocFunc
 											' stays 0 and the prices carry only the entered
 											' percentage.
 											If Not ncCurs.EOF Then
-												prodTemp2 *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
-												prodTemp *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
+												newUnitPrice *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
+												newGrossUnitPrice *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
 												articlePriceCut = CDec(ncCurs.Field("PriceCut"))
 											End If
 										End If
@@ -74,16 +74,16 @@ Partial Public Class DocFunc
 								' Stores the combined effect of both percentages. For example, 10
 								' and 5 give 1.10 * 1.05 * 100 - 100 = 15.5.
 								.Field(_discountPercentField) = (1 + priceCut / 100) * (1 + articlePriceCut / 100) * 100 - 100
-								.Field(_priceField) = CRound(prodTemp2, GetUnitPriceAccuracy())
+								.Field(_priceField) = CRound(newUnitPrice, GetUnitPriceAccuracy())
 								' With rounded prices, the amounts are computed from the rounded
 								' unit prices, so amount equals quantity times the displayed
 								' price.
 								If _isRoundedPrice Then
-									prodTemp2 = CDec(.Field(_priceField))
-									prodTemp = CRound(prodTemp, GetUnitPriceAccuracy())
+									newUnitPrice = CDec(.Field(_priceField))
+									newGrossUnitPrice = CRound(newGrossUnitPrice, GetUnitPriceAccuracy())
 								End If
-								.Field("Amount") = CRound(CDec(.Field("BaseQuantity")) * prodTemp2, 2)
-								.Field(_grossAmountField) = CRound(CDec(.Field("BaseQuantity")) * prodTemp, 2)
+								.Field("Amount") = CRound(CDec(.Field("BaseQuantity")) * newUnitPrice, 2)
+								.Field(_grossAmountField) = CRound(CDec(.Field("BaseQuantity")) * newGrossUnitPrice, 2)
 								If _useIntrastat Then
 									.Field("StatAmount") = .Field("Amount")
 								End If
@@ -92,8 +92,8 @@ Partial Public Class DocFunc
 						End With
 					Else
 						' a beszurt recordra
-						prodTemp2 = CDec(.Field(_unitPriceField)) * (1 + PercentList / 100)
-						prodTemp = CDec(.Field("@BrutoUnitPrice")) * (1 + PercentList / 100)
+						newUnitPrice = CDec(.Field(_unitPriceField)) * (1 + PercentList / 100)
+						newGrossUnitPrice = CDec(.Field("@BrutoUnitPrice")) * (1 + PercentList / 100)
 						priceCut = PercentList
 						articlePriceCut = 0
 						If Not _withoutPriceCut OrElse Not _quantityDiscount Then   'GPArticle-based PriceCut
@@ -103,21 +103,21 @@ Partial Public Class DocFunc
 									 " WHERE IDGRArticlePriceCat = " & CStr(CInt(.Field("GRArticle.IDGRArticlePriceCat"))) & _
 									 " AND IDGRCompanyPriceCat = " & CStr(CInt(DocData.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix))), "", "", "", SAFTypeLibNET.SAFRecordSetType.safSnapshot)
 									If Not ncCurs.EOF Then
-										prodTemp2 *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
-										prodTemp *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
+										newUnitPrice *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
+										newGrossUnitPrice *= (1 + CDec(ncCurs.Field("PriceCut")) / 100)
 										articlePriceCut = CDec(ncCurs.Field("PriceCut"))
 									End If
 								End If
 							End If
 						End If
 						.Field(_discountPercentField) = (1 + priceCut / 100) * (1 + articlePriceCut / 100) * 100 - 100
-						.Field(_priceField) = CRound(prodTemp2, GetUnitPriceAccuracy())
+						.Field(_priceField) = CRound(newUnitPrice, GetUnitPriceAccuracy())
 						If _isRoundedPrice Then
-							prodTemp2 = CDec(.Field(_priceField))
-							prodTemp = CRound(prodTemp, GetUnitPriceAccuracy())
+							newUnitPrice = CDec(.Field(_priceField))
+							newGrossUnitPrice = CRound(newGrossUnitPrice, GetUnitPriceAccuracy())
 						End If
-						.Field("Amount") = CRound(CDec(.Field("BaseQuantity")) * prodTemp2, 2)
-						.Field(_grossAmountField) = CRound(CDec(.Field("BaseQuantity")) * prodTemp, 2)
+						.Field("Amount") = CRound(CDec(.Field("BaseQuantity")) * newUnitPrice, 2)
+						.Field(_grossAmountField) = CRound(CDec(.Field("BaseQuantity")) * newGrossUnitPrice, 2)
 						If _useIntrastat Then
 							.Field("StatAmount") = .Field("Amount")
 						End If
@@ -132,7 +132,7 @@ Partial Public Class DocFunc
 				End If
 				VAmount()
 			Next
-			_rowOB.Bookmark = priceBup
+			_rowOB.Bookmark = rowBookmark
 			Doc.RefreshBrowser(_rowName & ".Amount")
 		Else
 			Exit Function

@@ -60,7 +60,7 @@ Partial Public Class DocFunc
         Dim O As ISAFObject
         Dim cQuantity As Decimal
 
-        Dim doMsg1 As Boolean
+        Dim lotMessagesCanceled As Boolean
 
 
         StockResList = ""
@@ -276,16 +276,16 @@ Partial Public Class DocFunc
                                         ' against 10 available (cQuantity 2) is shown as 10
                                         ' against 8.
                                         If _isOutGo OrElse _docType = "DDMovement" Then
-                                            ' Once the user presses Cancel, doMsg1 stops further
+                                            ' Once the user presses Cancel, lotMessagesCanceled stops further
                                             ' messages, but every shortage still sets bResult to
                                             ' False.
-                                            If doMsg1 = False Then : If Doc.MsgBox(SStr(str_NoReserveForLot, .Field("ArticleCode"), .Field("SerialNo"), .Field("StoreCode"), DeltaStockReserveList(StockResKey), .Field("Q")), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
-                                                    doMsg1 = True
+                                            If lotMessagesCanceled = False Then : If Doc.MsgBox(SStr(str_NoReserveForLot, .Field("ArticleCode"), .Field("SerialNo"), .Field("StoreCode"), DeltaStockReserveList(StockResKey), .Field("Q")), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
+                                                    lotMessagesCanceled = True
                                                 End If : End If
                                         Else
                                             cQuantity = DeltaStockReserveList(StockResKey) - .Field("Q")
-                                            If doMsg1 = False Then : If Doc.MsgBox(SStr(str_NoReserveForLot, .Field("ArticleCode"), .Field("SerialNo"), .Field("StoreCode"), DeltaStockReserveList(StockResKey) - cQuantity, .Field("Q") - cQuantity), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
-                                                    doMsg1 = True
+                                            If lotMessagesCanceled = False Then : If Doc.MsgBox(SStr(str_NoReserveForLot, .Field("ArticleCode"), .Field("SerialNo"), .Field("StoreCode"), DeltaStockReserveList(StockResKey) - cQuantity, .Field("Q") - cQuantity), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
+                                                    lotMessagesCanceled = True
                                                 End If : End If
                                         End If
                                         bResult = False
@@ -309,10 +309,10 @@ Partial Public Class DocFunc
                                         "SELECT DR.SerialNo, A.Code AS ArticleCode, B.Code AS StoreCode FROM DRStockReserve DR, GRArticle A, DRStore B WHERE DR.ID = " & Mid(s0, InStr(s0, "_") + 1) & " AND B.ID = " & Left(s0, InStr(s0, "_") - 1) & " AND DR.IDGRArticle = A.ID", "", "", "", SAFRecordSetType.safForwardOnly)
 
                                     With O
-                                        If doMsg1 = False Then
+                                        If lotMessagesCanceled = False Then
                                             If Not .EOF Then
                                                 If Doc.MsgBox(SStr(str_NoReserveForLot, .Field("ArticleCode"), .Field("SerialNo"), .Field("StoreCode"), DeltaStockReserveList(s0), 0), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
-                                                    doMsg1 = True
+                                                    lotMessagesCanceled = True
                                                 End If
                                             Else
                                                 ' If lot and store cannot be read back and the lot
@@ -321,7 +321,7 @@ Partial Public Class DocFunc
                                                 ' but bResult still turns False.
                                                 If Mid(s0, InStr(s0, "_") + 1) = "0" Then
                                                     If Doc.MsgBox(SStr(str_NegativeLot), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
-                                                        doMsg1 = True
+                                                        lotMessagesCanceled = True
                                                     End If
                                                 End If
                                             End If
@@ -346,7 +346,7 @@ NoResInVirEntry:
         If FromEEKStartDate AndAlso _findStockRes Then
 
             ' Reset so quantity-on-hand messages show even if the user cancelled the lot messages.
-            doMsg1 = False
+            lotMessagesCanceled = False
 
             Doc.StatusMsg(SStr(str_QuantityOnHand))
 
@@ -575,10 +575,10 @@ NextBalance:
                                                                 ' see them.
                                                                 .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrHidden) = False
 
-                                                                If Not doMsg1 AndAlso StockRes(j, 6) = "0" Then
+                                                                If Not lotMessagesCanceled AndAlso StockRes(j, 6) = "0" Then
                                                                     StockRes(j, 6) = "1"
                                                                     If Doc.MsgBox(SStr(str_NoQuantityOnHandLot, ArticleCode, StockRes(j, 2), StockRes(j, 3), StockRes(j, 4), StockRes(j, 5)), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
-                                                                        doMsg1 = True
+                                                                        lotMessagesCanceled = True
                                                                     End If
                                                                 End If
 
@@ -605,10 +605,10 @@ NextBalance:
 
                                                 .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safAttrHidden) = False
 
-                                                If Not doMsg1 AndAlso StockRes(j, 6) = "0" Then
+                                                If Not lotMessagesCanceled AndAlso StockRes(j, 6) = "0" Then
                                                     StockRes(j, 6) = "1"
                                                     If Doc.MsgBox(SStr(str_NoQuantityOnHand, StockRes(j, 3), StockRes(j, 2), StockRes(j, 4), StockRes(j, 5)), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
-                                                        doMsg1 = True
+                                                        lotMessagesCanceled = True
                                                     End If
                                                 End If
 
@@ -625,16 +625,16 @@ NextBalance:
                             Loop
                         End With
 
-                        If Not doMsg1 AndAlso Not bInconsistentReserve Then
+                        If Not lotMessagesCanceled AndAlso Not bInconsistentReserve Then
                             bInconsistentReserve = True
                             GoTo NextBalance
                         End If
 
                         ' Shortages that matched no row in the document are listed one by one;
-                        ' Cancel stops the list. doMsg1 is set first, which also skips the
+                        ' Cancel stops the list. lotMessagesCanceled is set first, which also skips the
                         ' booked-stock check below.
-                        If Not doMsg1 Then
-                            doMsg1 = True
+                        If Not lotMessagesCanceled Then
+                            lotMessagesCanceled = True
                             For j = 0 To UBound(StockRes, 1) : If StockRes(j, 6) = "0" Then
                                     If Doc.MsgBox(SStr(str_NoQuantityOnHand, StockRes(j, 3), StockRes(j, 2), StockRes(j, 4), StockRes(j, 5)), MsgBoxStyle.OkCancel, "", Nothing) = MsgBoxResult.Cancel Then
                                         Exit For
@@ -660,7 +660,7 @@ EndStockResCheck:
 
         ' Runs only if nothing failed so far, the user did not cancel, and the document is not a
         ' pre-reservation.
-        If bResult AndAlso _checkStockReserve AndAlso Not doMsg1 AndAlso DocData.Field("DealState") <> "P" Then
+        If bResult AndAlso _checkStockReserve AndAlso Not lotMessagesCanceled AndAlso DocData.Field("DealState") <> "P" Then
 
             Doc.StatusMsg(SStr(str_QuantityOnHand))
 

@@ -50,48 +50,48 @@ Partial Public Class DocFunc
             End If
 AFTER:
 
-            Dim rrrr As ISAFObject
+            Dim reserveRows As ISAFObject
             ' Order rows only total the quantities of all their reservation rows into
             ' ShippedQuantity. The serial fields and Quantity are left alone.
             If _rowName = "SDOrderRow" Then
-                rrrr = Doc.CachedRows("", DR)
-                rrrr.FirstRec()
+                reserveRows = Doc.CachedRows("", DR)
+                reserveRows.FirstRec()
 
-                Do Until rrrr.EOF
-                    If Not CBool(rrrr.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
-                        vResult = vResult + CDec(rrrr.Field("Quantity"))
-                        sResult = sResult + CDec(rrrr.Field("AltQuantity"))
+                Do Until reserveRows.EOF
+                    If Not CBool(reserveRows.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
+                        vResult = vResult + CDec(reserveRows.Field("Quantity"))
+                        sResult = sResult + CDec(reserveRows.Field("AltQuantity"))
                     End If
-                    rrrr.NextRec()
+                    reserveRows.NextRec()
                 Loop
-                rrrr = Nothing
+                reserveRows = Nothing
 
                 .Field("ShippedQuantity") = vResult
             Else
-                rrrr = Doc.CachedRows(_rowName, DR)
-                rrrr.FirstRec()
+                reserveRows = Doc.CachedRows(_rowName, DR)
+                reserveRows.FirstRec()
 
-                Do Until rrrr.EOF
+                Do Until reserveRows.EOF
                     ' Relation rows with Quantity and AltQuantity both 0 are deleted here, so they
                     ' never count toward Counter or the totals.
-                    If DR = "DRStockReserveRel" AndAlso CDec(rrrr.Field("Quantity")) = 0 AndAlso CDec(rrrr.Field("AltQuantity")) = 0 Then
-                        rrrr.Delete()
+                    If DR = "DRStockReserveRel" AndAlso CDec(reserveRows.Field("Quantity")) = 0 AndAlso CDec(reserveRows.Field("AltQuantity")) = 0 Then
+                        reserveRows.Delete()
                         Continue Do
                     End If
 
-                    If Not CBool(rrrr.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
+                    If Not CBool(reserveRows.Attributes(ISAFObjectAttributeEnum.safAttrDeleted)) Then
                         Counter += 1
 
-                        vResult = vResult + CDec(rrrr.Field("Quantity"))
-                        sResult = sResult + CDec(rrrr.Field("AltQuantity"))
+                        vResult = vResult + CDec(reserveRows.Field("Quantity"))
+                        sResult = sResult + CDec(reserveRows.Field("AltQuantity"))
 
                         If _docType = "PDReceiptD" OrElse (_docType = "DDProduction" AndAlso (_rowName <> "Next" OrElse Not _useNextRows) AndAlso Doc.Cell.xExpr <> "IDDRStockReserveRel") OrElse _docType = "DDStoreDRow" Then
                             ' Each lot row is kept on the same article as the document row.
-                            rrrr.Field(_articleIDName) = _rowOB.Field(_articleIDName)
+                            reserveRows.Field(_articleIDName) = _rowOB.Field(_articleIDName)
 
                             ' A missing serial number warns and returns False, but the row still
                             ' counts in the totals and the loop goes on.
-                            If DR = "DRStockReserve" AndAlso Trim(CStr(rrrr.Field("SerialNo"))) = "" Then
+                            If DR = "DRStockReserve" AndAlso Trim(CStr(reserveRows.Field("SerialNo"))) = "" Then
                                 Doc.StatusMsg(SStr(safStrings.str_SerialNoNeeded))
 
                                 VSeries = False
@@ -100,19 +100,19 @@ AFTER:
 
                         If Doc.Cell.xExpr <> "IDDRStockReserveRel" OrElse _useDRStockReserveRel Then
                             If _useDRStockReserve Then
-                                vSeriesInUseName = CStr(rrrr.Field("SerialNo"))
-                                vStockReserveName = CStr(rrrr.Field("Name"))
+                                vSeriesInUseName = CStr(reserveRows.Field("SerialNo"))
+                                vStockReserveName = CStr(reserveRows.Field("Name"))
                             Else
-                                vSeriesInUseName = CStr(rrrr.Field("IDDRStockReserve"))
+                                vSeriesInUseName = CStr(reserveRows.Field("IDDRStockReserve"))
                             End If
                         ElseIf _rowName = "Next" AndAlso DR = "DRStockReserveRel" AndAlso _useDRStockReserve Then
-                            vSeriesInUseName = CStr(rrrr.Field("IDDRStockReserve"))
+                            vSeriesInUseName = CStr(reserveRows.Field("IDDRStockReserve"))
                         End If
                     End If
-                    rrrr.NextRec()
+                    reserveRows.NextRec()
                 Loop
-                rrrr.FirstRec()
-                rrrr = Nothing
+                reserveRows.FirstRec()
+                reserveRows = Nothing
 
                 ' Serial fields are filled only when exactly one live reservation row exists, so
                 ' vSeriesInUseName holds that row's value. With zero or several rows, all the

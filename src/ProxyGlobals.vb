@@ -9,11 +9,11 @@ Friend Module ProxyGlobals
     ''' </summary>
     Function ML(ByVal Txt As String, Optional Tabs As Integer = Nothing) As String
         Dim cnt As Integer
-        Dim T2 As String = ""
+        Dim indent As String = ""
         For cnt = 1 To Tabs
-            T2 = T2 & vbTab
+            indent = indent & vbTab
         Next
-        ML = T2 & Txt & vbCrLf
+        ML = indent & Txt & vbCrLf
     End Function
 
     ''' <summary>

@@ -243,7 +243,7 @@ write2:
     Public ReadOnly Property ValueLists(FieldName As String) As ValueTexts
         Get
             On Error GoTo exi
-            Dim tt As ValueTexts = Nothing
+            Dim valueList As ValueTexts = Nothing
             If Len(FieldName) = 0 Then
                 Exit Property
             End If
@@ -252,16 +252,16 @@ write2:
             End If
             On Error Resume Next
             If mValueLists.ContainsKey(FieldName) Then
-                tt = mValueLists.Item(FieldName)
+                valueList = mValueLists.Item(FieldName)
             End If
             On Error GoTo exi
-            If tt Is Nothing Then
+            If valueList Is Nothing Then
 
-                tt = New ValueTexts
-                tt.Name = FieldName
-                mValueLists.Add(FieldName, tt)
+                valueList = New ValueTexts
+                valueList.Name = FieldName
+                mValueLists.Add(FieldName, valueList)
             End If
-            Return tt
+            Return valueList
 exi:
         End Get
     End Property

@@ -64,9 +64,9 @@ Imports Mellaria.SAF.VB6Helper
     ''' </summary>
     Public Overloads Property sCaption() As String
         Get
-            Dim text1 As String  '' pentru caption
+            Dim captionText As String  '' pentru caption
             Dim res As String = ""
-            text1 = mCaption
+            captionText = mCaption
             If Me.LangID <> 0 And Me.mVTexts IsNot Nothing Then
                 If Me.mVTexts.Exists("_" & Me.LangID) Then
                     res = Me.mVTexts.Item("_" & Me.LangID).Item(0)
@@ -77,10 +77,10 @@ Imports Mellaria.SAF.VB6Helper
                     End If
                 End If
                 If res <> "" Then
-                    text1 = res
+                    captionText = res
                 End If
             End If
-            Return text1
+            Return captionText
         End Get
         Set(value As String)
             ' With a language set, the first value becomes the base caption and later values go
