@@ -310,7 +310,7 @@ EndFunc:
 
                         If Not CInt(.Field("GRCompany.IDGRCompanyPriceCat" & _priceListSuffix)) = 0 Then
 
-                            oCompPrCat = CType(CType(.Field("GRCompany"), ISAFObject).Field("GRCompanyPriceCat" & _priceListSuffix), ISAFObject)
+                            oCompPrCat = CType(.Field("GRCompany"), ISAFObject).Field("GRCompanyPriceCat" & _priceListSuffix)
 
                             ' This reads the price category of the company stored with the saved
                             ' document, not the one now in the field. If no saved row exists, as

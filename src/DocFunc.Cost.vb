@@ -28,7 +28,7 @@ Partial Public Class DocFunc
 		Dim unitRelation As Decimal
 		Dim SQLSelect As String
 		If Not cc Then
-			rc = _SAFConnect.GetOption(0, "CostCounting", "RunningCost", CInt(0), False)
+			rc = _SAFConnect.GetOption(0, "CostCounting", "RunningCost", 0, False)
 		End If
 		With pRowOB
 			idArticle = CInt(.Field(_articleIDName))
@@ -156,7 +156,7 @@ Partial Public Class DocFunc
 
 		' Price lists are used only with CostByStore on and a known store. Otherwise the stock
 		' cost is used.
-		If CBool(_SAFConnect.GetOption(0, "CostCounting", "CostByStore", CInt(0), False)) AndAlso (pIDDRStore <> 0) Then
+		If CBool(_SAFConnect.GetOption(0, "CostCounting", "CostByStore", 0, False)) AndAlso (pIDDRStore <> 0) Then
 			If _docType = "DDProduction" Then
 				If CStr(_rowOB.Field(_compTypeName)) <> "R" Then
 					complement = True
@@ -264,7 +264,7 @@ Partial Public Class DocFunc
 			End If
 			
 			If doShowMsg AndAlso _useBookings Then
-				If _findBookedQuantity AndAlso (baseQuantity > 0) AndAlso (CInt(.Field("IDSenderStore")) <> 0) AndAlso (CInt(_SAFConnect.GetUserOption(_SAFConnect.UserID, "SDConsignmD", "AllowBookedQuantitySale", CInt(0), False)) = 0) Then
+				If _findBookedQuantity AndAlso (baseQuantity > 0) AndAlso (CInt(.Field("IDSenderStore")) <> 0) AndAlso (CInt(_SAFConnect.GetUserOption(_SAFConnect.UserID, "SDConsignmD", "AllowBookedQuantitySale", 0, False)) = 0) Then
 					If (.Field("@BQuantity") Is Nothing) Then
 						FillBookedBalance(pRowOB)
 					End If

@@ -74,7 +74,7 @@ Partial Public Class DocFunc
             '22
             fileRows.Field("SAFFile.FilePath") = CStr(fn)
             '23
-            fileRows.Field("SAFFile.FileData") = CType(fd, Object)
+            fileRows.Field("SAFFile.FileData") = fd
             '24
             fileRows.Update()
             '25

@@ -233,7 +233,7 @@ Partial Public Class DocFunc
                             ' Stays Nothing when the partner has no price category. In that case
                             ' the category fallbacks for price list, cut and payment term are
                             ' skipped.
-                            priceCatS = CType(CType(.Field("Partner"), Mellaria.SAF.SAFTypeLibNET.ISAFObject).Field("GRCompanyPriceCat" & _priceListSuffix), Mellaria.SAF.SAFTypeLibNET.ISAFObject)
+                            priceCatS = CType(.Field("Partner"), ISAFObject).Field("GRCompanyPriceCat" & _priceListSuffix)
                             ' Compares against the category of the partner saved for this
                             ' document. With no saved row, e.g. a new document, the category
                             ' counts as changed.

@@ -216,7 +216,7 @@ LoopEnd:
         vPrevIDPriceList = vIDPriceList
         ' Replaces the list with the first one in its IDFirst chain that is valid on the document
         ' date. A change restarts the row search, and 0 means no list in the chain is valid.
-        vIDPriceList = CheckPriceListDate(CType(vDocDate, Date), vIDPriceList)
+        vIDPriceList = CheckPriceListDate(vDocDate, vIDPriceList)
         If vPrevIDPriceList <> vIDPriceList AndAlso vIDPriceList <> 0 Then
             GoTo FindRel
         End If
