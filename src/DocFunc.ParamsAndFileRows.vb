@@ -112,305 +112,174 @@ Partial Public Class DocFunc
       Dim mOb As ISAFObject
       Dim mBkm As Object
 
-      Dim mstep As Integer = 1
-
       If (Not p Is Nothing) AndAlso p.Exists("NoData") Then
-         mstep = 2
          mOnlyStructure = ParamsValue(p, "NoData")
-         mstep = 3
       End If
 
-      mstep = 4
-
       Try
-         mstep = 5
          mNumFiles = 0
 
-         mstep = 6
          ' SAFFile
          If DocData.Fields.Exists("IDSAFFile") Then
-            mstep = 7
             aFileInfo = New FileInfo
-            mstep = 8
             mFileName = Convert.ToString(DocData.Field("SAFFile.FileName"))
-            mstep = 9
             If Not mOnlyStructure Then
-               mstep = 10
                mFileData = TryCast(DocData.Field("SAFFile.FileData"), Byte())
-               mstep = 11
             End If
-            mstep = 12
             ' Empty or missing bytes fall through to the ID branch, where FileData holds the file
             ' ID as text, not bytes.
             If Not mFileData Is Nothing AndAlso mFileData.Length > 0 Then
-               mstep = 13
                ' The array grows by one slot before each entry is written. Entries added before an
                ' exception stay in the caller's array.
                ReDim Preserve aFiles(mNumFiles)
-               mstep = 14
                aFileInfo.FileData = mFileData
-               mstep = 15
                aFileInfo.FileName = mFileName
-               mstep = 16
                aFileInfo.IsDeletable = True
-               mstep = 17
                aFileInfo.SourceTable = DocData.SAFType
-               mstep = 18
                aFileInfo.SourceTableField = "IDSAFFile"
-               mstep = 19
                aFileInfo.SourceTableID = DocData.Field("id")
-               mstep = 20
                ' For example, id 12 and idsaffile 5 give the key "12_idsaffile5".
                aFileInfo.FileKey = aFileInfo.SourceTableID & "_idsaffile" & DocData.Field("idsaffile")
-               mstep = 21
                aFiles(mNumFiles) = aFileInfo
-               mstep = 22
                mNumFiles = mNumFiles + 1
-               mstep = 23
             Else
-               mstep = 24
                ' An ID of 0 means no stored file, so nothing is added.
                If CInt(DocData.Field("IDSAFFile")) <> 0 Then
-                  mstep = 25
                   ReDim Preserve aFiles(mNumFiles)
-                  mstep = 26
                   aFileInfo.FileData = CInt(DocData.Field("IDSAFFile")).ToString()
-                  mstep = 27
                   aFileInfo.IsDeletable = True
-                  mstep = 28
                   aFileInfo.FileName = mFileName
-                  mstep = 29
                   aFileInfo.SourceTable = DocData.SAFType
-                  mstep = 30
                   aFileInfo.SourceTableField = "IDSAFFile"
-                  mstep = 31
                   aFileInfo.SourceTableID = DocData.Field("id")
-                  mstep = 32
                   aFileInfo.FileKey = aFileInfo.SourceTableID & "_idsaffile" & DocData.Field("idsaffile")
-                  mstep = 33
                   aFiles(mNumFiles) = aFileInfo
-                  mstep = 34
                   mNumFiles = mNumFiles + 1
-                  mstep = 35
                End If
-               mstep = 36
             End If
-            mstep = 37
          End If
-         mstep = 38
          'Filesource
          If DocData.Fields.Exists("FileSource") Then
-            mstep = 39
             If Convert.ToString(DocData.Field("FileSource")) <> "" Then
-               mstep = 40
                aFileInfo = New FileInfo
-               mstep = 41
                ReDim Preserve aFiles(mNumFiles)
-               mstep = 42
                aFileInfo.FileName = DocData.Field("FileSource")
-               mstep = 43
                aFileInfo.FilePath = aFileInfo.FileName
-               mstep = 44
                aFileInfo.FileData = aFileInfo.FileName
-               mstep = 45
                aFileInfo.IsDeletable = True
-               mstep = 46
                aFileInfo.SourceTable = DocData.SAFType
-               mstep = 47
                aFileInfo.SourceTableField = "Filesource"
-               mstep = 48
                aFileInfo.SourceTableID = DocData.Field("id")
-               mstep = 49
                aFileInfo.FileKey = aFileInfo.SourceTableID & "_filesource" & aFileInfo.FileName
-               mstep = 50
                aFiles(mNumFiles) = aFileInfo
-               mstep = 51
                mNumFiles = mNumFiles + 1
-               mstep = 52
             End If
-            mstep = 53
          End If
 
          mOb = Nothing
-         mstep = 54
          ' A loaded GRCommentFiles collection is used first. Only documents without it read
          ' comment rows from the database.
          If Not (Doc("GRCommentFiles") Is Nothing) Then
-            mstep = 55
             mOb = Doc("GRCommentFiles")
-            mstep = 56
             mLinkName = "GRCommentFiles"
-            mstep = 57
          Else
-            mstep = 58
             If isDocument(_SAFConnect, Nothing, DocData.SAFType) Then
-               mstep = 59
                ' Only rows of a file comment type that have a stored file or a link are returned.
                ' The document id is converted to a number before it goes into the SQL text.
                mQ = "select c.*,isnull(f.filename,'') as filename " & _
                " from grcomment c inner join grcommenttype t on c.idgrcommenttype=t.id left join saffile f on f.id=c.idsaffile" & _
                " where (f.id is not null or isnull(c.filelink,'')<>'') and t.isfile=1 and c.idgdocument=" & CLng(DocData.Field("id"))
-               mstep = 60
                mOb = SAFServer.InitObject(mQ, "", "", "", SAFRecordSetType.safSnapshot)
-               mstep = 61
                mLinkName = "GRComment"
-               mstep = 62
             End If
-            mstep = 63
          End If
-         mstep = 64
          If Not mOb Is Nothing Then
-            mstep = 65
             With mOb
                ' The current row is saved here and restored after the loop, so the caller's
                ' position in the collection is kept.
                mBkm = .Bookmark
-               mstep = 66
                .FirstRec()
-               mstep = 67
                Do While Not .EoF
-                  mstep = 68
                   ' System rows are skipped.
                   If Not CBool(.Attributes(ISAFObjectAttributeEnum.safAttrSystem)) Then
-                     mstep = 69
                      mFileName = ""
-                     mstep = 70
                      If .Fields.Exists("SAFFile") Then
-                        mstep = 71
                         mFileName = Convert.ToString(.Field("SAFFile.FileName"))
-                        mstep = 72
                      ElseIf .Fields.Exists("Filename") Then
-                        mstep = 73
                         mFileName = Convert.ToString(.Field("FileName"))
-                        mstep = 74
                      End If
 
                      'saffile in grcomment
-                     mstep = 75
                      ' Query rows have a Filename column but no SAFFile field, so they always take
                      ' the ID branch. With NoData set, collection rows take it too.
                      If .Fields.Exists("SAFFile") AndAlso (Not mOnlyStructure) Then
-                        mstep = 76
                         mFileData = TryCast(.Field("SAFFile.FileData"), Byte())
-                        mstep = 77
                         ' In this branch a row whose bytes are missing, or whose comment type is
                         ' not a file type, adds no stored-file entry.
                         If Not mFileData Is Nothing AndAlso CBool(.Field("grcommenttype.isfile")) Then
-                           mstep = 78
                            ReDim Preserve aFiles(mNumFiles)
-                           mstep = 79
                            aFileInfo = New FileInfo
-                           mstep = 80
                            aFileInfo.FileData = mFileData
-                           mstep = 81
                            aFileInfo.FileName = mFileName
-                           mstep = 82
                            aFileInfo.FilePath = Convert.ToString(.Field("SAFFile.Filepath"))
-                           mstep = 83
                            ' The key "b" plus the collection bookmark must match the key WFileRow
                            ' builds for the same row, or the active file is not found.
                            aFileInfo.FileKey = "b" & .Bookmark
-                           mstep = 84
                            aFileInfo.SourceTable = "GRComment"
-                           mstep = 85
                            aFileInfo.SourceTableField = "IDSAFFile"
-                           mstep = 86
                            aFileInfo.SourceTableID = CInt(.Field("id"))
-                           mstep = 87
                            aFileInfo.SourceTableLinkName = mLinkName
-                           mstep = 88
                            aFileInfo.IsDeletable = True
-                           mstep = 89
                            aFiles(mNumFiles) = aFileInfo
-                           mstep = 90
                            mNumFiles = mNumFiles + 1
-                           mstep = 91
                         End If
-                        mstep = 92
                      Else
-                        mstep = 93
                         If CInt(.Field("IDSAFFile")) <> 0 Then
-                           mstep = 94
                            ReDim Preserve aFiles(mNumFiles)
-                           mstep = 95
                            aFileInfo = New FileInfo
-                           mstep = 96
                            aFileInfo.FileData = CInt(.Field("IDSAFFile")).ToString()
-                           mstep = 97
                            aFileInfo.IsDeletable = True
-                           mstep = 98
                            aFileInfo.FileName = mFileName
-                           mstep = 99
                            aFileInfo.SourceTable = "GRComment"
-                           mstep = 100
                            aFileInfo.SourceTableField = "IDSAFFile"
-                           mstep = 101
                            aFileInfo.SourceTableID = .Field("id")
-                           mstep = 102
                            aFileInfo.SourceTableLinkName = mLinkName
-                           mstep = 103
                            aFileInfo.FileKey = aFileInfo.SourceTableID & "_idsaffile" & .Field("idsaffile")
-                           mstep = 104
                            aFiles(mNumFiles) = aFileInfo
-                           mstep = 105
                            mNumFiles = mNumFiles + 1
-                           mstep = 106
                         End If
-                        mstep = 107
                      End If
 
                      'filelink
-                     mstep = 108
                      ' This is checked apart from the stored file, so one row can add two entries.
                      If Convert.ToString(.Field("FileLink")) <> "" Then
-                        mstep = 109
                         aFileInfo = New FileInfo
-                        mstep = 110
                         ReDim Preserve aFiles(mNumFiles)
-                        mstep = 111
                         aFileInfo.FileName = Convert.ToString(.Field("FileLink"))
-                        mstep = 112
                         aFileInfo.FilePath = aFileInfo.FileName
-                        mstep = 113
                         aFileInfo.FileData = aFileInfo.FileName
-                        mstep = 114
                         aFileInfo.IsDeletable = True
-                        mstep = 115
                         aFileInfo.SourceTable = "GRComment"
-                        mstep = 116
                         aFileInfo.SourceTableField = "FileLink"
-                        mstep = 117
                         aFileInfo.SourceTableID = .Field("id")
                         aFileInfo.SourceTableLinkName = mLinkName
-                        mstep = 118
                         ' "bs" marks the link entry of a row, so one comment row can hold both a
                         ' stored file ("b") and a link ("bs") under different keys.
                         aFileInfo.FileKey = "bs" & .Bookmark
-                        mstep = 119
                         aFiles(mNumFiles) = aFileInfo
-                        mstep = 120
                         mNumFiles = mNumFiles + 1
-                        mstep = 121
                      End If
-                     mstep = 122
                   End If
-                  mstep = 123
                   .NextRec()
-                  mstep = 124
                Loop
-               mstep = 125
                .Bookmark = mBkm
-               mstep = 126
                mOb = Nothing
-               mstep = 127
             End With
          End If
-         mstep = 128
          ' True only when no exception was raised. The NoData flag only decides whether bytes are
          ' read.
          mOK = True
       Catch
-         mstep = 130
          mOK = False
       End Try
       Return mOK
