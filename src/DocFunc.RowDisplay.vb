@@ -28,7 +28,6 @@ Partial Public Class DocFunc
                Dim decBaseQuantity As Decimal
                Dim decUnitPrice As Decimal
                Dim decExchangeRate As Decimal
-               Dim decCost As Decimal
 
                decAmount = .Field("Amount")
                decAmountBase = .Field("AmountBase")
